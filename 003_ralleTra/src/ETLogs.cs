@@ -368,9 +368,8 @@ namespace ralleTra
 				else
 				{
 					DirectoryInfo oDirInfo = new DirectoryInfo(sLocalPath);
-					// The created subfolder must match the folder in sIniPath, or CreateText fails
-					// because the directory does not exist and the method returns false.
-					oDirInfo.CreateSubdirectory(@"MiviLin\VelriVan");
+					// The created subfolder is the folder of sIniPath, so CreateText finds it.
+					oDirInfo.CreateSubdirectory(@"ETSpatialTechniques\VelriVan");
 					using (StreamWriter objStreamWriter = File.CreateText(sIniPath))
 					{
 						objStreamWriter.WriteLine(sName + "=" + sValue);
