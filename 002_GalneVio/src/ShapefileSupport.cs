@@ -229,7 +229,7 @@ namespace GalneVio
             // read per record from the named column. Node levels are left at their defaults.
             Network network = CreateFromShapefile(fileName, delegate (Polyline polyline, DBFReader dbf) {
                 PolylineAttributes attributes = new PolylineAttributes();
-                attributes.Costs = polyline.GetLength();
+                attributes.Costs = attributes.TFCosts = polyline.GetLength();
                 attributes.Direction = StringToDirection((string) dbf[directionAttrName]);
                 return attributes;
             });
@@ -254,9 +254,8 @@ namespace GalneVio
             try
             {
                 int pIndex = 0;
-                // Row numbering starts at 1, but DataIndex in CreateFromShapefile starts at 0.
-                // This loop pairs an edge with the row that comes after its own record.
-                int current = 1;
+                // Rows are counted from 0, like DataIndex in CreateFromShapefile.
+                int current = 0;
                 NetworkEdge[] edges = network.Graph.Edges.ToArray<NetworkEdge>().OrderBy<NetworkEdge, int>(e => e.Polyline.DataIndex).ToArray<NetworkEdge>();
                 while (dbfReader.MoveNext())
                 {
@@ -283,13 +282,13 @@ namespace GalneVio
         }
 
         /// <summary>
-        /// For each edge, the from-to column is used when the edge is an out-edge of its own source
-        /// vertex; otherwise the to-from column is used.
+        /// For each edge, the from-to column is used when the edge runs from its polyline's from
+        /// node; otherwise the to-from column is used.
         /// </summary>
         public static void UpdateNetworkCosts(Network network, string dbfFileName, string newFTCostAttr, string newTFCostAttr)
         {
             UpdateNetworkCosts(network, dbfFileName, delegate (NetworkEdge e, DBFReader dbf) {
-                if (network.Graph.IsOutEdge(e.Source, e))
+                if (network.GetVertexAt(e.Source).Point.Equals(e.Polyline.FromNode))
                 {
                     return Convert.ToDouble(dbf[newFTCostAttr]);
                 }

@@ -72,13 +72,14 @@ namespace GalneVio.SDNAlgorithms
             HashSet<int> set = new HashSet<int>();
             IEnumerable<int> enumerable = algorithm.Execute();
             bool[] flags = new bool[this.Network.Graph.VertexCount];
+            this.flags = new bool[this.Network.Graph.VertexCount];
             using (IEnumerator<int> enumerator = enumerable.GetEnumerator())
             {
                 while (enumerator.MoveNext())
                 {
                     int num = enumerator.Current;
-                    // The field flags track coverage across all walks, while the local flags are
-                    // cleared for each walk.
+                    // The field flags track coverage across all walks of this call, while the local
+                    // flags are cleared for each walk.
                     this.dfs(set, flags, num);
                 }
             }

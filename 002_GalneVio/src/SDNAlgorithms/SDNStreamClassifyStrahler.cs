@@ -29,7 +29,7 @@ namespace GalneVio.SDNAlgorithms
                 int maxOrder = orders.Max();
                 accumlates[edge.Target] = (orders.Count<int>(o => o == maxOrder) > 1) ? (maxOrder + 1) : maxOrder;
             });
-            return (from _ in this.Network.Graph.Edges select new PolylineResult(_, accumlates[_.Target]));
+            return (from _ in this.Network.Graph.Edges select new PolylineResult(_, accumlates[_.Source]));
         }
     }
 }

@@ -298,6 +298,7 @@ namespace GalneVio.SOLDETIXAlgorithms
                         result.AddEndVertex(new NetworkVertex(tempPolylineResult.GraphicPolyline.ToNode,
                                                               this.Network.GetVertexAt(serviceVertex).Level));//将顶点开始坐标转换为终止坐标，否则渲染的时候出现空隙
                     }
+                }
 
                     // A vertex with no out-edges, or with a single out-edge whose target has more
                     // remaining influence, is a dead end of the zone and is recorded as an end
@@ -308,7 +309,6 @@ namespace GalneVio.SOLDETIXAlgorithms
                     {
                         result.AddEndVertex(this.Network.GetVertexAt(serviceVertex));
                     }
-                }
 
             }
             // Polylines are copied out of a HashSet, so their order is not stable.
@@ -398,13 +398,13 @@ namespace GalneVio.SOLDETIXAlgorithms
                     // The first trim drops the piece served from one end, and the second trim
                     // keeps lengthNML measured from the other end.
                     var tempPolyline = reverseGeometryDir
-                                           ? partialZone.Polyline.GetSubpolyline(partialZone.Polyline.GetLength() - lengthTarget, false).GetSubpolyline(lengthNML, true)
+                                           ? partialZone.Polyline.GetSubpolyline(partialZone.Polyline.GetLength() - lengthTarget, true).GetSubpolyline(lengthNML, false)
                                            : partialZone.Polyline.GetSubpolyline(partialZone.Polyline.GetLength() - lengthSource, true).GetSubpolyline(lengthNML, false);
 
                     double tempWeight = partialZone.Tag - influenceSource - influenceTarget;
 
                     var tempPolylineResult = new PolylineResult(tempPolyline, partialZone.Polyline.DataIndex,
-                                                  tempWeight, false, PolylineDirection.Forward, lengthSource, NetworkInfluenceZone.NoMansZone);
+                                                  tempWeight, false, PolylineDirection.Forward, lengthNML, NetworkInfluenceZone.NoMansZone);
                     polylines.Add(tempPolylineResult);
                 }
             }

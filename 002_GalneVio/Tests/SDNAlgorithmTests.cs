@@ -1,0 +1,88 @@
+namespace GalneVio.Tests
+{
+    using System;
+    using System.Collections.Generic;
+    using System.Linq;
+    using GalneVio.SDNAlgorithms;
+    using Xunit;
+
+    /// <summary>
+    /// On TestNetworks.StreamNetwork: s1 (0) and s2 (2) flow into v (1), v into o (3); apart,
+    /// s3 (5) into o2 (4). Records 0, 1, 2, 3 in that order.
+    /// </summary>
+    public class SDNAlgorithmTests
+    {
+        private static int[] ValuesByRecord(IEnumerable<PolylineResult> results)
+        {
+            return results.OrderBy(r => r.DataIndex).Select(r => r.Value).ToArray();
+        }
+
+        [Fact]
+        public void FindSourcesAndPourPoints_GiveTheVerticesWithNoInflowAndNoOutflow()
+        {
+            using (ShapefileFolder folder = new ShapefileFolder())
+            {
+                Network network = TestNetworks.StreamNetwork(folder);
+
+                Assert.Equal(new[] { 0, 2, 5 }, new SDNFindSourcesAlgorithm(network).Execute().OrderBy(v => v));
+                Assert.Equal(new[] { 3, 4 }, new SDNFindPourPointsAlgorithm(network).Execute().OrderBy(v => v));
+            }
+        }
+
+        [Fact]
+        public void TraceStream_FollowsTheFlowUpOrDownFromAVertex()
+        {
+            using (ShapefileFolder folder = new ShapefileFolder())
+            {
+                SDNTraceStreamAlgorithm algorithm = new SDNTraceStreamAlgorithm(TestNetworks.StreamNetwork(folder));
+
+                Assert.Equal(new[] { 2, 0, 1 }, algorithm.Execute(3, SDNTraceDirection.Upstream).Select(r => r.DataIndex));
+                Assert.Equal(new[] { 0, 2 }, algorithm.Execute(0, SDNTraceDirection.Downstream).Select(r => r.DataIndex));
+            }
+        }
+
+        [Fact]
+        public void StreamClassify_GivesShreveStrahlerAndTopologicalOrders()
+        {
+            using (ShapefileFolder folder = new ShapefileFolder())
+            {
+                Network network = TestNetworks.StreamNetwork(folder);
+
+                // As its comment says, Shreve gives each edge the count of source walks into its target.
+                Assert.Equal(new[] { 2, 2, 2, 1 }, ValuesByRecord(new SDNStreamClassifyShreve(network).Execute()));
+                Assert.Equal(new[] { 1, 1, 2, 1 }, ValuesByRecord(new SDNStreamClassifyStrahler(network).Execute()));
+                Assert.Equal(new[] { 2, 2, 1, 1 }, ValuesByRecord(new SDNStreamClassifyTopological(network).Execute()));
+            }
+        }
+
+        [Fact]
+        public void DelineateCatchments_GivesEachPolylineItsOutletsValue()
+        {
+            using (ShapefileFolder folder = new ShapefileFolder())
+            {
+                Dictionary<Polyline, object> catchments = new SDNDelineateCatchmentsAlgorithm(TestNetworks.StreamNetwork(folder))
+                    .Execute(new Dictionary<int, object> { { 3, "A" }, { 4, "B" } });
+
+                Assert.Equal(new object[] { "A", "A", "A", "B" }, catchments.OrderBy(p => p.Key.DataIndex).Select(p => p.Value));
+            }
+        }
+
+        [Fact]
+        public void LoopCheck_FindsALoopWithNoSourceOnEveryCall()
+        {
+            using (ShapefileFolder folder = new ShapefileFolder())
+            {
+                string shp = folder.WriteLines("ring", new[] { "DIR" },
+                    new Record(new object[] { "From_To" }, new[] { 0.0, 0, 10, 0 }),
+                    new Record(new object[] { "From_To" }, new[] { 10.0, 0, 10, 10 }),
+                    new Record(new object[] { "From_To" }, new[] { 10.0, 10, 0, 0 }));
+                SDNLoopCheck check = new SDNLoopCheck(ShapefileSupport.CreateSDNFromShapefile(shp, "DIR"));
+
+                Assert.Equal(new[] { 0 }, check.HasLoops());
+                Tuple<int, IEnumerable<PolylineResult>> loop = check.GetLoopPolylines().Single();
+                Assert.Equal(0, loop.Item1);
+                Assert.Equal(new[] { 0, 1, 2 }, loop.Item2.Select(r => r.DataIndex));
+            }
+        }
+    }
+}
