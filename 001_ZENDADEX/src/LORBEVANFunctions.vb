@@ -79,6 +79,7 @@ Module LORBEVANFunctions
 
             Do Until pFeature Is Nothing
                 If Not pFeature Is Nothing Then
+                    dArea = 0
                     pPolygon = DirectCast(pFeature.Shape, IPolygon)
                     pClone = DirectCast(pPolygon, IClone)
                     ' The projection runs on a clone, so the shape held by the feature keeps its
@@ -178,6 +179,7 @@ Module LORBEVANFunctions
 
             Do Until pFeature Is Nothing
                 If Not pFeature Is Nothing Then
+                    dLen = 0
                     pCurve = DirectCast(pFeature.Shape, ICurve)
                     pClone = DirectCast(pCurve, IClone)
                     ' The projection works on a clone, so the feature's own shape is left in its
