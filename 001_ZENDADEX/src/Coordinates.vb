@@ -200,7 +200,7 @@ Public Class LORBEVANFeaturesToCircles : Implements IGPFunction, IGPToolBackgrou
     End Property
     Public ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
         Get
-            Return "LORBEVANFeaturesToBoundingCircles"
+            Return "LORBEVANFeaturesToCircles"
         End Get
     End Property
     Public ReadOnly Property DialogCLSID() As ESRI.ArcGIS.esriSystem.UID Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.DialogCLSID

@@ -6,7 +6,6 @@ Imports ESRI.ArcGIS.Controls
 Imports ESRI.ArcGIS.Catalog
 Imports ESRI.ArcGIS.CatalogUI
 Imports ESRI.ArcGIS.DataSourcesFile
-Imports ESRI.ArcGIS.Geodatabase.ISchemaLock
 Imports ESRI.ArcGIS.Geometry
 <ComVisible(True)> _
 <ClassInterface(ClassInterfaceType.None)> _
@@ -166,7 +165,7 @@ Public Class LORBEVANDeleteMultipleFields
         Dim iMsgs As IGPMessages = New GPMessages
         Dim i As Integer
         Dim pGPParameter As IGPParameter
-        Dim pGPValue2 As IGPValue
+        Dim pGPValue2 As IGPParameter
         Dim pGPMessage As IGPMessage
 
 
@@ -369,7 +368,7 @@ Public Class LORBEVANDeleteMultipleFields
 
     End Function
 
-    Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction.Execute,IGPToolBackground.Execute
+    Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ESRI.ArcGIS.esriSystem.ITrackCancel, ByVal envMgr As IGPEnvironmentManager, ByVal message As ESRI.ArcGIS.Geodatabase.IGPMessages) Implements IGPFunction.Execute
         Dim pInputFC As IFeatureClass = Nothing, pGPParameter As IGPParameter
         Dim sFieldNames As String = String.Empty
 

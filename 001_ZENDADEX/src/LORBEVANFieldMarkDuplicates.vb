@@ -219,13 +219,13 @@ Public Class LORBEVANFieldMarkDuplicates
                             'Create New Field
                             If fldIndex = -1 Then
                                 Dim pNewField As IFieldEdit = New Field
-                                pNewField.Name = pTotNames & "ET_Dup"
+                                pNewField.Name = "ET_DUP"
                                 pNewField.Type = esriFieldType.esriFieldTypeInteger
                                 'Add Field
                                 pFieldsEdit.AddField(pNewField)
                             End If
                             'Output
-                            Dim pTableOut As IGPParameter = paramvalues.Element(2)
+                            Dim pTableOut As IGPParameter = paramvalues.Element(3)
                             ' The edited field collection is written back to the table before
                             ' packing, so the packed value carries the added field.
                             pTable.Fields = pFieldsEdit

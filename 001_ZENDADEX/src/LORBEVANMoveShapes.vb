@@ -231,7 +231,7 @@ Public Class LORBEVANMoveShapes
                                 End If
                                 pNewFields = (UsedInGP.ET_ConvertToPGDBFields2((pFields3)))
                             Else
-                                msgs.ReplaceError(2, 2, String.Concat(pParam.DisplayName, " Unsupported output workspace"))
+                                msgs.ReplaceError(i, 2, String.Concat(pParam.DisplayName, " Unsupported output workspace"))
                             End If
                             ' When no conversion took place, the output keeps the cloned input
                             ' fields unchanged.

@@ -132,7 +132,7 @@ Public Class LORBEVANOrderFields
                 Dim pPickableUID As New UID
                 pPickableUID.Value = "{DA8EA070-AD53-11D5-A685-0008C711C8C1}"
                 pValueTableType = New GPValueTableType
-                pFieldType = New FieldType
+                pFieldType = New ESRI.ArcGIS.Geodatabase.FieldType
                 ' Each row of the value table holds one field. The pick list and column width are
                 ' set by the UID and the width argument.
                 pValueTableType.AddDataType(pFieldType, "Field", 10, pPickableUID)

@@ -484,12 +484,8 @@ Public Class LORBEVANPointAngleAndPosition
             ' CDbl parses the text using the current culture.
             searchTolerance = CDbl(pGPValue.GetAsText)
 
-            ' Get Overwrite value
-            pGPParameter = CType(pArray.Element(4), IGPParameter)
-            pGPValue = pGPParameter.Value
-            If TypeOf pGPValue Is IGPVariable Then pGPValue = pGPUtilities.UnpackGPValue(pGPValue)
-            OverWrite = CType(pGPValue, IGPBoolean)
-            gpoverwrite = OverWrite.Value
+            ' Get Overwrite value from the Geoprocessing Options setting
+            gpoverwrite = CType(envMgr, IGeoProcessorSettings).OverwriteOutput
 
 
             strExcuteError = "Check log file for details."

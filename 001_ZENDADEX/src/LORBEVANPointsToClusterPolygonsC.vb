@@ -62,7 +62,7 @@ Public Class LORBEVANPointsToClusterPolygonsC
     ''' <value></value>
     Private ReadOnly Property IGPFunction_Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
         Get
-            Return "LORBEVANCreateClusterPolygonsC" 'NO SPACES OR PUNCTUATION
+            Return "LORBEVANPointsToClusterPolygonsC" 'NO SPACES OR PUNCTUATION
         End Get
     End Property
 

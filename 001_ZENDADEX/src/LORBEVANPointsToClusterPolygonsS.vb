@@ -76,7 +76,7 @@ Public Class LORBEVANPointsToClusterPolygonsS
 
     ReadOnly Property Name() As String Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.Name
         Get
-            Return "LORBEVANCreateClusterPolygonsS"
+            Return "LORBEVANPointsToClusterPolygonsS"
         End Get
     End Property
 

@@ -517,7 +517,7 @@ ExitValidate:
         End If
       End If
 
-      gpOutputParam = pArray.Element(3)
+      gpOutputParam = pArray.Element(4)
       pGPValue = gpOutputParam.Value
       If TypeOf pGPValue Is ESRI.ArcGIS.Geodatabase.IGPVariable Then
         pGPValue = pGPUtilities.UnpackGPValue(pGPValue)
@@ -535,7 +535,7 @@ ExitValidate:
       ls_QuotedLabels = """" & ls_labels & """" 'for the fc name
 
       ' The command line has the form: function name, quoted input, quoted output, tolerance,
-      ' quoted labels path, then the labels text. Items are separated by single spaces.
+      ' quoted labels path, then the link field. Items are separated by single spaces.
       ls_CommandLine = ls_function + " " _
               + ls_In + " " _
               + ls_Out + " " _

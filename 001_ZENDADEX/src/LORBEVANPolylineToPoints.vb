@@ -539,11 +539,11 @@ Public Class LORBEVANPolylineToPoints
             Dim sInFCName As String = """" & UsedInGP.ET_GetDatasetPath(pFeatureClass) & """"
             Dim sOutFCName As String = """" & FCName & """"
             ' The tokens go in a fixed order: function name, input path, output path, option,
-            ' angle flag, remove duplicates, point position, keep Z, keep M. Paths are wrapped in
-            ' double quotes so spaces inside them stay one token, and Boolean.ToString gives True
-            ' or False. For example: PolylinesToPoints "roads" "pts" Vertex True False False True
-            ' False.
-            Dim sCmdLine As String = sFunctionName & " " & sInFCName & " " & sOutFCName & " " & ConvertOption & " " & bPoint_angle.ToString & " " & bRemoveDuplicatePts.ToString & " " & bCalc_Point_Pos.ToString & " " & bKeepZ.ToString & " " & bKeepM.ToString
+            ' angle option (From, To or No), remove duplicates, point position, keep Z, keep M. Paths
+            ' are wrapped in double quotes so spaces inside them stay one token, and Boolean.ToString
+            ' gives True or False. For example: PolylinesToPoints "roads" "pts" Vertex From False False
+            ' True False.
+            Dim sCmdLine As String = sFunctionName & " " & sInFCName & " " & sOutFCName & " " & ConvertOption & " " & sAngleOption & " " & bRemoveDuplicatePts.ToString & " " & bCalc_Point_Pos.ToString & " " & bKeepZ.ToString & " " & bKeepM.ToString
 
             ' A False result gives one generic error. The details are in the log written by the
             ' shared routine.

@@ -19,7 +19,7 @@ Public Class LORBEVANRemoveDuplicates
     Dim pArray As IArray
     Private pGPUtilities As GPUtilities = New GPUtilitiesClass
 #End Region
-    Public Property CanRunInBackground() As Boolean
+    Public Property CanRunInBackground() As Boolean Implements IGPToolBackground.CanRunInBackground
         Get
             ' The setter ignores its value, so background support follows only the shared ETCommon
             ' setting.

@@ -303,7 +303,7 @@ Public Class LORBEVANScaleShapes
                                 End If
                                 convertedFields = ET_ConvertToPGDBFields2(CType(outFields, IFields))
                             Else
-                                Validate.ReplaceError(2, 2, pGPParam.DisplayName & " Unsupported output workspace")
+                                Validate.ReplaceError(i, 2, pGPParam.DisplayName & " Unsupported output workspace")
                             End If
                             ' If the conversion returns Nothing, the unconverted clone of the
                             ' input fields is kept.

@@ -117,7 +117,7 @@ Public Class LORBEVANSmoothPolygonsBezier
 
     Public ReadOnly Property FullName() As ESRI.ArcGIS.esriSystem.IName Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.FullName
         Get
-            Dim [eNum] As Integer = 147
+            Dim [eNum] As Integer = 148
             FullName = LORBEVANUtils.CreateFunctionNames([eNum])
         End Get
     End Property

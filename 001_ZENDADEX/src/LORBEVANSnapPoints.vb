@@ -457,11 +457,10 @@ Implements IGPFunction, IGPToolBackground
             Dim sInputFC As String = """" & UsedInGP.ET_GetDatasetPath(pInputFeatureClass) & """"
             Dim sRefFC As String = """" & UsedInGP.ET_GetDatasetPath(pRefFeatureClass) & """"
             Dim sOutputFC As String = """" & pOutputFC & """"
-            ' Builds one space-separated command string for the runner. Tolerance and snap type
-            ' are joined with no separator, and VB formats the Double and Booleans with the
-            ' current culture. For example, tolerance 2.5 with "Vertex", Z on and spatial ref off
-            ' gives: SnapPoints "in" "ref" "out" 2.5Vertex True False.
-            sSNParams = sToolName & " " & sInputFC & " " & sRefFC & " " & sOutputFC & " " & SnapType & pSTString & " " & bSnapToZ & " " & bUseSpatialRef
+            ' Builds one space-separated command string for the runner. VB formats the Double
+            ' and Booleans with the current culture. For example, tolerance 2.5 with "Vertex", Z
+            ' on and spatial ref off gives: SnapPoints "in" "ref" "out" 2.5 Vertex True False.
+            sSNParams = sToolName & " " & sInputFC & " " & sRefFC & " " & sOutputFC & " " & SnapType & " " & pSTString & " " & bSnapToZ & " " & bUseSpatialRef
             ' The runner reports only success or failure. Any details are in its log file, not in
             ' the geoprocessing messages.
             Dim pIsCompleted As Boolean = LORBEVAN_RunVELVONO.LORBEVAN_RunFunction(sSNParams)

@@ -472,7 +472,7 @@ line1:
             Return LORBEVANUtils.CreateFunctionNames(fnNo)
         End Get
     End Property
-    Private ReadOnly Property HorizontalBar As Boolean Implements ESRI.ArcGIS.Geoprocessing.IGPFunction.HorizontalBar
+    Private ReadOnly Property HorizontalBar As Boolean
         Get
             Return False
         End Get

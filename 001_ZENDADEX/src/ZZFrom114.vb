@@ -57,7 +57,7 @@ Module ZZFrom114
     ''' Builds an index on the shape field. On rejection it writes sMessage and returns False
     ''' without a log entry; exceptions are logged.
     ''' </summary>
-    Friend Function ET_AddSpatialIndex(pFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass, Optional sMessage As String = "") As Boolean
+    Friend Function ET_AddSpatialIndex(pFeatureClass As ESRI.ArcGIS.Geodatabase.IFeatureClass, Optional ByRef sMessage As String = "") As Boolean
 
         Try
 
@@ -419,7 +419,7 @@ Module ZZFrom114
 
             iDup = pInFC.FindField(sDupField)
             If iDup = -1 Then
-                Call UsedInGP.ET_AddField(pInFC, sDupField, "int", 16, 0, "t", 0)
+                Call UsedInGP.ET_AddField(pInFC, sDupField, "lng", 16, 0, "t", 0)
             Else
                 ' The enum test rejects only types ordered after esriFieldTypeString, so a string
                 ' field here is accepted along with the numeric ones.

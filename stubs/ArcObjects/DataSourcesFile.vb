@@ -1,4 +1,4 @@
-' Part of the plain stand-in for the ArcGIS host's ArcObjects API: a folder of shapefiles as a workspace, read and rewritten with NetTopologySuite.IO.Esri.Shapefile.
+' Part of the plain stand-in for the ArcGIS host's ArcObjects API: a folder of shapefiles as a workspace, read and rewritten with NetTopologySuite.IO.Esri.Shapefile (index definitions kept in <name>.indexes.txt).
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.esriSystem
@@ -122,7 +122,8 @@ Namespace ESRI.ArcGIS.DataSourcesFile
                     Return New DbfColumn With {.Kind = GetType(String), .Length = If(f.Length > 0, Math.Min(f.Length, 254), 50)}
                 Case esriFieldType.esriFieldTypeSmallInteger, esriFieldType.esriFieldTypeInteger
                     Dim w As Integer = If(f.Precision > 0, f.Precision, If(f.Type = esriFieldType.esriFieldTypeSmallInteger, 4, 9))
-                    Return New DbfColumn With {.Kind = If(w > 9, GetType(Long), GetType(Integer)), .Length = Math.Min(w, 18)}
+                    ' A short integer holds 16-bit values whatever its width.
+                    Return New DbfColumn With {.Kind = If(f.Type = esriFieldType.esriFieldTypeSmallInteger, GetType(Short), If(w > 9, GetType(Long), GetType(Integer))), .Length = Math.Min(w, 18)}
                 Case esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeDouble
                     Dim w As Integer = If(f.Precision > 0, Math.Min(f.Precision, 19), 19)
                     Dim s As Integer = If(f.Precision > 0, f.Scale, 11)
@@ -138,7 +139,7 @@ Namespace ESRI.ArcGIS.DataSourcesFile
             If Kind Is GetType(String) Then Return New DbfCharacterField(name, Length)
             If Kind Is GetType(Boolean) Then Return New DbfLogicalField(name, 1)
             If Kind Is GetType(Date) Then Return New DbfDateField(name, 8)
-            If Kind Is GetType(Integer) Then Return New DbfNumericInt32Field(name, Length)
+            If Kind Is GetType(Integer) OrElse Kind Is GetType(Short) Then Return New DbfNumericInt32Field(name, Length)
             If Kind Is GetType(Long) Then Return New DbfNumericInt64Field(name, Length)
             If IsFloat Then Return New DbfFloatField(name, Length, Scale)
             Return New DbfNumericDoubleField(name, Length, Scale)
@@ -153,6 +154,7 @@ Namespace ESRI.ArcGIS.DataSourcesFile
             End If
             If Kind Is GetType(Boolean) Then Return CBool(value)
             If Kind Is GetType(Date) Then Return CDate(value)
+            If Kind Is GetType(Short) Then Return CShort(value)
             If Kind Is GetType(Integer) Then Return CInt(value)
             If Kind Is GetType(Long) Then Return CLng(value)
             Return CDbl(value)
@@ -187,6 +189,7 @@ Namespace ESRI.ArcGIS.DataSourcesFile
             m_BrowseName = Path.GetFileName(basePath)
             FieldList.AddField(New Field With {.Name = "FID", .Type = esriFieldType.esriFieldTypeOID, .Editable = False})
             Load()
+            ReadIndexes()
         End Sub
 
         Protected Overridable Sub Load()
@@ -311,12 +314,45 @@ Namespace ESRI.ArcGIS.DataSourcesFile
             Save()
         End Sub
 
-        ''' <summary>The index is recorded on the class (listed by Indexes); its fields must exist.</summary>
+        ''' <summary>
+        ''' The index is recorded on the class (listed by Indexes) and in the definitions file beside the
+        ''' shapefile; its fields must exist, and a second index on the same fields is refused.
+        ''' </summary>
         Public Sub AddIndex(ByVal index As IIndex) Implements IClass.AddIndex
             For i As Integer = 0 To index.Fields.FieldCount - 1
                 If FieldList.FindField(index.Fields.Field(i).Name) = -1 Then Throw New COMException("Field " & index.Fields.Field(i).Name & " not found.")
             Next
+            Dim names As String = IndexFieldNames(index)
+            If m_Indexes.Items.Any(Function(x) String.Equals(IndexFieldNames(x), names, StringComparison.OrdinalIgnoreCase)) Then Throw New COMException("An index on " & names & " already exists.")
             m_Indexes.Items.Add(index)
+            File.WriteAllLines(IndexFile, m_Indexes.Items.Select(Function(x) x.IsUnique.ToString() & vbTab & x.IsAscending.ToString() & vbTab & IndexFieldNames(x)))
+        End Sub
+
+        ''' <summary>Index definitions, one a line: unique, ascending and the field names, tab-separated (this stand-in's own form).</summary>
+        Private ReadOnly Property IndexFile As String
+            Get
+                Return BasePath & ".indexes.txt"
+            End Get
+        End Property
+
+        Private Shared Function IndexFieldNames(ByVal index As IIndex) As String
+            Return String.Join(",", Enumerable.Range(0, index.Fields.FieldCount).Select(Function(i) index.Fields.Field(i).Name))
+        End Function
+
+        ''' <summary>Reads the recorded definitions back; one naming a field the table no longer has is left out.</summary>
+        Private Sub ReadIndexes()
+            If Not File.Exists(IndexFile) Then Return
+            For Each line As String In File.ReadAllLines(IndexFile)
+                Dim parts As String() = line.Split(ControlChars.Tab)
+                If parts.Length <> 3 Then Continue For
+                Dim found As Integer() = parts(2).Split(","c).Select(Function(n) FieldList.FindField(n)).ToArray()
+                If found.Contains(-1) Then Continue For
+                Dim flds As New Fields
+                For Each i As Integer In found
+                    flds.AddField(FieldList.Field(i))
+                Next
+                m_Indexes.Items.Add(New Index With {.Fields = flds, .IsUnique = Boolean.Parse(parts(0)), .IsAscending = Boolean.Parse(parts(1))})
+            Next
         End Sub
 
 #End Region

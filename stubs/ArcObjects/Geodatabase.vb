@@ -14,6 +14,10 @@ Namespace ESRI.ArcGIS.Geodatabase
         esriFieldTypeOID = 6
         esriFieldTypeGeometry = 7
         esriFieldTypeBlob = 8
+        esriFieldTypeRaster = 9
+        esriFieldTypeGUID = 10
+        esriFieldTypeGlobalID = 11
+        esriFieldTypeXML = 12
     End Enum
 
     Public Enum esriDatasetType
@@ -66,13 +70,18 @@ Namespace ESRI.ArcGIS.Geodatabase
         Shadows Property Editable As Boolean
         Shadows Property DefaultValue As Object
         Shadows Property GeometryDef As IGeometryDef
-        ''' <summary>The setter's name in the host's interop form; the same as setting Type.</summary>
+        ''' <summary>The setters' names in the host's interop form; the same as setting Name and Type.</summary>
+        WriteOnly Property Name_2 As String
         WriteOnly Property Type_2 As esriFieldType
+    End Interface
+
+    Public Interface IFieldEdit2
+        Inherits IFieldEdit
     End Interface
 
     ''' <summary>A field definition. As a geoprocessing value its text is the field name.</summary>
     Public Class Field
-        Implements IFieldEdit, IClone, IGPValue
+        Implements IFieldEdit2, IClone, IGPValue
         Public Property Name As String = "" Implements IFieldEdit.Name, IField.Name
         Public Property Type As esriFieldType Implements IFieldEdit.Type, IField.Type
         Public Property Length As Integer Implements IFieldEdit.Length, IField.Length
@@ -81,6 +90,11 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Property Editable As Boolean = True Implements IFieldEdit.Editable, IField.Editable
         Public Property DefaultValue As Object Implements IFieldEdit.DefaultValue, IField.DefaultValue
         Public Property GeometryDef As IGeometryDef Implements IFieldEdit.GeometryDef, IField.GeometryDef
+        Public WriteOnly Property Name_2 As String Implements IFieldEdit.Name_2
+            Set(value As String)
+                Name = value
+            End Set
+        End Property
         Public WriteOnly Property Type_2 As esriFieldType Implements IFieldEdit.Type_2
             Set(value As esriFieldType)
                 Type = value
@@ -111,6 +125,10 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub Empty() Implements IGPValue.Empty
             Name = ""
         End Sub
+    End Class
+
+    Public Class FieldClass
+        Inherits Field
     End Class
 
     Public Interface IFields
@@ -171,6 +189,10 @@ Namespace ESRI.ArcGIS.Geodatabase
             Next
             Return c
         End Function
+    End Class
+
+    Public Class FieldsClass
+        Inherits Fields
     End Class
 
     Public Interface IGeometryDef
@@ -295,6 +317,10 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Interface IFeature
         Inherits IObject
         Property Shape As IGeometry
+    End Interface
+
+    ''' <summary>Only declared as a variable's type by the tools; nothing makes one.</summary>
+    Public Interface IFeatureBuffer
     End Interface
 
     Public Interface IFeatureCursor

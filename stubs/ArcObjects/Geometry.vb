@@ -42,6 +42,8 @@ Namespace ESRI.ArcGIS.Geometry
         Inherits IGeometry
         ReadOnly Property Width As Double
         ReadOnly Property Height As Double
+        ReadOnly Property LowerLeft As IPoint
+        ReadOnly Property UpperRight As IPoint
     End Interface
 
     Public Interface ICurve
@@ -159,6 +161,18 @@ Namespace ESRI.ArcGIS.Geometry
             End Get
         End Property
 
+        Public ReadOnly Property LowerLeft As IPoint Implements IEnvelope.LowerLeft
+            Get
+                Return New Point With {.X = XMin, .Y = YMin, .SpatialReference = SpatialReference}
+            End Get
+        End Property
+
+        Public ReadOnly Property UpperRight As IPoint Implements IEnvelope.UpperRight
+            Get
+                Return New Point With {.X = XMax, .Y = YMax, .SpatialReference = SpatialReference}
+            End Get
+        End Property
+
         Public ReadOnly Property GeometryType As esriGeometryType Implements IGeometry.GeometryType
             Get
                 Return esriGeometryType.esriGeometryEnvelope
@@ -228,6 +242,12 @@ Namespace ESRI.ArcGIS.Geometry
             End If
             SpatialReference = newReferenceSystem
         End Sub
+
+        ''' <summary>A point in this geometry's reference at the coordinate picked, or an empty point when the geometry is empty.</summary>
+        Friend Function PointOf(ByVal pick As Func(Of NG.Coordinate)) As IPoint
+            If IsEmpty Then Return New Point With {.SpatialReference = SpatialReference}
+            Return Point.FromCoordinate(pick(), SpatialReference)
+        End Function
 
         Public Function Clone() As IClone Implements IClone.Clone
             Dim c As NtsGeometry = DirectCast(MemberwiseClone(), NtsGeometry)
@@ -303,16 +323,13 @@ Namespace ESRI.ArcGIS.Geometry
 
         Public ReadOnly Property FromPoint As IPoint Implements ICurve.FromPoint
             Get
-                If IsEmpty Then Return New Point With {.SpatialReference = SpatialReference}
-                Return Point.FromCoordinate(Parts()(0)(0), SpatialReference)
+                Return PointOf(Function() Parts()(0)(0))
             End Get
         End Property
 
         Public ReadOnly Property ToPoint As IPoint Implements ICurve.ToPoint
             Get
-                If IsEmpty Then Return New Point With {.SpatialReference = SpatialReference}
-                Dim last As NG.Coordinate() = Parts().Last()
-                Return Point.FromCoordinate(last(last.Length - 1), SpatialReference)
+                Return PointOf(Function() Parts().Last().Last())
             End Get
         End Property
 
@@ -387,16 +404,14 @@ Namespace ESRI.ArcGIS.Geometry
         ''' <summary>The centre of gravity; it can fall outside a concave or holed polygon.</summary>
         Public ReadOnly Property Centroid As IPoint Implements IArea.Centroid
             Get
-                If IsEmpty Then Return New Point With {.SpatialReference = SpatialReference}
-                Return Point.FromCoordinate(Geom.Centroid.Coordinate, SpatialReference)
+                Return PointOf(Function() Geom.Centroid.Coordinate)
             End Get
         End Property
 
         ''' <summary>A point inside the polygon.</summary>
         Public ReadOnly Property LabelPoint As IPoint Implements IArea.LabelPoint
             Get
-                If IsEmpty Then Return New Point With {.SpatialReference = SpatialReference}
-                Return Point.FromCoordinate(Geom.InteriorPoint.Coordinate, SpatialReference)
+                Return PointOf(Function() Geom.InteriorPoint.Coordinate)
             End Get
         End Property
     End Class

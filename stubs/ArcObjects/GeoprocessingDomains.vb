@@ -100,7 +100,10 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Sub AddDomain(ByVal pDomain As IGPDomain)
     End Interface
 
-    ''' <summary>A value must pass every domain in it that applies to it.</summary>
+    ''' <summary>
+    ''' A value must pass every domain in it that applies to it; in a value table, the cells of a
+    ''' column pass the domain at the column's index (Nothing, or no domain there, takes any).
+    ''' </summary>
     Public Class GPCompositeDomain
         Implements IGPDomain, IGPCompositeDomain, IGPDomainRule
         Private ReadOnly m_Domains As New List(Of IGPDomain)
@@ -109,13 +112,75 @@ Namespace ESRI.ArcGIS.Geoprocessing
             m_Domains.Add(pDomain)
         End Sub
 
+        Friend Function Column(ByVal index As Integer) As IGPDomainRule
+            Return If(index < m_Domains.Count, CType(m_Domains(index), IGPDomainRule), Nothing)
+        End Function
+
         Friend Function Refusal(ByVal value As Object) As String Implements IGPDomainRule.Refusal
             For Each pDomain In m_Domains
+                If pDomain Is Nothing Then Continue For
                 Dim sRefusal = CType(pDomain, IGPDomainRule).Refusal(value)
                 If sRefusal IsNot Nothing Then Return sRefusal
             Next
             Return Nothing
         End Function
+    End Class
+
+    Public Class GPCompositeDomainClass
+        Inherits GPCompositeDomain
+    End Class
+
+    Public Interface IGPNumericDomain
+        Property AllowEmpty() As Boolean
+        Property LowLimit() As Double
+        Property LowLimitInclusive() As Boolean
+        Sub SetHighLimit(ByVal inclusive As Boolean, ByVal limit As Double)
+    End Interface
+
+    ''' <summary>
+    ''' Numbers (GPDouble or GPLong values) between the limits, each inclusive or not; a limit that
+    ''' was not set does not limit. AllowEmpty is kept: only values that are set reach a domain.
+    ''' </summary>
+    Public Class GPNumericDomain
+        Implements IGPDomain, IGPNumericDomain, IGPDomainRule
+        Private m_Low, m_High As Double?
+        Private m_HighInclusive As Boolean = True
+
+        Public Property AllowEmpty() As Boolean = True Implements IGPNumericDomain.AllowEmpty
+        Public Property LowLimitInclusive() As Boolean = True Implements IGPNumericDomain.LowLimitInclusive
+
+        Public Property LowLimit() As Double Implements IGPNumericDomain.LowLimit
+            Get
+                Return m_Low.GetValueOrDefault()
+            End Get
+            Set(ByVal value As Double)
+                m_Low = value
+            End Set
+        End Property
+
+        Public Sub SetHighLimit(ByVal inclusive As Boolean, ByVal limit As Double) Implements IGPNumericDomain.SetHighLimit
+            m_High = limit
+            m_HighInclusive = inclusive
+        End Sub
+
+        Friend Function Refusal(ByVal value As Object) As String Implements IGPDomainRule.Refusal
+            Dim dValue As Double
+            If TypeOf value Is IGPDouble Then
+                dValue = CType(value, IGPDouble).Value
+            ElseIf TypeOf value Is IGPLong Then
+                dValue = CType(value, IGPLong).Value
+            Else
+                Return Nothing
+            End If
+            Dim bBelow = m_Low.HasValue AndAlso (dValue < m_Low.Value OrElse (dValue = m_Low.Value AndAlso Not LowLimitInclusive))
+            Dim bAbove = m_High.HasValue AndAlso (dValue > m_High.Value OrElse (dValue = m_High.Value AndAlso Not m_HighInclusive))
+            If Not (bBelow OrElse bAbove) Then Return Nothing
+            Return "The value is out of the range from " & If(m_Low.HasValue, CStr(m_Low.Value), "") & " to " & If(m_High.HasValue, CStr(m_High.Value), "")
+        End Function
+    End Class
+
+    Public Class GPNumericDomainClass
+        Inherits GPNumericDomain
     End Class
 
 End Namespace

@@ -37,10 +37,6 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Public Property OverwriteOutput() As Boolean Implements IGeoProcessorSettings.OverwriteOutput
     End Class
 
-    Public Interface IGPVariable
-        ReadOnly Property Value() As IGPValue
-    End Interface
-
     Public Interface IGPVariableManager
         Function Find(ByVal Name As String) As IGPVariable
     End Interface
@@ -53,13 +49,29 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
+    Public Interface IGPUtilities
+        Function InternalValidate(ByVal paramInfo As IArray, ByVal paramValues As IArray, ByVal updateValues As Boolean, ByVal validateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+        Function UnpackGPValue(ByVal pValue As Object) As IGPValue
+        Sub PackGPValue(ByVal pValue As IGPValue, ByVal pParam As IGPParameter)
+        Sub DecodeFeatureLayer(ByVal pValue As IGPValue, ByRef pFeatureClass As IFeatureClass, ByRef pQueryFilter As IQueryFilter)
+        Function DecodeDETable(ByVal pValue As IGPValue) As IDETable
+        Function Exists(ByVal pValue As IGPValue) As Boolean
+        Sub Delete(ByVal pValue As IGPValue)
+        Function IsDatasetType(ByVal pValue As IGPValue) As Boolean
+    End Interface
+
     Public Interface IGPUtilities2
+        Inherits IGPUtilities
         ReadOnly Property VariableManager() As IGPVariableManager
+    End Interface
+
+    Public Interface IGPUtilities3
+        Inherits IGPUtilities2
     End Interface
 
     ''' <summary>Checks, unpacks, opens and deletes the datasets that parameter values name.</summary>
     Public Class GPUtilities
-        Implements IGPUtilities2
+        Implements IGPUtilities3
 
         Public ReadOnly Property VariableManager() As IGPVariableManager Implements IGPUtilities2.VariableManager
             Get
@@ -73,7 +85,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         ''' a value (or a value table cell) is outside the parameter's domain; otherwise an empty
         ''' message.
         ''' </summary>
-        Public Function InternalValidate(ByVal paramInfo As IArray, ByVal paramValues As IArray, ByVal updateValues As Boolean, ByVal validateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages
+        Public Function InternalValidate(ByVal paramInfo As IArray, ByVal paramValues As IArray, ByVal updateValues As Boolean, ByVal validateValues As Boolean, ByVal envMgr As IGPEnvironmentManager) As IGPMessages Implements IGPUtilities.InternalValidate
             Dim pMessages As New GPMessages
             If paramInfo Is Nothing Then paramInfo = paramValues
             For i As Integer = 0 To paramValues.Count - 1
@@ -102,7 +114,8 @@ Namespace ESRI.ArcGIS.Geoprocessing
                 For c As Integer = 0 To CType(pTable, GPValueTable).ColumnCount - 1
                     Dim pCell As IGPValue = pTable.GetValue(r, c)
                     If Not pCell.IsEmpty() Then
-                        Dim sError = CheckCell(pInfo, pDomain, pCell, paramValues)
+                        Dim pCellDomain As IGPDomainRule = If(TypeOf pDomain Is GPCompositeDomain, CType(pDomain, GPCompositeDomain).Column(c), pDomain)
+                        Dim sError = CheckCell(pInfo, pCellDomain, pCell, paramValues)
                         If sError IsNot Nothing Then Return sError
                     End If
                 Next
@@ -141,18 +154,18 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
 
         ''' <summary>The value of a parameter, or of a variable, or the value itself.</summary>
-        Public Function UnpackGPValue(ByVal pValue As Object) As IGPValue
+        Public Function UnpackGPValue(ByVal pValue As Object) As IGPValue Implements IGPUtilities.UnpackGPValue
             If TypeOf pValue Is IGPParameter Then pValue = CType(pValue, IGPParameter).Value
             If TypeOf pValue Is IGPVariable Then Return CType(pValue, IGPVariable).Value
             Return CType(pValue, IGPValue)
         End Function
 
-        Public Sub PackGPValue(ByVal pValue As IGPValue, ByVal pParam As IGPParameter)
+        Public Sub PackGPValue(ByVal pValue As IGPValue, ByVal pParam As IGPParameter) Implements IGPUtilities.PackGPValue
             CType(pParam, IGPParameterEdit).Value = pValue
         End Sub
 
         ''' <summary>Opens the feature class the value names; there is no layer filter, so the query filter is Nothing.</summary>
-        Public Sub DecodeFeatureLayer(ByVal pValue As IGPValue, ByRef pFeatureClass As IFeatureClass, ByRef pQueryFilter As IQueryFilter)
+        Public Sub DecodeFeatureLayer(ByVal pValue As IGPValue, ByRef pFeatureClass As IFeatureClass, ByRef pQueryFilter As IQueryFilter) Implements IGPUtilities.DecodeFeatureLayer
             pFeatureClass = GPDatasets.OpenFeatureClass(GPDatasets.PathOf(pValue))
             pQueryFilter = Nothing
         End Sub
@@ -162,21 +175,26 @@ Namespace ESRI.ArcGIS.Geoprocessing
         ''' is kept in the layer (so edits to it travel with the layer), or Nothing when the dataset
         ''' does not exist.
         ''' </summary>
-        Public Function DecodeDETable(ByVal pValue As IGPValue) As IDETable
+        Public Function DecodeDETable(ByVal pValue As IGPValue) As IDETable Implements IGPUtilities.DecodeDETable
             If TypeOf pValue Is IDETable Then Return CType(pValue, IDETable)
             If TypeOf pValue Is GPFeatureLayer Then Return CType(pValue, GPFeatureLayer).DataElement()
             Return Nothing
         End Function
 
-        Public Function Exists(ByVal pValue As IGPValue) As Boolean
+        Public Function Exists(ByVal pValue As IGPValue) As Boolean Implements IGPUtilities.Exists
             Dim pDataset = TryCast(pValue, IGPDatasetValue)
             If pDataset Is Nothing Then Return Not pValue.IsEmpty()
             Return pDataset.Exists()
         End Function
 
-        Public Sub Delete(ByVal pValue As IGPValue)
+        Public Sub Delete(ByVal pValue As IGPValue) Implements IGPUtilities.Delete
             GPDatasets.Delete(GPDatasets.PathOf(pValue))
         End Sub
+
+        ''' <summary>True for a value that is a dataset itself (a data element), not a layer or a plain value.</summary>
+        Public Function IsDatasetType(ByVal pValue As IGPValue) As Boolean Implements IGPUtilities.IsDatasetType
+            Return TypeOf pValue Is IDataElement
+        End Function
 
     End Class
 

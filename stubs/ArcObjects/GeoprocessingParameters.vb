@@ -26,6 +26,16 @@ Namespace ESRI.ArcGIS.Geoprocessing
         ReadOnly Property Enabled() As Boolean
         ''' <summary>The names of the parameters this one depends on.</summary>
         ReadOnly Property Dependencies() As IArray
+        ''' <summary>True when the value was changed (by the user) since it was last set on the parameter.</summary>
+        ReadOnly Property Altered() As Boolean
+    End Interface
+
+    Public Interface IGPParameter2
+        Inherits IGPParameter
+    End Interface
+
+    Public Interface IGPParameter3
+        Inherits IGPParameter2
     End Interface
 
     Public Interface IGPParameterEdit
@@ -41,16 +51,38 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Sub AddDependency(ByVal Name As String)
     End Interface
 
+    Public Interface IGPParameterEdit3
+        Inherits IGPParameterEdit
+    End Interface
+
     ''' <summary>A tool parameter: its definition (data type, domain, direction, type, dependencies) and its value.</summary>
     Public Class GPParameter
-        Implements IGPParameter, IGPParameterEdit
+        Implements IGPParameter3, IGPParameterEdit3
         Private ReadOnly m_Dependencies As IArray = New ESRI.ArcGIS.esriSystem.Array
+        Private m_Value As IGPValue
+        Private m_ValueText As String = ""
 
         Public Property Name() As String Implements IGPParameter.Name, IGPParameterEdit.Name
         Public Property DisplayName() As String Implements IGPParameter.DisplayName, IGPParameterEdit.DisplayName
         Public Property DataType() As IGPDataType Implements IGPParameter.DataType, IGPParameterEdit.DataType
         Public Property Domain() As IGPDomain Implements IGPParameter.Domain, IGPParameterEdit.Domain
+        ''' <summary>Setting a value (the tool's own, or one it packs) takes its text as the unaltered one.</summary>
         Public Property Value() As IGPValue Implements IGPParameter.Value, IGPParameterEdit.Value
+            Get
+                Return m_Value
+            End Get
+            Set(ByVal value As IGPValue)
+                m_Value = value
+                m_ValueText = If(value Is Nothing, "", value.GetAsText())
+            End Set
+        End Property
+
+        Public ReadOnly Property Altered() As Boolean Implements IGPParameter.Altered
+            Get
+                Return m_Value IsNot Nothing AndAlso m_Value.GetAsText() <> m_ValueText
+            End Get
+        End Property
+
         Public Property Direction() As esriGPParameterDirection Implements IGPParameter.Direction, IGPParameterEdit.Direction
         Public Property ParameterType() As esriGPParameterType Implements IGPParameter.ParameterType, IGPParameterEdit.ParameterType
         Public Property Enabled() As Boolean Implements IGPParameter.Enabled, IGPParameterEdit.Enabled

@@ -1,11 +1,11 @@
-' Part of the plain stand-in for the ArcGIS host's ArcObjects API: geoprocessing values and data types.
+' Part of the plain stand-in for the ArcGIS host's ArcObjects API: geoprocessing values and data types
+' (the ones that name datasets are in GeoprocessingDatasets.vb).
 Imports System.Collections.Generic
-Imports System.IO
+Imports System.Text.RegularExpressions
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Geoprocessing
-Imports ESRI.ArcGIS.DataSourcesFile
 
 Namespace ESRI.ArcGIS.Geodatabase
 
@@ -18,357 +18,113 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Interface
 
     Public Interface IGPDataType
+        ''' <summary>The data type's name: its value's class name ("GPDouble", "DEFolder").</summary>
+        ReadOnly Property Name() As String
         ''' <summary>A new value of this type holding the text ("" or "#" leaves it empty).</summary>
         Function CreateValue(ByVal text As String) As IGPValue
     End Interface
 
-    Public Interface IDETable
-        Property Fields() As IFields
+    Public Interface IGPVariable
+        ReadOnly Property Value() As IGPValue
     End Interface
-
-    Public Interface IDEFeatureClass
-        Property ShapeType() As esriGeometryType
-    End Interface
-
-    ''' <summary>
-    ''' A feature class named by its path. Its shape type and fields are read from the dataset the
-    ''' first time they are asked for, unless they were set (a derived output's schema).
-    ''' </summary>
-    Public Class DEFeatureClass
-        Implements IGPValue, IClone, IDETable, IDEFeatureClass, IGPDatasetValue
-        Private m_Path As String = ""
-        Private m_Fields As IFields
-        Private m_ShapeType As esriGeometryType
-        Private m_ShapeTypeKnown As Boolean
-        Private m_Described As Boolean
-
-        Public Property Fields() As IFields Implements IDETable.Fields
-            Get
-                Describe()
-                Return m_Fields
-            End Get
-            Set(ByVal value As IFields)
-                m_Fields = value
-            End Set
-        End Property
-
-        Public Property ShapeType() As esriGeometryType Implements IDEFeatureClass.ShapeType
-            Get
-                Describe()
-                Return m_ShapeType
-            End Get
-            Set(ByVal value As esriGeometryType)
-                m_ShapeType = value
-                m_ShapeTypeKnown = True
-            End Set
-        End Property
-
-        Private Sub Describe()
-            If m_Described Then Return
-            m_Described = True
-            If Not Exists() Then Return
-            Dim pFeatureClass As IFeatureClass = GPDatasets.OpenFeatureClass(m_Path)
-            If Not m_ShapeTypeKnown Then ShapeType = pFeatureClass.ShapeType
-            If m_Fields Is Nothing Then m_Fields = CType(pFeatureClass.Fields, IClone).Clone()
-        End Sub
-
-        Friend ReadOnly Property Path() As String Implements IGPDatasetValue.Path
-            Get
-                Return m_Path
-            End Get
-        End Property
-
-        Friend Function Exists() As Boolean Implements IGPDatasetValue.Exists
-            Return GPDatasets.IsFile(m_Path)
-        End Function
-
-        Public ReadOnly Property DataType() As IGPDataType Implements IGPValue.DataType
-            Get
-                Return New DEFeatureClassType
-            End Get
-        End Property
-
-        Public Function GetAsText() As String Implements IGPValue.GetAsText
-            Return m_Path
-        End Function
-
-        Public Function SetAsText(ByVal text As String) As IGPMessage Implements IGPValue.SetAsText
-            Empty()
-            m_Path = Trim(text)
-            Return New GPMessage
-        End Function
-
-        Public Function IsEmpty() As Boolean Implements IGPValue.IsEmpty
-            Return m_Path = ""
-        End Function
-
-        Public Sub Empty() Implements IGPValue.Empty
-            m_Path = ""
-            m_Fields = Nothing
-            m_ShapeTypeKnown = False
-            m_ShapeType = 0
-            m_Described = False
-        End Sub
-
-        Public Function Clone() As IClone Implements IClone.Clone
-            Dim pClone As New DEFeatureClass
-            pClone.m_Path = m_Path
-            pClone.m_ShapeType = m_ShapeType
-            pClone.m_ShapeTypeKnown = m_ShapeTypeKnown
-            pClone.m_Described = m_Described
-            If m_Fields IsNot Nothing Then pClone.m_Fields = CType(m_Fields, IClone).Clone()
-            Return pClone
-        End Function
-    End Class
-
-    Public Class DEFeatureClassType
-        Implements IGPDataType
-        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
-            Return GPDatasets.NewValue(New DEFeatureClass, text)
-        End Function
-    End Class
-
-    ''' <summary>A raster dataset (a file or a folder) named by its path.</summary>
-    Public Class DERasterDatasetClass
-        Implements IGPValue, IClone, IGPDatasetValue
-        Private m_Path As String = ""
-
-        Friend ReadOnly Property Path() As String Implements IGPDatasetValue.Path
-            Get
-                Return m_Path
-            End Get
-        End Property
-
-        Friend Function Exists() As Boolean Implements IGPDatasetValue.Exists
-            Return GPDatasets.IsFile(m_Path) OrElse GPDatasets.IsFolder(m_Path)
-        End Function
-
-        Public ReadOnly Property DataType() As IGPDataType Implements IGPValue.DataType
-            Get
-                Return New DERasterDatasetType
-            End Get
-        End Property
-
-        Public Function GetAsText() As String Implements IGPValue.GetAsText
-            Return m_Path
-        End Function
-
-        Public Function SetAsText(ByVal text As String) As IGPMessage Implements IGPValue.SetAsText
-            m_Path = Trim(text)
-            Return New GPMessage
-        End Function
-
-        Public Function IsEmpty() As Boolean Implements IGPValue.IsEmpty
-            Return m_Path = ""
-        End Function
-
-        Public Sub Empty() Implements IGPValue.Empty
-            m_Path = ""
-        End Sub
-
-        Public Function Clone() As IClone Implements IClone.Clone
-            Return New DERasterDatasetClass With {.m_Path = m_Path}
-        End Function
-    End Class
-
-    Public Class DERasterDatasetType
-        Implements IGPDataType
-        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
-            Return GPDatasets.NewValue(New DERasterDatasetClass, text)
-        End Function
-    End Class
-
-    ''' <summary>The data type of a field value (a Field named by its text).</summary>
-    Public Class FieldType
-        Implements IGPDataType
-        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
-            Return GPDatasets.NewValue(New Field, text)
-        End Function
-    End Class
-
-    Public Class FieldTypeClass
-        Inherits FieldType
-    End Class
 
 End Namespace
 
 Namespace ESRI.ArcGIS.Geoprocessing
 
-    ''' <summary>A value that names a dataset on disk by its path.</summary>
-    Friend Interface IGPDatasetValue
-        ReadOnly Property Path() As String
-        Function Exists() As Boolean
-    End Interface
+    ''' <summary>
+    ''' Common part of the data types: CreateValue makes a new T (see NewValue) holding the text;
+    ''' the Name is the class name without "Type" (GPDoubleTypeClass is "GPDouble").
+    ''' </summary>
+    Public MustInherit Class GPValueType(Of T As {IGPValue, New})
+        Implements IGPDataType
 
-    ''' <summary>Opens and deletes the datasets that values name, through the shapefile workspace.</summary>
-    Friend Module GPDatasets
+        Public ReadOnly Property Name() As String Implements IGPDataType.Name
+            Get
+                Return Regex.Replace(Me.GetType().Name, "Type(Class)?$", "")
+            End Get
+        End Property
 
-        Private ReadOnly ShapefileParts As String() = {".shp", ".shx", ".dbf", ".prj", ".cpg", ".sbn", ".sbx", ".qix", ".fbn", ".fbx", ".ain", ".aih", ".atx", ".ixs", ".mxs", ".shp.xml"}
-
-        ''' <summary>The tools write paths with the host's "\" separator; here it stands for the local one.</summary>
-        Friend Function LocalPath(ByVal sPath As String) As String
-            Return sPath.Replace("\"c, System.IO.Path.DirectorySeparatorChar)
-        End Function
-
-        Friend Function IsFile(ByVal sPath As String) As Boolean
-            Return sPath <> "" AndAlso File.Exists(LocalPath(sPath))
-        End Function
-
-        Friend Function IsFolder(ByVal sPath As String) As Boolean
-            Return sPath <> "" AndAlso Directory.Exists(LocalPath(sPath))
-        End Function
-
-        Friend Function NewValue(ByVal pValue As IGPValue, ByVal text As String) As IGPValue
+        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
+            Dim pValue As IGPValue = NewValue()
             If text <> "" AndAlso text <> "#" Then pValue.SetAsText(text)
             Return pValue
         End Function
 
-        Friend Function PathOf(ByVal pValue As IGPValue) As String
-            Dim pDataset = TryCast(pValue, IGPDatasetValue)
-            Return If(pDataset Is Nothing, pValue.GetAsText(), pDataset.Path)
+        Protected Overridable Function NewValue() As IGPValue
+            Return New T
         End Function
+    End Class
 
-        Friend Function OpenFeatureClass(ByVal sPath As String) As IFeatureClass
-            If Not IsFile(sPath) Then Throw New FileNotFoundException("Dataset " & sPath & " does not exist", sPath)
-            sPath = System.IO.Path.GetFullPath(LocalPath(sPath))
-            Dim pWorkspace As IFeatureWorkspace = New ShapefileWorkspaceFactory().OpenFromFile(System.IO.Path.GetDirectoryName(sPath), 0)
-            Return pWorkspace.OpenFeatureClass(System.IO.Path.GetFileNameWithoutExtension(sPath))
-        End Function
+    ''' <summary>
+    ''' Common part of the values of a simple kind (Boolean, number, extent), of data type TType:
+    ''' empty until set; blank text empties it, other text is read by the kind's own rule, and text
+    ''' the rule refuses leaves the value as it was.
+    ''' </summary>
+    Public MustInherit Class GPSimpleValue(Of T, TType As {IGPDataType, New})
+        Implements IGPValue, IClone, IGPSimpleValue(Of T)
+        Private m_Value As T
+        Private m_IsEmpty As Boolean = True
 
-        ''' <summary>A shapefile goes with all its side files; any other file alone.</summary>
-        Friend Sub Delete(ByVal sPath As String)
-            sPath = LocalPath(sPath)
-            If sPath.EndsWith(".shp", StringComparison.OrdinalIgnoreCase) Then
-                For Each sPart In ShapefileParts
-                    Dim sFile = System.IO.Path.ChangeExtension(sPath, sPart)
-                    If File.Exists(sFile) Then File.Delete(sFile)
-                Next
-            ElseIf File.Exists(sPath) Then
-                File.Delete(sPath)
-            End If
-        End Sub
-
-    End Module
-
-    ''' <summary>A feature layer named by its dataset's path; it keeps the data element DecodeDETable hands out.</summary>
-    Public Class GPFeatureLayer
-        Implements IGPValue, IClone, IGPDatasetValue
-        Private m_Path As String = ""
-        Private m_DataElement As DEFeatureClass
-
-        Friend Function DataElement() As IDETable
-            If m_DataElement Is Nothing AndAlso Exists() Then
-                m_DataElement = New DEFeatureClass
-                m_DataElement.SetAsText(m_Path)
-            End If
-            Return m_DataElement
-        End Function
-
-        Friend ReadOnly Property Path() As String Implements IGPDatasetValue.Path
+        ''' <summary>The value held; setting it makes the value non-empty.</summary>
+        Public Property Value() As T Implements IGPSimpleValue(Of T).Value
             Get
-                Return m_Path
+                Return m_Value
             End Get
+            Set(ByVal value As T)
+                m_Value = value
+                m_IsEmpty = False
+            End Set
         End Property
-
-        Friend Function Exists() As Boolean Implements IGPDatasetValue.Exists
-            Return GPDatasets.IsFile(m_Path)
-        End Function
 
         Public ReadOnly Property DataType() As IGPDataType Implements IGPValue.DataType
             Get
-                Return New GPFeatureLayerType
+                Return New TType
             End Get
         End Property
 
+        ''' <summary>Reads non-blank text; False when it is not of this kind.</summary>
+        Protected MustOverride Function TryRead(ByVal text As String, ByRef value As T) As Boolean
+
+        Protected MustOverride Function Write(ByVal value As T) As String
+
+        ''' <summary>What the refusal of a text calls the kind ("a number").</summary>
+        Protected MustOverride ReadOnly Property KindName() As String
+
         Public Function GetAsText() As String Implements IGPValue.GetAsText
-            Return m_Path
+            Return If(m_IsEmpty, "", Write(m_Value))
         End Function
 
         Public Function SetAsText(ByVal text As String) As IGPMessage Implements IGPValue.SetAsText
-            m_Path = Trim(text)
-            m_DataElement = Nothing
+            Dim value As T
+            If Trim(text) = "" Then
+                Empty()
+            ElseIf TryRead(text, value) Then
+                Me.Value = value
+            Else
+                Return New GPMessage(esriGPMessageType.esriGPMessageTypeError, text & " is not " & KindName)
+            End If
             Return New GPMessage
         End Function
 
         Public Function IsEmpty() As Boolean Implements IGPValue.IsEmpty
-            Return m_Path = ""
+            Return m_IsEmpty
         End Function
 
         Public Sub Empty() Implements IGPValue.Empty
-            m_Path = ""
-            m_DataElement = Nothing
+            m_Value = Nothing
+            m_IsEmpty = True
         End Sub
 
         Public Function Clone() As IClone Implements IClone.Clone
-            Dim pClone As New GPFeatureLayer With {.m_Path = m_Path}
-            If m_DataElement IsNot Nothing Then pClone.m_DataElement = m_DataElement.Clone()
-            Return pClone
+            Return CType(MemberwiseClone(), IClone)
         End Function
     End Class
 
-    Public Class GPFeatureLayerType
-        Implements IGPDataType
-        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
-            Return NewValue(New GPFeatureLayer, text)
-        End Function
-    End Class
-
-    ''' <summary>A TIN (a folder) named by its path.</summary>
-    Public Class GPTinLayer
-        Implements IGPValue, IClone, IGPDatasetValue
-        Private m_Path As String = ""
-
-        Friend ReadOnly Property Path() As String Implements IGPDatasetValue.Path
-            Get
-                Return m_Path
-            End Get
-        End Property
-
-        Friend Function Exists() As Boolean Implements IGPDatasetValue.Exists
-            Return GPDatasets.IsFolder(m_Path)
-        End Function
-
-        Public ReadOnly Property DataType() As IGPDataType Implements IGPValue.DataType
-            Get
-                Return New GPTinLayerType
-            End Get
-        End Property
-
-        Public Function GetAsText() As String Implements IGPValue.GetAsText
-            Return m_Path
-        End Function
-
-        Public Function SetAsText(ByVal text As String) As IGPMessage Implements IGPValue.SetAsText
-            m_Path = Trim(text)
-            Return New GPMessage
-        End Function
-
-        Public Function IsEmpty() As Boolean Implements IGPValue.IsEmpty
-            Return m_Path = ""
-        End Function
-
-        Public Sub Empty() Implements IGPValue.Empty
-            m_Path = ""
-        End Sub
-
-        Public Function Clone() As IClone Implements IClone.Clone
-            Return New GPTinLayer With {.m_Path = m_Path}
-        End Function
-    End Class
-
-    Public Class GPTinLayerType
-        Implements IGPDataType
-        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
-            Return NewValue(New GPTinLayer, text)
-        End Function
-    End Class
-
-    Public Class GPRasterLayerType
-        Implements IGPDataType
-        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
-            Return NewValue(New DERasterDatasetClass, text)
-        End Function
-    End Class
+    ''' <summary>The value of a simple kind, as the .NET value (IGPBoolean, IGPDouble, IGPLong).</summary>
+    Public Interface IGPSimpleValue(Of T)
+        Property Value() As T
+    End Interface
 
     Public Interface IGPString
         Property Value() As String
@@ -378,7 +134,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
         Implements IGPValue, IClone, IGPString
         Public Property Value() As String = "" Implements IGPString.Value
 
-        Public ReadOnly Property DataType() As IGPDataType Implements IGPValue.DataType
+        Public Overridable ReadOnly Property DataType() As IGPDataType Implements IGPValue.DataType
             Get
                 Return New GPStringType
             End Get
@@ -402,128 +158,190 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Sub
 
         Public Function Clone() As IClone Implements IClone.Clone
-            Return New GPString With {.Value = Value}
+            Return CType(MemberwiseClone(), IClone)
         End Function
+    End Class
+
+    Public Class GPStringClass
+        Inherits GPString
     End Class
 
     Public Class GPStringType
-        Implements IGPDataType
-        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
-            Return NewValue(New GPString, text)
-        End Function
+        Inherits GPValueType(Of GPString)
+    End Class
+
+    Public Class GPStringTypeClass
+        Inherits GPStringType
+    End Class
+
+    ''' <summary>An SQL where clause, held as its text.</summary>
+    Public Class GPSQLExpression
+        Inherits GPString
+        Public Overrides ReadOnly Property DataType() As IGPDataType
+            Get
+                Return New GPSQLExpressionType
+            End Get
+        End Property
+    End Class
+
+    Public Class GPSQLExpressionType
+        Inherits GPValueType(Of GPSQLExpression)
     End Class
 
     Public Interface IGPBoolean
-        Property Value() As Boolean
+        Inherits IGPSimpleValue(Of Boolean)
     End Interface
 
-    ''' <summary>Empty until set; its text is "true" or "false".</summary>
+    ''' <summary>Its text is "true" or "false".</summary>
     Public Class GPBoolean
-        Implements IGPValue, IClone, IGPBoolean
-        Private m_Value As Boolean
-        Private m_IsEmpty As Boolean = True
+        Inherits GPSimpleValue(Of Boolean, GPBooleanType)
+        Implements IGPBoolean
 
-        Public Property Value() As Boolean Implements IGPBoolean.Value
-            Get
-                Return m_Value
-            End Get
-            Set(ByVal value As Boolean)
-                m_Value = value
-                m_IsEmpty = False
-            End Set
-        End Property
+        Protected Overrides Function TryRead(ByVal text As String, ByRef value As Boolean) As Boolean
+            Return Boolean.TryParse(Trim(text), value)
+        End Function
 
-        Public ReadOnly Property DataType() As IGPDataType Implements IGPValue.DataType
+        Protected Overrides Function Write(ByVal value As Boolean) As String
+            Return If(value, "true", "false")
+        End Function
+
+        Protected Overrides ReadOnly Property KindName() As String
             Get
-                Return New GPBooleanType
+                Return "a Boolean"
             End Get
         End Property
+    End Class
 
-        Public Function GetAsText() As String Implements IGPValue.GetAsText
-            Return If(m_IsEmpty, "", If(m_Value, "true", "false"))
-        End Function
-
-        Public Function SetAsText(ByVal text As String) As IGPMessage Implements IGPValue.SetAsText
-            Dim bValue As Boolean
-            If Trim(text) = "" Then
-                Empty()
-            ElseIf Boolean.TryParse(Trim(text), bValue) Then
-                Value = bValue
-            Else
-                Return New GPMessage(esriGPMessageType.esriGPMessageTypeError, text & " is not a Boolean")
-            End If
-            Return New GPMessage
-        End Function
-
-        Public Function IsEmpty() As Boolean Implements IGPValue.IsEmpty
-            Return m_IsEmpty
-        End Function
-
-        Public Sub Empty() Implements IGPValue.Empty
-            m_Value = False
-            m_IsEmpty = True
-        End Sub
-
-        Public Function Clone() As IClone Implements IClone.Clone
-            Return New GPBoolean With {.m_Value = m_Value, .m_IsEmpty = m_IsEmpty}
-        End Function
+    Public Class GPBooleanClass
+        Inherits GPBoolean
     End Class
 
     Public Class GPBooleanType
-        Implements IGPDataType
-        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
-            Return NewValue(New GPBoolean, text)
-        End Function
+        Inherits GPValueType(Of GPBoolean)
     End Class
+
+    Public Class GPBooleanTypeClass
+        Inherits GPBooleanType
+    End Class
+
+    Public Interface IGPDouble
+        Inherits IGPSimpleValue(Of Double)
+    End Interface
 
     ''' <summary>A number, written and read in the current culture (as CDbl reads it).</summary>
     Public Class GPDouble
-        Implements IGPValue, IClone
-        Private m_Value As Double
-        Private m_IsEmpty As Boolean = True
+        Inherits GPSimpleValue(Of Double, GPDoubleType)
+        Implements IGPDouble
 
-        Public ReadOnly Property DataType() As IGPDataType Implements IGPValue.DataType
+        Protected Overrides Function TryRead(ByVal text As String, ByRef value As Double) As Boolean
+            Return Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, value)
+        End Function
+
+        Protected Overrides Function Write(ByVal value As Double) As String
+            Return CStr(value)
+        End Function
+
+        Protected Overrides ReadOnly Property KindName() As String
             Get
-                Return New GPDoubleType
+                Return "a number"
             End Get
         End Property
+    End Class
 
-        Public Function GetAsText() As String Implements IGPValue.GetAsText
-            Return If(m_IsEmpty, "", CStr(m_Value))
-        End Function
-
-        Public Function SetAsText(ByVal text As String) As IGPMessage Implements IGPValue.SetAsText
-            Dim dValue As Double
-            If Trim(text) = "" Then
-                Empty()
-            ElseIf Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, dValue) Then
-                m_Value = dValue
-                m_IsEmpty = False
-            Else
-                Return New GPMessage(esriGPMessageType.esriGPMessageTypeError, text & " is not a number")
-            End If
-            Return New GPMessage
-        End Function
-
-        Public Function IsEmpty() As Boolean Implements IGPValue.IsEmpty
-            Return m_IsEmpty
-        End Function
-
-        Public Sub Empty() Implements IGPValue.Empty
-            m_Value = 0
-            m_IsEmpty = True
-        End Sub
-
-        Public Function Clone() As IClone Implements IClone.Clone
-            Return New GPDouble With {.m_Value = m_Value, .m_IsEmpty = m_IsEmpty}
-        End Function
+    Public Class GPDoubleClass
+        Inherits GPDouble
     End Class
 
     Public Class GPDoubleType
-        Implements IGPDataType
-        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
-            Return NewValue(New GPDouble, text)
+        Inherits GPValueType(Of GPDouble)
+    End Class
+
+    Public Class GPDoubleTypeClass
+        Inherits GPDoubleType
+    End Class
+
+    Public Interface IGPLong
+        Inherits IGPSimpleValue(Of Integer)
+    End Interface
+
+    ''' <summary>A whole number (a 32-bit "long" as COM counts), written and read in the current culture.</summary>
+    Public Class GPLong
+        Inherits GPSimpleValue(Of Integer, GPLongType)
+        Implements IGPLong
+
+        Protected Overrides Function TryRead(ByVal text As String, ByRef value As Integer) As Boolean
+            Return Integer.TryParse(text, Globalization.NumberStyles.Integer, Globalization.CultureInfo.CurrentCulture, value)
         End Function
+
+        Protected Overrides Function Write(ByVal value As Integer) As String
+            Return CStr(value)
+        End Function
+
+        Protected Overrides ReadOnly Property KindName() As String
+            Get
+                Return "a long integer"
+            End Get
+        End Property
+    End Class
+
+    Public Class GPLongClass
+        Inherits GPLong
+    End Class
+
+    Public Class GPLongType
+        Inherits GPValueType(Of GPLong)
+    End Class
+
+    Public Class GPLongTypeClass
+        Inherits GPLongType
+    End Class
+
+    Public Interface IGPEnvelope
+        Property Extent() As IEnvelope
+    End Interface
+
+    ''' <summary>An extent; its text is "XMin YMin XMax YMax", numbers in the current culture.</summary>
+    Public Class GPEnvelope
+        Inherits GPSimpleValue(Of IEnvelope, GPEnvelopeType)
+        Implements IGPEnvelope
+
+        Public Property Extent() As IEnvelope Implements IGPEnvelope.Extent
+            Get
+                Return Value
+            End Get
+            Set(ByVal value As IEnvelope)
+                Me.Value = value
+            End Set
+        End Property
+
+        Protected Overrides Function TryRead(ByVal text As String, ByRef value As IEnvelope) As Boolean
+            Dim sParts = Split(Trim(Regex.Replace(text, "\s+", " ")), " ")
+            Dim d(3) As Double
+            If sParts.Length <> 4 Then Return False
+            For i As Integer = 0 To 3
+                If Not Double.TryParse(sParts(i), Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, d(i)) Then Return False
+            Next
+            value = New Envelope(Math.Min(d(0), d(2)), Math.Min(d(1), d(3)), Math.Max(d(0), d(2)), Math.Max(d(1), d(3)))
+            Return True
+        End Function
+
+        Protected Overrides Function Write(ByVal value As IEnvelope) As String
+            Return CStr(value.LowerLeft.X) & " " & CStr(value.LowerLeft.Y) & " " & CStr(value.UpperRight.X) & " " & CStr(value.UpperRight.Y)
+        End Function
+
+        Protected Overrides ReadOnly Property KindName() As String
+            Get
+                Return "an extent (XMin YMin XMax YMax)"
+            End Get
+        End Property
+    End Class
+
+    Public Class GPEnvelopeClass
+        Inherits GPEnvelope
+    End Class
+
+    Public Class GPEnvelopeType
+        Inherits GPValueType(Of GPEnvelope)
     End Class
 
     Public Interface IGPSpatialReference
@@ -563,9 +381,9 @@ Namespace ESRI.ArcGIS.Geoprocessing
             Dim iCode As Integer
             Try
                 If text.EndsWith(".prj", StringComparison.OrdinalIgnoreCase) Then
-                    m_SpatialReference = pFactory.CreateESRISpatialReferenceFromPRJFile(LocalPath(text))
-                ElseIf IsFile(text) Then
-                    m_SpatialReference = CType(OpenFeatureClass(text), IGeoDataset).SpatialReference
+                    m_SpatialReference = pFactory.CreateESRISpatialReferenceFromPRJFile(GPDatasets.LocalPath(text))
+                ElseIf GPDatasets.IsFile(text) Then
+                    m_SpatialReference = CType(GPDatasets.OpenFeatureClass(text), IGeoDataset).SpatialReference
                 ElseIf Integer.TryParse(text, iCode) Then
                     m_SpatialReference = If(iCode = 4326, pFactory.CreateGeographicCoordinateSystem(iCode), pFactory.CreateProjectedCoordinateSystem(iCode))
                 Else
@@ -589,15 +407,12 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Sub
 
         Public Function Clone() As IClone Implements IClone.Clone
-            Return New GPSpatialReference With {.m_Text = m_Text, .m_SpatialReference = m_SpatialReference}
+            Return CType(MemberwiseClone(), IClone)
         End Function
     End Class
 
     Public Class GPSpatialReferenceType
-        Implements IGPDataType
-        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
-            Return NewValue(New GPSpatialReference, text)
-        End Function
+        Inherits GPValueType(Of GPSpatialReference)
     End Class
 
     Public Interface IGPValueTable
@@ -720,25 +535,34 @@ Namespace ESRI.ArcGIS.Geoprocessing
         End Function
     End Class
 
+    Public Class GPValueTableClass
+        Inherits GPValueTable
+    End Class
+
     Public Interface IGPValueTableType
-        Sub AddDataType(ByVal pDataType As IGPDataType, ByVal Name As String, ByVal width As Integer, ByVal pUID As UID)
+        Sub AddDataType(ByVal pDataType As IGPDataType, ByVal Name As String, Optional ByVal width As Integer = 0, Optional ByVal pUID As UID = Nothing)
     End Interface
 
     Public Class GPValueTableType
-        Implements IGPDataType, IGPValueTableType
+        Inherits GPValueType(Of GPValueTable)
+        Implements IGPValueTableType
         Private ReadOnly m_DataTypes As New List(Of IGPDataType)
 
-        Public Sub AddDataType(ByVal pDataType As IGPDataType, ByVal Name As String, ByVal width As Integer, ByVal pUID As UID) Implements IGPValueTableType.AddDataType
+        Public Sub AddDataType(ByVal pDataType As IGPDataType, ByVal Name As String, Optional ByVal width As Integer = 0, Optional ByVal pUID As UID = Nothing) Implements IGPValueTableType.AddDataType
             m_DataTypes.Add(pDataType)
         End Sub
 
-        Public Function CreateValue(ByVal text As String) As IGPValue Implements IGPDataType.CreateValue
+        Protected Overrides Function NewValue() As IGPValue
             Dim pTable As New GPValueTable
             For Each pDataType In m_DataTypes
                 pTable.AddDataType(pDataType)
             Next
-            Return NewValue(pTable, text)
+            Return pTable
         End Function
+    End Class
+
+    Public Class GPValueTableTypeClass
+        Inherits GPValueTableType
     End Class
 
 End Namespace

@@ -238,22 +238,33 @@ Namespace ESRI.ArcGIS.Geometry
         End Property
     End Class
 
-    Friend Class LinearUnit
-        Implements ILinearUnit
-        Private ReadOnly m_U As PN.LinearUnit
-        Friend Sub New(ByVal u As PN.LinearUnit)
-            m_U = u
+    ''' <summary>Common part of the linear and angular units: a ProjNET unit's name and EPSG code.</summary>
+    Friend MustInherit Class Unit
+        Implements IUnit
+        Private ReadOnly m_Info As PN.IInfo
+        Protected Sub New(ByVal info As PN.IInfo)
+            m_Info = info
         End Sub
         Public ReadOnly Property Name As String Implements IUnit.Name
             Get
-                Return m_U.Name
+                Return m_Info.Name
             End Get
         End Property
         Public ReadOnly Property FactoryCode As Integer Implements IUnit.FactoryCode
             Get
-                Return SpatialReferenceOps.EpsgCode(m_U)
+                Return SpatialReferenceOps.EpsgCode(m_Info)
             End Get
         End Property
+    End Class
+
+    Friend Class LinearUnit
+        Inherits Unit
+        Implements ILinearUnit
+        Private ReadOnly m_U As PN.LinearUnit
+        Friend Sub New(ByVal u As PN.LinearUnit)
+            MyBase.New(u)
+            m_U = u
+        End Sub
         Public ReadOnly Property MetersPerUnit As Double Implements ILinearUnit.MetersPerUnit
             Get
                 Return m_U.MetersPerUnit
@@ -262,21 +273,11 @@ Namespace ESRI.ArcGIS.Geometry
     End Class
 
     Friend Class AngularUnit
+        Inherits Unit
         Implements IAngularUnit
-        Private ReadOnly m_U As PN.AngularUnit
         Friend Sub New(ByVal u As PN.AngularUnit)
-            m_U = u
+            MyBase.New(u)
         End Sub
-        Public ReadOnly Property Name As String Implements IUnit.Name
-            Get
-                Return m_U.Name
-            End Get
-        End Property
-        Public ReadOnly Property FactoryCode As Integer Implements IUnit.FactoryCode
-            Get
-                Return SpatialReferenceOps.EpsgCode(m_U)
-            End Get
-        End Property
     End Class
 
     Friend Class Datum
@@ -328,7 +329,7 @@ Namespace ESRI.ArcGIS.Geometry
         End Property
         Public ReadOnly Property FactoryCode As Integer Implements IProjection.FactoryCode
             Get
-                Return If(String.Equals(m_P.Authority, "EPSG", StringComparison.OrdinalIgnoreCase), CInt(m_P.AuthorityCode), 0)
+                Return SpatialReferenceOps.EpsgCode(m_P)
             End Get
         End Property
     End Class

@@ -1,4 +1,4 @@
-' Part of the plain stand-in for the ArcGIS host's ArcObjects API: esriSystem (arrays, UIDs, cloning, names, cancel tracking, licence info).
+' Part of the plain stand-in for the ArcGIS host's ArcObjects API: esriSystem (arrays, UIDs, cloning, names, cancel tracking, licence info, message severities).
 
 Namespace ESRI.ArcGIS.esriSystem
 
@@ -6,12 +6,19 @@ Namespace ESRI.ArcGIS.esriSystem
         ReadOnly Property Count() As Integer
         ReadOnly Property Element(ByVal index As Integer) As Object
         Sub Add(ByVal unk As Object)
+        Sub Clear()
     End Interface
 
     ''' <summary>An ordered list of objects, e.g. a tool's parameters.</summary>
     Public Class Array
         Implements IArray
         Private ReadOnly m_Items As New System.Collections.Generic.List(Of Object)
+        ''' <summary>The elements themselves, for the stand-in's own collections built on an array.</summary>
+        Friend ReadOnly Property Items() As System.Collections.Generic.List(Of Object)
+            Get
+                Return m_Items
+            End Get
+        End Property
         Public ReadOnly Property Count() As Integer Implements IArray.Count
             Get
                 Return m_Items.Count
@@ -25,11 +32,20 @@ Namespace ESRI.ArcGIS.esriSystem
         Public Sub Add(ByVal unk As Object) Implements IArray.Add
             m_Items.Add(unk)
         End Sub
+        Public Sub Clear() Implements IArray.Clear
+            m_Items.Clear()
+        End Sub
     End Class
 
     Public Class ArrayClass
         Inherits Array
     End Class
+
+    Public Enum esriMessageSeverity
+        esriMessageSeverityInfo = 0
+        esriMessageSeverityWarning = 1
+        esriMessageSeverityError = 2
+    End Enum
 
     Public Interface ISet
         Sub Reset()
