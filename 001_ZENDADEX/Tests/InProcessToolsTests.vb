@@ -26,12 +26,6 @@ Public Class InProcessToolsTests
     End Function
 
     ''' <summary>A shapefile of this type with an ID column and no records.</summary>
-    Private Shared Function EmptyShapefile(ByVal sPath As String, ByVal type As NE.ShapeType) As String
-        Using w = NE.Shapefile.OpenWrite(sPath, New NE.Shapefiles.Writers.ShapefileWriterOptions(type, New NE.Dbf.Fields.DbfNumericInt32Field("ID")))
-        End Using
-        Return Win(sPath)
-    End Function
-
     ''' <summary>The indexes the shapefile's class lists, each as "field unique ascending".</summary>
     Private Shared Function IndexesOf(ByVal sShp As String) As String()
         Dim sLocal As String = sShp.Replace("\", "/")

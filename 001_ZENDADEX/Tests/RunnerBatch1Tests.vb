@@ -47,14 +47,6 @@ Public Class RunnerBatch1Tests
         Return sText.Replace("{d}", Win(Data)).Replace("{w}", Data).Split("|"c)
     End Function
 
-    Private Shared Function Run(ByVal sTool As String, ByVal args As String(), Optional ByVal bOverwrite As Boolean = False) As (Code As Integer, Output As String, Recorded As String())
-        Dim all As New List(Of String)
-        If bOverwrite Then all.Add("--overwrite")
-        all.Add(sTool)
-        all.AddRange(args)
-        Return RunnerCommand(all.ToArray())
-    End Function
-
     ''' <summary>The arguments of a valid row with one replaced.</summary>
     Private Shared Function ValidArgsWith(ByVal sTool As String, ByVal index As Integer, ByVal sValue As String) As String()
         Dim args As String() = Expand(Rows.First(Function(r) r(0) = sTool)(1))

@@ -84,14 +84,6 @@ Public Class RunnerBatch3Tests
         Return sPath.Replace("\", "/")
     End Function
 
-    Private Shared Function Run(ByVal sTool As String, ByVal args As String(), Optional ByVal bOverwrite As Boolean = False) As (Code As Integer, Output As String, Recorded As String())
-        Dim all As New List(Of String)
-        If bOverwrite Then all.Add("--overwrite")
-        all.Add(sTool)
-        all.AddRange(args)
-        Return RunnerCommand(all.ToArray)
-    End Function
-
     Public Shared ReadOnly Property Tools As IEnumerable(Of Object())
         Get
             Return {"LORBEVANMultipointsToPoints", "LORBEVANNearFeature", "LORBEVANOrderFields", "LORBEVANPartitionPolygons",

@@ -76,6 +76,7 @@ Public Class SpineTests
         Dim sIn As String = WriteShapefile(Path.Combine(sDir, "fields.shp"), {Square(500000, 0, 100), Square(500000, 1000, 200), EmptyPolygon()}, UTM33N)
         Dim r = RunHost("LORBEVANCalculateArea", sIn, "#", "Square Meters", "AREA", "#")
         Assert.Equal(0, r.Code)
+        Assert.Contains("Warning: Field not found. New field will be created.", r.Output)
         Assert.Equal({10000.0, 40000.0, 0.0}, ReadColumn(sIn, "AREA").Select(Function(v) CDbl(v)))
 
         r = RunHost("LORBEVANCalculateArea", sIn, "#", "Hectares", "HA", "#")
@@ -118,5 +119,9 @@ Public Class SpineTests
         Dim sWgs As String = WriteShapefile(Path.Combine(sDir, "geo.shp"), {Square(10, 50, 1)}, WGS84)
         r = RunHost("LORBEVANCalculateArea", sWgs, "#", "Square Meters", "AREA", "#")
         Assert.Contains("the results for the Area will be in decimal degrees", r.Output)
+
+        r = RunHost("LORBEVANCalculateLength", EmptyShapefile(Path.Combine(sDir, "none.shp"), NetTopologySuite.IO.Esri.ShapeType.PolyLine), "#", "Meters", "LEN", "#")
+        Assert.Equal(1, r.Code)
+        Assert.Contains("Error occured in Calculate Length function No features found", r.Output)
     End Sub
 End Class

@@ -66,6 +66,13 @@ Public Module TestKit
         Return Win(sPath)
     End Function
 
+    ''' <summary>Writes a shapefile of that type with no features (returned in the tools' path form).</summary>
+    Public Function EmptyShapefile(ByVal sPath As String, ByVal type As NetTopologySuite.IO.Esri.ShapeType) As String
+        Using w = NetTopologySuite.IO.Esri.Shapefile.OpenWrite(sPath, New NetTopologySuite.IO.Esri.Shapefiles.Writers.ShapefileWriterOptions(type, New NetTopologySuite.IO.Esri.Dbf.Fields.DbfNumericInt32Field("ID")))
+        End Using
+        Return Win(sPath)
+    End Function
+
     ''' <summary>The path as the tools take it: they split paths on backslashes (MONO_IOMAP=all maps them back).</summary>
     Public Function Win(ByVal sPath As String) As String
         Return sPath.Replace("/", "\")
@@ -91,6 +98,15 @@ Public Module TestKit
         Finally
             Console.SetOut(oldOut)
         End Try
+    End Function
+
+    ''' <summary>RunnerCommand for one tool and its arguments, with --overwrite when asked.</summary>
+    Public Function Run(ByVal sTool As String, ByVal args As String(), Optional ByVal bOverwrite As Boolean = False) As (Code As Integer, Output As String, Recorded As String())
+        Dim all As New List(Of String)
+        If bOverwrite Then all.Add("--overwrite")
+        all.Add(sTool)
+        all.AddRange(args)
+        Return RunnerCommand(all.ToArray())
     End Function
 
     ''' <summary>Runs a tool through the host and returns the command the runner stand-in recorded ("" when none).</summary>
