@@ -33,9 +33,16 @@ Public Class LORBEVANFactory12
         End Get
     End Property
 
-    Public Function GetFunction(ByVal Name As String) As IGPFunction Implements IGPFunctionFactory.GetFunction
+    ''' <summary>The tool class of this name, or Nothing when there is none.</summary>
+    Private Shared Function ToolType(ByVal Name As String) As Type
         Dim pType As Type = GetType(LORBEVANFactory12).Assembly.GetType("ZENDADEX." & Name, False)
         If pType Is Nothing OrElse Not GetType(IGPFunction).IsAssignableFrom(pType) Then Return Nothing
+        Return pType
+    End Function
+
+    Public Function GetFunction(ByVal Name As String) As IGPFunction Implements IGPFunctionFactory.GetFunction
+        Dim pType As Type = ToolType(Name)
+        If pType Is Nothing Then Return Nothing
         Return CType(Activator.CreateInstance(pType), IGPFunction)
     End Function
 
@@ -51,7 +58,7 @@ Public Class LORBEVANFactory12
         Dim pNames As New EnumGPName
         For i As Integer = 0 To LastIndex
             Dim pName As IGPName = CType(CreateFunctionNames(i), IGPName)
-            If pName IsNot Nothing AndAlso GetFunction(pName.Name) IsNot Nothing Then pNames.Add(pName)
+            If pName IsNot Nothing AndAlso ToolType(pName.Name) IsNot Nothing Then pNames.Add(pName)
         Next
         Return pNames
     End Function
