@@ -25,10 +25,9 @@ Public Class InProcessToolsTests
         Return ReadColumn(sShp, sField).Select(Function(v) CDbl(v)).ToArray()
     End Function
 
-    ''' <summary>A shapefile of this type with an ID column and no records.</summary>
     ''' <summary>The indexes the shapefile's class lists, each as "field unique ascending".</summary>
     Private Shared Function IndexesOf(ByVal sShp As String) As String()
-        Dim sLocal As String = sShp.Replace("\", "/")
+        Dim sLocal As String = Local(sShp)
         Dim pWorkspace As GDB.IFeatureWorkspace = New ESRI.ArcGIS.DataSourcesFile.ShapefileWorkspaceFactory().OpenFromFile(Path.GetDirectoryName(sLocal), 0)
         Dim pIndexes As GDB.IIndexes = pWorkspace.OpenFeatureClass(Path.GetFileNameWithoutExtension(sLocal)).Indexes
         Return Enumerable.Range(0, pIndexes.IndexCount).Select(Function(i) pIndexes.Index(i).Fields.Field(0).Name & " " & pIndexes.Index(i).IsUnique & " " & pIndexes.Index(i).IsAscending).ToArray()

@@ -22,24 +22,16 @@ Public Class RunnerBatch1Tests
 
     Private Shared Function MakeData() As String
         Dim sDir As String = NewFolder()
-        Dim lineRow = Function(i As Integer) Attrs("NAME", {"a", "b"}(i), "ELEV", 10.5 * (i + 1))
-        Dim pointRow = Function(i As Integer) Attrs("NAME", "p" & i, "ELEV", 1.0 * i)
+        Dim lineRow = Function(i As Integer) New AttributesTable From {{"NAME", {"a", "b"}(i)}, {"ELEV", 10.5 * (i + 1)}}
+        Dim pointRow = Function(i As Integer) New AttributesTable From {{"NAME", "p" & i}, {"ELEV", 1.0 * i}}
         WriteShapefile(Path.Combine(sDir, "lines.shp"), {Line(Pt(0, 0), Pt(500, 1500)), Line(Pt(500, 1500), Pt(1000, 3000))}, UTM33N, lineRow)
-        WriteShapefile(Path.Combine(sDir, "polys.shp"), {Square(0, 0, 400), Square(600, 600, 400)}, UTM33N, Function(i) Attrs("CODE", "c" & i))
+        WriteShapefile(Path.Combine(sDir, "polys.shp"), {Square(0, 0, 400), Square(600, 600, 400)}, UTM33N, Function(i) New AttributesTable From {{"CODE", "c" & i}})
         WriteShapefile(Path.Combine(sDir, "polys2.shp"), {Square(300, 300, 400)}, UTM33N)
         WriteShapefile(Path.Combine(sDir, "pts.shp"), {PointAt(0, 0), PointAt(100, 50), PointAt(200, 300)}, UTM33N, pointRow)
         WriteShapefile(Path.Combine(sDir, "pts2.shp"), {PointAt(50, 50), PointAt(150, 150)}, UTM33N, pointRow)
         WriteShapefile(Path.Combine(sDir, "n27polys.shp"), {Square(300, 300, 400)}, NAD27)
         WriteShapefile(Path.Combine(sDir, "n27pts.shp"), {PointAt(50, 50)}, NAD27)
         Return sDir
-    End Function
-
-    Private Shared Function Attrs(ParamArray nameValues As Object()) As AttributesTable
-        Dim table As New AttributesTable
-        For k As Integer = 0 To nameValues.Length - 1 Step 2
-            table.Add(CStr(nameValues(k)), nameValues(k + 1))
-        Next
-        Return table
     End Function
 
     ''' <summary>A row's "|"-separated texts: {d} is the data folder as paths are typed, {w} as the workspace names it.</summary>
@@ -194,7 +186,7 @@ Public Class RunnerBatch1Tests
         r = Run("LORBEVANAdvancedMerge", ValidArgsWith("LORBEVANAdvancedMerge", 2, sOld), bOverwrite:=True)
         Assert.Equal(0, r.Code)
         Assert.Contains("Warning: " & sOld & " exists. It will be overwritten", r.Output)
-        Assert.False(File.Exists(sOld.Replace("\", "/")))
+        Assert.False(File.Exists(Local(sOld)))
         Assert.Equal(sOld, r.Recorded(3))
     End Sub
 

@@ -11,18 +11,8 @@ Public Class RunnerBatch2Tests
 
 #Region "Inputs"
 
-    Private Shared Function Attrs(ParamArray pairs As Object()) As Func(Of Integer, AttributesTable)
-        Return Function(i)
-                   Dim table As New AttributesTable
-                   For k As Integer = 0 To pairs.Length - 1 Step 2
-                       table.Add(CStr(pairs(k)), pairs(k + 1))
-                   Next
-                   Return table
-               End Function
-    End Function
-
     Private Shared Function Lines(ByVal d As String) As String
-        Return WriteShapefile(Path.Combine(d, "lines.shp"), {Line(Pt(0, 0), Pt(10, 0)), Line(Pt(10, 0), Pt(10, 10))}, Nothing, Attrs("LID", 7))
+        Return WriteShapefile(Path.Combine(d, "lines.shp"), {Line(Pt(0, 0), Pt(10, 0)), Line(Pt(10, 0), Pt(10, 10))}, Nothing, Function(i) New AttributesTable From {{"LID", 7}})
     End Function
 
     Private Shared Function LinesZ(ByVal d As String) As String
@@ -30,7 +20,7 @@ Public Class RunnerBatch2Tests
     End Function
 
     Private Shared Function Parcels(ByVal d As String, Optional ByVal prj As String = Nothing) As String
-        Return WriteShapefile(Path.Combine(d, "parcels.shp"), {Square(0, 0, 10), Square(10, 0, 10)}, prj, Attrs("NAME", "lot", "POP", 12))
+        Return WriteShapefile(Path.Combine(d, "parcels.shp"), {Square(0, 0, 10), Square(10, 0, 10)}, prj, Function(i) New AttributesTable From {{"NAME", "lot"}, {"POP", 12}})
     End Function
 
     Private Shared Function Zones(ByVal d As String, Optional ByVal prj As String = Nothing) As String
@@ -38,7 +28,7 @@ Public Class RunnerBatch2Tests
     End Function
 
     Private Shared Function Points(ByVal d As String, Optional ByVal name As String = "pts", Optional ByVal prj As String = Nothing) As String
-        Return WriteShapefile(Path.Combine(d, name & ".shp"), {PointAt(1, 1), PointAt(4, 2)}, prj, Attrs("NAME", "well", "DIR", 45.0, "DIST", 100.0))
+        Return WriteShapefile(Path.Combine(d, name & ".shp"), {PointAt(1, 1), PointAt(4, 2)}, prj, Function(i) New AttributesTable From {{"NAME", "well"}, {"DIR", 45.0}, {"DIST", 100.0}})
     End Function
 
     Private Shared Function Multipoints(ByVal d As String) As String

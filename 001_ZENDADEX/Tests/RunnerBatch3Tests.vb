@@ -80,10 +80,6 @@ Public Class RunnerBatch3Tests
         Return WriteShapefile(Path.Combine(sDir, "polys.shp"), {Square(0, 0, 10), Square(10, 0, 10)})
     End Function
 
-    Private Shared Function Local(ByVal sPath As String) As String
-        Return sPath.Replace("\", "/")
-    End Function
-
     Public Shared ReadOnly Property Tools As IEnumerable(Of Object())
         Get
             Return {"LORBEVANMultipointsToPoints", "LORBEVANNearFeature", "LORBEVANOrderFields", "LORBEVANPartitionPolygons",

@@ -45,7 +45,7 @@ Public Class SpineTests
         Assert.Contains("exists. If you want to overwrite output", r.Output)
         r = RunnerCommand("--overwrite", "LORBEVANBuffer", sIn, sExisting, "5", "#", "false", "#", "#", "false")
         Assert.Contains("exists. It will be overwritten", r.Output)
-        Assert.False(File.Exists(sExisting.Replace("\", "/")))
+        Assert.False(File.Exists(Local(sExisting)))
         Assert.Equal("Buffer", r.Recorded(0))
     End Sub
 

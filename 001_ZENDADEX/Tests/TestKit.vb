@@ -78,10 +78,15 @@ Public Module TestKit
         Return sPath.Replace("/", "\")
     End Function
 
+    ''' <summary>The file system's form of a path in the tools' form.</summary>
+    Public Function Local(ByVal sPath As String) As String
+        Return sPath.Replace("\", "/")
+    End Function
+
     ''' <summary>The values of one .dbf column, in record order.</summary>
     Public Function ReadColumn(ByVal sPath As String, ByVal sField As String) As List(Of Object)
         Dim values As New List(Of Object)
-        For Each f As IFeature In NetTopologySuite.IO.Esri.Shapefile.ReadAllFeatures(sPath.Replace("\", "/"))
+        For Each f As IFeature In NetTopologySuite.IO.Esri.Shapefile.ReadAllFeatures(Local(sPath))
             values.Add(f.Attributes(sField))
         Next
         Return values
