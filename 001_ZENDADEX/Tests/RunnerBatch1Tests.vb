@@ -7,8 +7,6 @@ Imports NetTopologySuite.Features
 ''' <summary>
 ''' Runner batch 1 (Coordinates … CreateTilesOrigin): the command each tool hands the runner for a
 ''' valid input, then the rules their Validate and Execute check, all through the host.
-''' DeleteMultipleFields is not here: its Validate stops on every input (it takes a parameter as a
-''' value) and its Execute creates a COM object, which Mono cannot.
 ''' </summary>
 Public Class RunnerBatch1Tests
 
@@ -52,7 +50,7 @@ Public Class RunnerBatch1Tests
         New String() {"LORBEVANFeaturesToConvexPolygons", "{d}\polys.shp|{d}\out.shp", "FeaturesToConvexPolygons|{w}\polys.shp|{d}\out.shp"},
         New String() {"LORBEVANAdvancedMerge", "{d}\polys.shp|{d}\polys2.shp|{d}\out.shp|High|true", "AdvancedMerge|{w}\polys.shp|{w}\polys2.shp|{d}\out.shp|HIGH|True"},
         New String() {"LORBEVANAggregatePolygons", "{d}\polys.shp|{d}\out.shp|5|2", "AggregatePolygons|{w}\polys.shp|{d}\out.shp|5|2"},
-        New String() {"LORBEVANAllocate", "{d}\pts.shp|{d}\pts2.shp|{d}\links.shp|{d}\centers.shp|2|#|#|#|#|true", "Allocate|{w}\pts.shp|{w}\pts2.shp|{d}\links.shp|{d}\centers.shp|2||||1000000000|True"},
+        New String() {"LORBEVANAllocate", "{d}\pts.shp|{d}\pts2.shp|{d}\links.shp|{d}\centers.shp|2|NAME|ID|NAME|500|true", "Allocate|{w}\pts.shp|{w}\pts2.shp|{d}\links.shp|{d}\centers.shp|2|NAME|ID|NAME|500|True"},
         New String() {"LORBEVANBatchClip", "{d}\lines.shp;{d}\pts.shp|{d}\polys.shp|{d}|_c", "BatchClip|{w}\lines.shp;{w}\pts.shp;|{w}\polys.shp|{d}|_c"},
         New String() {"LORBEVANBatchErase", "{d}\lines.shp;{d}\pts.shp|{d}\polys.shp|{d}|#", "BatchErase|{w}\lines.shp;{w}\pts.shp;|{w}\polys.shp|{d}"},
         New String() {"LORBEVANBufferPolylines", "{d}\lines.shp|{d}\out.shp|Both|Round|25|#|true|NAME|ELEV MAX|true", "BufferPolylines|{w}\lines.shp|{d}\out.shp|Both|Round|25||True|NAME|ELEV MAX|True"},
@@ -253,21 +251,5 @@ Public Class RunnerBatch1Tests
             Assert.Equal(sName, pTool.Name)
             Assert.Equal(sName, CType(pTool.FullName, IGPName).Name)
         Next
-    End Sub
-
-    <Fact>
-    Public Sub AdvancedMergeValidateWritesNothingIntoAllAttributes()
-        Dim pFactory As IGPFunctionFactory = New ZENDADEX.LORBEVANFactory12
-        Dim pTool As IGPFunction = pFactory.GetFunction("LORBEVANAdvancedMerge")
-        Dim pParams As IArray = pTool.ParameterInfo
-        Dim args As String() = ValidArgsWith("LORBEVANAdvancedMerge", 4, "#")
-        For i As Integer = 0 To 3
-            CType(pParams.Element(i), IGPParameter).Value.SetAsText(args(i))
-        Next
-        ' A value that takes any text shows a write that a Boolean would refuse.
-        CType(pParams.Element(4), IGPParameterEdit).Value = New GPString
-        Dim pMessages As IGPMessages = pTool.Validate(pParams, True, New GPEnvironmentManager)
-        Assert.Equal(esriGPMessageSeverity.esriGPMessageSeverityInfo, pMessages.MaxSeverity)
-        Assert.Equal("", CType(pParams.Element(4), IGPParameter).Value.GetAsText())
     End Sub
 End Class

@@ -199,6 +199,15 @@ Public Class LORBEVANAdvancedMerge
                                 If strFC.Contains("%") Then strFC = ET_Utils.ET_DecodeVars(strFC)
 
                                 pGPUtilities.DecodeFeatureLayer(pGPValue, pInputFC, Nothing)
+                                Dim pTF As Double = ETCommon.ET_CalcFuzzyToleranceFC2(pInputFC)
+                                Dim vr As IGPParameter = paramvalues.Element(4)
+
+                                If Not vr.Altered Then
+                                    Dim ptv As IGPValue = pGPUtilities.UnpackGPValue(vr)
+                                    ptv.SetAsText(pTF.ToString("F10"))
+                                    pGPUtilities.PackGPValue(ptv, vr)
+                                    pMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
+                                End If
                             End If
 
                         Case 1

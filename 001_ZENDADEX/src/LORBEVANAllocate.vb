@@ -540,8 +540,8 @@ Public Class LORBEVANAllocate
             pGPValue = pGPParameterTemp.Value
             If TypeOf pGPValue Is IGPVariable Then
                 pGPValue = pGPUtilities.UnpackGPValue(pGPValue)
-                arg6 = pGPValue.GetAsText()
             End If
+            arg6 = pGPValue.GetAsText()
             ' Quoting keeps the slot even when no field is given. An empty name becomes "" on the
             ' command line, so later arguments keep their positions.
             arg6 = """" & arg6 & """"
@@ -551,16 +551,16 @@ Public Class LORBEVANAllocate
             Dim faclayer As String = ""
             If TypeOf pGPValue Is IGPVariable Then
                 pGPValue = pGPUtilities.UnpackGPValue(pGPValue)
-                faclayer = pGPValue.GetAsText()
             End If
+            faclayer = pGPValue.GetAsText()
             faclayer = """" & faclayer & """"
             'Customer name field
             pGPParameterTemp = pArray.Element(7)
             pGPValue = pGPParameterTemp.Value
             If TypeOf pGPValue Is IGPVariable Then
                 pGPValue = pGPUtilities.UnpackGPValue(pGPValue)
-                arg1 = pGPValue.GetAsText()
             End If
+            arg1 = pGPValue.GetAsText()
             arg1 = """" & arg1 & """"
             'cutoff distance
             pGPParameterTemp = pArray.Element(8)

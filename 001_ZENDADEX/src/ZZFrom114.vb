@@ -361,8 +361,7 @@ Module ZZFrom114
 
             If sDsTypeDet = "Shapefile" Then
                 'Shapefiles
-                pType = Type.GetTypeFromProgID("esriDataSourcesFile.ShapefileWorkspaceFactory")
-                [lib] = Activator.CreateInstance(pType)
+                [lib] = CreateObject("esriDataSourcesFile.ShapefileWorkspaceFactory")
                 pWSF = [lib]
                 pFWS = pWSF.OpenFromFile(sPath, 0)
             ElseIf sDsTypeDet = "PGDB" Then

@@ -11,6 +11,7 @@ Imports NG = NetTopologySuite.Geometries
 Namespace ESRI.ArcGIS.DataSourcesFile
 
     ''' <summary>Opens a folder as a workspace of shapefiles (feature classes) and dBASE tables.</summary>
+    <ProgId("esriDataSourcesFile.ShapefileWorkspaceFactory")>
     Public Class ShapefileWorkspaceFactory
         Implements IWorkspaceFactory
 

@@ -183,7 +183,7 @@ Namespace ESRI.ArcGIS.Geoprocessing
 
         Public Function Exists(ByVal pValue As IGPValue) As Boolean Implements IGPUtilities.Exists
             Dim pDataset = TryCast(pValue, IGPDatasetValue)
-            If pDataset Is Nothing Then Return Not pValue.IsEmpty()
+            If pDataset Is Nothing Then Return False
             Return pDataset.Exists()
         End Function
 
