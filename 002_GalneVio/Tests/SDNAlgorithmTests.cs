@@ -42,16 +42,35 @@ namespace GalneVio.Tests
         }
 
         [Fact]
-        public void StreamClassify_GivesShreveStrahlerAndTopologicalOrders()
+        public void StreamClassify_GivesStrahlerAndTopologicalOrders()
         {
             using (ShapefileFolder folder = new ShapefileFolder())
             {
                 Network network = TestNetworks.StreamNetwork(folder);
 
-                // As its comment says, Shreve gives each edge the count of source walks into its target.
-                Assert.Equal(new[] { 2, 2, 2, 1 }, ValuesByRecord(new SDNStreamClassifyShreve(network).Execute()));
                 Assert.Equal(new[] { 1, 1, 2, 1 }, ValuesByRecord(new SDNStreamClassifyStrahler(network).Execute()));
                 Assert.Equal(new[] { 2, 2, 1, 1 }, ValuesByRecord(new SDNStreamClassifyTopological(network).Execute()));
+            }
+        }
+
+        [Fact]
+        public void StreamClassifyShreve_CountsTheHeadwaterLinksAboveEachLink()
+        {
+            using (ShapefileFolder folder = new ShapefileFolder())
+            {
+                // A and B join into E, C and D (drawn against its flow) into F, E and F into G; H apart.
+                string shp = folder.WriteLines("tree", new[] { "DIR" },
+                    new Record(new object[] { "From_To" }, new[] { 0.0, 30, 10, 20 }),
+                    new Record(new object[] { "From_To" }, new[] { 20.0, 30, 10, 20 }),
+                    new Record(new object[] { "From_To" }, new[] { 30.0, 30, 40, 20 }),
+                    new Record(new object[] { "To_From" }, new[] { 40.0, 20, 50, 30 }),
+                    new Record(new object[] { "From_To" }, new[] { 10.0, 20, 25, 10 }),
+                    new Record(new object[] { "From_To" }, new[] { 40.0, 20, 25, 10 }),
+                    new Record(new object[] { "From_To" }, new[] { 25.0, 10, 25, 0 }),
+                    new Record(new object[] { "From_To" }, new[] { 80.0, 0, 80, 10 }));
+                Network network = ShapefileSupport.CreateSDNFromShapefile(shp, "DIR");
+
+                Assert.Equal(new[] { 1, 1, 1, 1, 2, 2, 4, 1 }, ValuesByRecord(new SDNStreamClassifyShreve(network).Execute()));
             }
         }
 
