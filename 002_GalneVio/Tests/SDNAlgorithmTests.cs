@@ -3,6 +3,7 @@ namespace GalneVio.Tests
     using System;
     using System.Collections.Generic;
     using System.Linq;
+    using System.Threading.Tasks;
     using GalneVio.SDNAlgorithms;
     using Xunit;
 
@@ -83,6 +84,17 @@ namespace GalneVio.Tests
                     .Execute(new Dictionary<int, object> { { 3, "A" }, { 4, "B" } });
 
                 Assert.Equal(new object[] { "A", "A", "A", "B" }, catchments.OrderBy(p => p.Key.DataIndex).Select(p => p.Value));
+
+                // s flows into v, v and w are joined both ways, and v flows into the outlet o (3).
+                string shp = folder.WriteLines("twoway", new[] { "DIR" },
+                    new Record(new object[] { "From_To" }, new[] { 0.0, 20, 10, 10 }),
+                    new Record(new object[] { "Both" }, new[] { 10.0, 10, 20, 10 }),
+                    new Record(new object[] { "From_To" }, new[] { 10.0, 10, 10, 0 }));
+                SDNDelineateCatchmentsAlgorithm algorithm = new SDNDelineateCatchmentsAlgorithm(ShapefileSupport.CreateSDNFromShapefile(shp, "DIR"));
+                Task<Dictionary<Polyline, object>> walk = Task.Run(() => algorithm.Execute(new Dictionary<int, object> { { 3, "A" } }));
+
+                Assert.True(walk.Wait(TimeSpan.FromSeconds(10)));
+                Assert.Equal(new object[] { "A", "A", "A" }, walk.Result.OrderBy(p => p.Key.DataIndex).Select(p => p.Value));
             }
         }
 

@@ -23,11 +23,12 @@ namespace GalneVio.SDNAlgorithms
             {
                 numArray[i] = 0.0;
             }
-            // There is no visited set, so a network that contains a loop keeps this queue growing
-            // without end.
+            // A visited set per outlet keeps each vertex from being enqueued more than once.
             foreach (int num2 in outlets.Keys)
             {
                 Queue<int> queue = new Queue<int>();
+                HashSet<int> visited = new HashSet<int>();
+                visited.Add(num2);
                 queue.Enqueue(num2);
                 while (queue.Count > 0)
                 {
@@ -36,7 +37,10 @@ namespace GalneVio.SDNAlgorithms
                         where e.Target == node
                         select e)
                     {
-                        queue.Enqueue(edge.Source);
+                        if (visited.Add(edge.Source))
+                        {
+                            queue.Enqueue(edge.Source);
+                        }
                         // Cost from the outlet to this edge's source, built up along the upstream
                         // walk.
                         double num4 = numArray[edge.Target] + edge.Tag;
