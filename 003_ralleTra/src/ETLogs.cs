@@ -190,8 +190,10 @@ namespace ralleTra
 				}
 				else if (!MyProject.Computer.FileSystem.GetDirectoryInfo(sPath).Exists)
 				{
-					ET_SetWinTempPath();
-					sPath = ET_ReadSetting("TempPath");
+					if (ET_SetWinTempPath())
+						sPath = ET_GetTrueWinTemp(MyProject.Computer.FileSystem.SpecialDirectories.Temp) + @"\ET_Temp";
+					else
+						sPath = ET_ReadSetting("TempPath");
 				}
 				return sPath;
 			}
