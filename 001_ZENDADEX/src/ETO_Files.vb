@@ -24,7 +24,11 @@ Module ETO_Files
 
             If DirInfo.Exists = False Then
                bTemp = ET_SetWinTempPath()
-               sSetting = ET_ReadSetting("TempPath")
+               If bTemp Then
+                  sSetting = ET_GetTrueWinTemp(My.Computer.FileSystem.SpecialDirectories.Temp) & "\ET_Temp"
+               Else
+                  sSetting = ET_ReadSetting("TempPath")
+               End If
             End If
 
          End If
