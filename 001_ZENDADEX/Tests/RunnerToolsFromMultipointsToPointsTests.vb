@@ -4,10 +4,10 @@ Imports NetTopologySuite.Features
 Imports NetTopologySuite.Geometries
 
 ''' <summary>
-''' Runner batch 3 (Multipoints To Points … Polygons To Maximum Inscribed Circles), as the host runs
+''' Runner tools Multipoints To Points … Polygons To Maximum Inscribed Circles, as the host runs
 ''' them: the command each tool hands to the runner, and the rules its Validate and Execute check.
 ''' </summary>
-Public Class RunnerBatch3Tests
+Public Class RunnerToolsFromMultipointsToPointsTests
     Private Const ETRS89 As String = "GEOGCS[""GCS_ETRS_1989"",DATUM[""D_ETRS_1989"",SPHEROID[""GRS_1980"",6378137.0,298.257222101]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]]"
     Private Shared ReadOnly Geo As New GeometryFactory
 

@@ -3,12 +3,12 @@ Imports NetTopologySuite.Features
 Imports NetTopologySuite.Geometries
 
 ''' <summary>
-''' Runner batch 4 (PolygonToPoints … SmoothPolygonsBS): each tool, started through the host on
+''' Runner tools PolygonToPoints … SmoothPolygonsBS: each tool, started through the host on
 ''' shapefiles written here, hands the runner the command it builds; then the rules these tools check.
 ''' In the argument and expected lists "{w}" is the data folder in the tools' backslash form and "{d}"
 ''' the folder as the shapefile workspace names it (the input paths come from ET_GetDatasetPath).
 ''' </summary>
-Public Class RunnerBatch4Tests
+Public Class RunnerToolsFromPolygonToPointsTests
 
     Private Const NAD27 As String = "GEOGCS[""GCS_North_American_1927"",DATUM[""D_North_American_1927"",SPHEROID[""Clarke_1866"",6378206.4,294.9786982]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]]"
 

@@ -5,8 +5,8 @@ Imports ESRI.ArcGIS.Geoprocessing
 Imports NetTopologySuite.Features
 Imports NetTopologySuite.Geometries
 
-''' <summary>Runner batch 2 (Densify … MultipointToPolyline): the command each tool hands the runner, and what each one refuses.</summary>
-Public Class RunnerBatch2Tests
+''' <summary>Runner tools Densify … MultipointToPolyline: the command each tool hands the runner, and what each one refuses.</summary>
+Public Class RunnerToolsFromDensifyTests
     Private Shared ReadOnly Geo As New GeometryFactory
 
 #Region "Inputs"

@@ -5,10 +5,10 @@ Imports ESRI.ArcGIS.Geoprocessing
 Imports NetTopologySuite.Features
 
 ''' <summary>
-''' Runner batch 1 (Coordinates … CreateTilesOrigin): the command each tool hands the runner for a
+''' Runner tools Coordinates … CreateTilesOrigin: the command each tool hands the runner for a
 ''' valid input, then the rules their Validate and Execute check, all through the host.
 ''' </summary>
-Public Class RunnerBatch1Tests
+Public Class RunnerToolsFromCoordinatesTests
 
     Private Const NAD27 As String = "GEOGCS[""GCS_North_American_1927"",DATUM[""D_North_American_1927"",SPHEROID[""Clarke_1866"",6378206.4,294.9786982]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]]"
 

@@ -3,11 +3,11 @@ Imports NetTopologySuite.Features
 Imports ESRI.ArcGIS.Geoprocessing
 
 ''' <summary>
-''' Runner batch 5 (SmoothPolygonsBezier … VectorGridOrigin), as the host runs them: the command
+''' Runner tools SmoothPolygonsBezier … VectorGridOrigin, as the host runs them: the command
 ''' each tool hands to the runner for a valid input, then the rules their Validate and Execute
 ''' check.
 ''' </summary>
-Public Class RunnerBatch5Tests
+Public Class RunnerToolsFromSmoothPolygonsBezierTests
 
     Private Const NAD27 As String = "GEOGCS[""GCS_North_American_1927"",DATUM[""D_North_American_1927"",SPHEROID[""Clarke_1866"",6378206.4,294.9786982]],PRIMEM[""Greenwich"",0.0],UNIT[""Degree"",0.0174532925199433]]"
 
