@@ -18,7 +18,7 @@ namespace GalneVio
         /// </summary>
         public static Direction StringToDirection(string direction)
         {
-            Direction direction2 = Direction.Bidirectional;
+            Direction result = Direction.Bidirectional;
             direction = direction.Trim();
             if (direction == "From_To")
             {
@@ -30,19 +30,19 @@ namespace GalneVio
             }
             if (direction == "None")
             {
-                direction2 = Direction.None;
+                result = Direction.None;
             }
-            return direction2;
+            return result;
         }
 
         public static PointD[] ConvertShapePointToPointD(ET.ShapeFile.Point[] points)
         {
-            PointD[] dArray = new PointD[points.Length];
+            PointD[] pointDs = new PointD[points.Length];
             for (int i = 0; i < points.Length; i++)
             {
-                dArray[i] = new PointD(points[i].X, points[i].Y);
+                pointDs[i] = new PointD(points[i].X, points[i].Y);
             }
-            return dArray;
+            return pointDs;
         }
 
         /// <summary>
@@ -56,24 +56,24 @@ namespace GalneVio
             {
                 return default(ET.ShapeFile.Polyline);
             }
-            ET.ShapeFile.Polyline polyline2 = new ET.ShapeFile.Polyline(1, polyline.Count);
+            ET.ShapeFile.Polyline shapePolyline = new ET.ShapeFile.Polyline(1, polyline.Count);
             // The extremes start at the first point so that negative coordinates are handled;
             // starting from zero would clip the box.
-            double x = polyline[0].X;
-            double y = polyline[0].Y;
-            double num3 = polyline[0].X;
-            double num4 = polyline[0].Y;
+            double minX = polyline[0].X;
+            double minY = polyline[0].Y;
+            double maxX = polyline[0].X;
+            double maxY = polyline[0].Y;
             for (int i = 0; i < polyline.Count; i++)
             {
                 PointD pointd = polyline[i];
-                polyline2[i] = new ET.ShapeFile.Point(pointd.X, pointd.Y);
-                x = Math.Min(x, pointd.X);
-                y = Math.Min(y, pointd.Y);
-                num3 = Math.Max(num3, pointd.X);
-                num4 = Math.Max(num4, pointd.Y);
+                shapePolyline[i] = new ET.ShapeFile.Point(pointd.X, pointd.Y);
+                minX = Math.Min(minX, pointd.X);
+                minY = Math.Min(minY, pointd.Y);
+                maxX = Math.Max(maxX, pointd.X);
+                maxY = Math.Max(maxY, pointd.Y);
             }
-            polyline2.BoundingBox = new ET.ShapeFile.Box(x, y, num3, num4);
-            return polyline2;
+            shapePolyline.BoundingBox = new ET.ShapeFile.Box(minX, minY, maxX, maxY);
+            return shapePolyline;
         }
 
         public static ET.ShapeFile.Polyline[] ConvertPolylinesToShapePolylines(GalneVio.Polyline[] polylines)
@@ -96,7 +96,7 @@ namespace GalneVio
             int index = -1;
             string path = Path.ChangeExtension(fileName, ".dbf");
             ShapeFileReader reader = null;
-            DBFReader reader2 = null;
+            DBFReader dbfReader = null;
             try
             {
                 reader = new ShapeFileReader(fileName);
@@ -106,7 +106,7 @@ namespace GalneVio
                 {
                     throw new Exception("Shapefile does not contain Polyline type");
                 }
-                reader2 = new DBFReader(path);
+                dbfReader = new DBFReader(path);
                 network = new Network();
                 network.Name = Path.GetFileNameWithoutExtension(fileName);
                 while (reader.MoveNext())
@@ -117,7 +117,7 @@ namespace GalneVio
                     index++;
                     // The attribute reader moves forward in step with the shape reader, so that
                     // the callback sees the row that belongs to this record.
-                    reader2.MoveNext();
+                    dbfReader.MoveNext();
                     ET.ShapeFile.Polyline polyline = (ET.ShapeFile.Polyline) reader.Current;
                     if (polyline.NumPoints == 0)
                     {
@@ -127,33 +127,33 @@ namespace GalneVio
                     // share the same DataIndex.
                     for (int i = 0; i < polyline.NumParts; i++)
                     {
-                        GalneVio.Polyline polyline2 = new GalneVio.Polyline(ConvertShapePointToPointD(polyline.GetPart(i)), index);
-                        PolylineAttributes attributes = funcGetAttributes(polyline2, reader2);
+                        GalneVio.Polyline part = new GalneVio.Polyline(ConvertShapePointToPointD(polyline.GetPart(i)), index);
+                        PolylineAttributes attributes = funcGetAttributes(part, dbfReader);
                         // Parts whose direction is None get no vertices and no edges.
                         if (attributes.Direction != Direction.None)
                         {
-                            NetworkVertex vertex = new NetworkVertex(polyline2.FromNode, attributes.FromNodeLevel);
-                            NetworkVertex vertex2 = new NetworkVertex(polyline2.ToNode, attributes.ToNodeLevel);
+                            NetworkVertex fromVertex = new NetworkVertex(part.FromNode, attributes.FromNodeLevel);
+                            NetworkVertex toVertex = new NetworkVertex(part.ToNode, attributes.ToNodeLevel);
                             // AddVertex returns the index of the vertex. The vertices at either
                             // end are added before the edges are created.
-                            int ns = network.AddVertex(vertex);
-                            int num3 = network.AddVertex(vertex2);
+                            int fromIndex = network.AddVertex(fromVertex);
+                            int toIndex = network.AddVertex(toVertex);
                             switch (attributes.Direction)
                             {
                                 // A bidirectional part yields two edges that share one polyline:
                                 // the forward edge carries Costs, and the reverse edge carries
                                 // TFCosts.
                                 case Direction.Bidirectional:
-                                    network.AddEdge(ns, num3, attributes.Costs, false, polyline2);
-                                    network.AddEdge(num3, ns, attributes.TFCosts, false, polyline2);
+                                    network.AddEdge(fromIndex, toIndex, attributes.Costs, false, part);
+                                    network.AddEdge(toIndex, fromIndex, attributes.TFCosts, false, part);
                                     break;
 
                                 case Direction.FromTo:
-                                    network.AddEdge(ns, num3, attributes.Costs, false, polyline2);
+                                    network.AddEdge(fromIndex, toIndex, attributes.Costs, false, part);
                                     break;
 
                                 case Direction.ToFrom:
-                                    network.AddEdge(num3, ns, attributes.TFCosts, false, polyline2);
+                                    network.AddEdge(toIndex, fromIndex, attributes.TFCosts, false, part);
                                     break;
                             }
                         }
@@ -167,9 +167,9 @@ namespace GalneVio
                 {
                     reader.Close();
                 }
-                if (reader2 != null)
+                if (dbfReader != null)
                 {
-                    reader2.Close();
+                    dbfReader.Close();
                 }
             }
             return network;
@@ -177,7 +177,7 @@ namespace GalneVio
 
         private static int ConvertToLevel(object a)
         {
-            int num2;
+            int level;
             try
             {
                 try
@@ -186,23 +186,23 @@ namespace GalneVio
                 }
                 catch
                 {
-                    double num = Convert.ToDouble(a);
-                    if (num < 0.0)
+                    double value = Convert.ToDouble(a);
+                    if (value < 0.0)
                     {
                         return 0;
                     }
-                    if (num > 255.0)
+                    if (value > 255.0)
                     {
                         return 0xff;
                     }
                 }
-                num2 = 1;
+                level = 1;
             }
             catch
             {
-                num2 = 1;
+                level = 1;
             }
-            return num2;
+            return level;
         }
 
         public static Network CreateFromShapefile(string fileName, NetworkParams attributeNames)
@@ -233,12 +233,11 @@ namespace GalneVio
                 attributes.Direction = StringToDirection((string) dbf[directionAttrName]);
                 return attributes;
             });
-            NetworkParams params2 = new NetworkParams {
+            network.Params = new NetworkParams {
                 DataSourceFullPath = fileName,
                 NetworkType = NetworkType.SDN,
                 Direction = directionAttrName
             };
-            network.Params = params2;
             return network;
         }
 
