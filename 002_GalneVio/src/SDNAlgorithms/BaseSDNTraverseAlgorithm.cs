@@ -17,10 +17,10 @@ namespace GalneVio.SDNAlgorithms
         protected void TraverseDownStream(int inlet, VisitNodeAction action)
         {
             Queue<VertexCost> queue = new Queue<VertexCost>();
-            bool[] flagArray = new bool[this.Network.Graph.VertexCount];
-            for (int i = 0; i < flagArray.Length; i++)
+            bool[] visited = new bool[this.Network.Graph.VertexCount];
+            for (int i = 0; i < visited.Length; i++)
             {
-                flagArray[i] = false;
+                visited[i] = false;
             }
             queue.Enqueue(new VertexCost(inlet, 0.0));
             while (queue.Count > 0)
@@ -29,9 +29,9 @@ namespace GalneVio.SDNAlgorithms
                 // A vertex that is reached twice is expanded only once, so loops end. Its cost
                 // comes from whichever path dequeued it first, which is not always the cheapest
                 // path.
-                if (!flagArray[visitingVertex.Vertex])
+                if (!visited[visitingVertex.Vertex])
                 {
-                    flagArray[visitingVertex.Vertex] = true;
+                    visited[visitingVertex.Vertex] = true;
                     // This scans every edge for each visited vertex, so a full walk costs vertices
                     // times edges.
                     foreach (NetworkEdge edge in from e in this.Network.Graph.Edges
@@ -51,10 +51,9 @@ namespace GalneVio.SDNAlgorithms
         /// </summary>
         protected void TraverseDownStreamAll(VisitNodeWithStartAction action)
         {
-            foreach (int num in new SDNFindSourcesAlgorithm(this.Network).Execute())
+            foreach (int inlet in new SDNFindSourcesAlgorithm(this.Network).Execute())
             {
-                int outlet = num;
-                this.TraverseDownStream(outlet, (edge, costToEdge) => action(outlet, edge, costToEdge));
+                this.TraverseDownStream(inlet, (edge, costToEdge) => action(inlet, edge, costToEdge));
             }
         }
 
@@ -65,18 +64,18 @@ namespace GalneVio.SDNAlgorithms
         protected void TraverseUpStream(int outlet, VisitNodeAction action)
         {
             Queue<VertexCost> queue = new Queue<VertexCost>();
-            bool[] flagArray = new bool[this.Network.Graph.VertexCount];
-            for (int i = 0; i < flagArray.Length; i++)
+            bool[] visited = new bool[this.Network.Graph.VertexCount];
+            for (int i = 0; i < visited.Length; i++)
             {
-                flagArray[i] = false;
+                visited[i] = false;
             }
             queue.Enqueue(new VertexCost(outlet, 0.0));
             while (queue.Count > 0)
             {
                 VertexCost visitingVertex = queue.Dequeue();
-                if (!flagArray[visitingVertex.Vertex])
+                if (!visited[visitingVertex.Vertex])
                 {
-                    flagArray[visitingVertex.Vertex] = true;
+                    visited[visitingVertex.Vertex] = true;
                     foreach (NetworkEdge edge in from e in this.Network.Graph.Edges
                         where e.Target == visitingVertex.Vertex
                         select e)
@@ -93,9 +92,8 @@ namespace GalneVio.SDNAlgorithms
         /// </summary>
         protected void TraverseUpStreamAll(VisitNodeWithStartAction action)
         {
-            foreach (int num in new SDNFindPourPointsAlgorithm(this.Network).Execute())
+            foreach (int outlet in new SDNFindPourPointsAlgorithm(this.Network).Execute())
             {
-                int outlet = num;
                 this.TraverseUpStream(outlet, (edge, costToEdge) => action(outlet, edge, costToEdge));
             }
         }

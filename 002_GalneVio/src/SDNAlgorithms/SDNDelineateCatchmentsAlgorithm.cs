@@ -17,19 +17,19 @@ namespace GalneVio.SDNAlgorithms
         /// </summary>
         public Dictionary<Polyline, object> Execute(Dictionary<int, object> outlets)
         {
-            Dictionary<Polyline, object> dictionary = new Dictionary<Polyline, object>();
-            double[] numArray = new double[this.Network.Graph.VertexCount];
-            for (int i = 0; i < numArray.Length; i++)
+            Dictionary<Polyline, object> catchments = new Dictionary<Polyline, object>();
+            double[] costs = new double[this.Network.Graph.VertexCount];
+            for (int i = 0; i < costs.Length; i++)
             {
-                numArray[i] = 0.0;
+                costs[i] = 0.0;
             }
             // A visited set per outlet keeps each vertex from being enqueued more than once.
-            foreach (int num2 in outlets.Keys)
+            foreach (int outlet in outlets.Keys)
             {
                 Queue<int> queue = new Queue<int>();
                 HashSet<int> visited = new HashSet<int>();
-                visited.Add(num2);
-                queue.Enqueue(num2);
+                visited.Add(outlet);
+                queue.Enqueue(outlet);
                 while (queue.Count > 0)
                 {
                     int node = queue.Dequeue();
@@ -43,21 +43,21 @@ namespace GalneVio.SDNAlgorithms
                         }
                         // Cost from the outlet to this edge's source, built up along the upstream
                         // walk.
-                        double num4 = numArray[edge.Target] + edge.Tag;
-                        if (!dictionary.ContainsKey(edge.Polyline))
+                        double cost = costs[edge.Target] + edge.Tag;
+                        if (!catchments.ContainsKey(edge.Polyline))
                         {
-                            dictionary.Add(edge.Polyline, outlets[num2]);
-                            numArray[edge.Source] = Math.Max(numArray[edge.Source], num4);
+                            catchments.Add(edge.Polyline, outlets[outlet]);
+                            costs[edge.Source] = Math.Max(costs[edge.Source], cost);
                         }
-                        else if (num4 > numArray[edge.Source])
+                        else if (cost > costs[edge.Source])
                         {
-                            numArray[edge.Source] = num4;
-                            dictionary[edge.Polyline] = outlets[num2];
+                            costs[edge.Source] = cost;
+                            catchments[edge.Polyline] = outlets[outlet];
                         }
                     }
                 }
             }
-            return dictionary;
+            return catchments;
         }
     }
 }

@@ -8,11 +8,11 @@ namespace GalneVio.SDNAlgorithms
 
     public class SDNLoopCheck : BaseNetworkAlgorithm
     {
-        private bool[] flags;
+        private bool[] covered;
 
         public SDNLoopCheck(Network network) : base(network)
         {
-            this.flags = new bool[this.Network.Graph.VertexCount];
+            this.covered = new bool[this.Network.Graph.VertexCount];
         }
 
         /// <summary>
@@ -27,33 +27,29 @@ namespace GalneVio.SDNAlgorithms
             DijkstraShortestPathAlgorithm spAl = new DijkstraShortestPathAlgorithm(this.Network);
             foreach (int ni in loopNodes)
             {
-                bool flag = false;
-                using (IEnumerator<NetworkEdge> enumerator = this.Network.Graph.OutEdges(ni).GetEnumerator())
+                bool closed = false;
+                foreach (NetworkEdge outEdge in this.Network.Graph.OutEdges(ni))
                 {
-                    while (enumerator.MoveNext())
+                    // A null result means there is no path back, so this edge closes no cycle.
+                    List<PolylineResult> list = spAl.Execute(outEdge.Target, ni)?.ToList<PolylineResult>();
+                    if (list != null)
                     {
-                        NetworkEdge current = enumerator.Current;
-                        // A null result means there is no path back, so this edge closes no cycle.
-                        List<PolylineResult> list = spAl.Execute(current.Target, ni)?.ToList<PolylineResult>();
-                        if (list != null)
-                        {
-                            list.Insert(0, this.Network.GetPolylineResult(current));
-                            result.Add(new Tuple<int, IEnumerable<PolylineResult>>(ni, list));
-                            flag = true;
-                        }
+                        list.Insert(0, this.Network.GetPolylineResult(outEdge));
+                        result.Add(new Tuple<int, IEnumerable<PolylineResult>>(ni, list));
+                        closed = true;
                     }
                 }
-                if (!flag)
+                if (!closed)
                 {
-                    foreach (NetworkEdge edge2 in from _ in this.Network.Graph.Edges
-                        where _.Target == ni
-                        select _)
+                    foreach (NetworkEdge inEdge in from e in this.Network.Graph.Edges
+                        where e.Target == ni
+                        select e)
                     {
-                        List<PolylineResult> list2 = spAl.Execute(ni, edge2.Source)?.ToList<PolylineResult>();
-                        if (list2 != null)
+                        List<PolylineResult> list = spAl.Execute(ni, inEdge.Source)?.ToList<PolylineResult>();
+                        if (list != null)
                         {
-                            list2.Insert(0, this.Network.GetPolylineResult(edge2));
-                            result.Add(new Tuple<int, IEnumerable<PolylineResult>>(edge2.Source, list2));
+                            list.Insert(0, this.Network.GetPolylineResult(inEdge));
+                            result.Add(new Tuple<int, IEnumerable<PolylineResult>>(inEdge.Source, list));
                         }
                     }
                 }
@@ -70,45 +66,38 @@ namespace GalneVio.SDNAlgorithms
         {
             SDNFindSourcesAlgorithm algorithm = new SDNFindSourcesAlgorithm(this.Network);
             HashSet<int> set = new HashSet<int>();
-            IEnumerable<int> enumerable = algorithm.Execute();
-            bool[] flags = new bool[this.Network.Graph.VertexCount];
-            this.flags = new bool[this.Network.Graph.VertexCount];
-            using (IEnumerator<int> enumerator = enumerable.GetEnumerator())
+            bool[] reached = new bool[this.Network.Graph.VertexCount];
+            this.covered = new bool[this.Network.Graph.VertexCount];
+            foreach (int source in algorithm.Execute())
             {
-                while (enumerator.MoveNext())
-                {
-                    int num = enumerator.Current;
-                    // The field flags track coverage across all walks of this call, while the local
-                    // flags are cleared for each walk.
-                    this.dfs(set, flags, num);
-                }
+                // The field covered tracks coverage across all walks of this call, while reached
+                // is cleared for each walk.
+                this.bfs(set, reached, source);
             }
-            while (this.flags.Any<bool>(f => !f))
+            while (this.covered.Any<bool>(f => !f))
             {
-                int item = Array.IndexOf<bool>(this.flags, false);
-                this.dfs(set, flags, item);
+                this.bfs(set, reached, Array.IndexOf<bool>(this.covered, false));
             }
             return set.ToArray<int>();
         }
 
         /// <summary>
-        /// Despite its name, this is a breadth-first walk. A vertex reached again through a second
-        /// path is reported even without a cycle, so a merge of two branches (a diamond shape) also
-        /// counts as a loop vertex.
+        /// A breadth-first walk. A vertex reached again through a second path is reported even
+        /// without a cycle, so a merge of two branches (a diamond shape) also counts as a loop
+        /// vertex.
         /// </summary>
-        private void dfs(HashSet<int> existedLoopNodes, bool[] flags, int startNode)
+        private void bfs(HashSet<int> existedLoopNodes, bool[] reached, int startNode)
         {
-            int num;
-            for (num = 0; num < flags.Length; num++)
+            for (int i = 0; i < reached.Length; i++)
             {
-                flags[num] = false;
+                reached[i] = false;
             }
             Queue<int> queue = new Queue<int>();
             queue.Enqueue(startNode);
             while (queue.Count > 0)
             {
                 int node = queue.Dequeue();
-                if (flags[node])
+                if (reached[node])
                 {
                     if (!existedLoopNodes.Contains(node))
                     {
@@ -117,15 +106,14 @@ namespace GalneVio.SDNAlgorithms
                 }
                 else
                 {
-                    flags[node] = true;
-                    this.flags[node] = true;
-                    IEnumerable<NetworkEdge> enumerable = null;
-                    if (this.Network.Graph.TryGetOutEdges(node, out enumerable))
+                    reached[node] = true;
+                    this.covered[node] = true;
+                    IEnumerable<NetworkEdge> outEdges = null;
+                    if (this.Network.Graph.TryGetOutEdges(node, out outEdges))
                     {
-                        foreach (NetworkEdge edge in enumerable)
+                        foreach (NetworkEdge edge in outEdges)
                         {
-                            int target = edge.Target;
-                            queue.Enqueue(target);
+                            queue.Enqueue(edge.Target);
                         }
                     }
                 }
