@@ -152,16 +152,16 @@ namespace GalneVio.SOLDETIXAlgorithms
                 this._zoneInfluenceMapping[zone] = influence;
             else
                 this._zoneInfluenceMapping.Add(zone, influence);
-            Func<NetworkEdge, double> sx = (a) => a.Tag;
+            Func<NetworkEdge, double> edgeCost = (a) => a.Tag;
 
 
             var distanceAlgorithm = new DijkstraShortestPathAlgorithm<int, NetworkEdge>(Network.Graph,
-                sx, QuickGraphAlg.DistanceRelaxers.ShortestDistance);
+                edgeCost, QuickGraphAlg.DistanceRelaxers.ShortestDistance);
             distanceAlgorithm.Compute(vertex);
-            foreach (var vertex1 in this.Network.Graph.Vertices)
+            foreach (var target in this.Network.Graph.Vertices)
             {
                double distance;
-                if (distanceAlgorithm.TryGetDistance(vertex1, out distance))
+                if (distanceAlgorithm.TryGetDistance(target, out distance))
                 {
                     // Remaining influence is influence minus network distance. For example,
                     // influence 10 at distance 4 leaves 6. Vertices beyond reach go negative and
@@ -169,10 +169,10 @@ namespace GalneVio.SOLDETIXAlgorithms
                     double dist = influence - distance;
                     // The comparison is strict, so on a tie the zone that was set first keeps the
                     // vertex.
-                    if (this._remainingInfluenceValues[vertex1] < dist)
+                    if (this._remainingInfluenceValues[target] < dist)
                     {
-                        this._remainingInfluenceValues[vertex1] = dist;
-                        this._vertexZones[vertex1] = zone;
+                        this._remainingInfluenceValues[target] = dist;
+                        this._vertexZones[target] = zone;
                     }
                 }
             }
