@@ -18,8 +18,7 @@ namespace GalneVio.SOLDETIXAlgorithms
             // The source itself is discovered too, so it is returned if it is among the targets.
             bfs.DiscoverVertex += u => reachablevertext.Add(u);
             bfs.Compute(source);
-           var reachedtargets = reachablevertext.Intersect(targets).ToArray();
-            return reachedtargets;
+            return reachablevertext.Intersect(targets).ToArray();
         }
     }
 }

@@ -17,22 +17,22 @@ namespace GalneVio.SOLDETIXAlgorithms
         {
             // The Tag of each edge is its weight, and Dijkstra needs these weights to be
             // non-negative.
-            var fun = new Func<NetworkEdge, double>(a => a.Tag);
-            var dijistger = this.Network.Graph.ShortestPathsDijkstra(fun, fromNode);
+            var edgeCost = new Func<NetworkEdge, double>(a => a.Tag);
+            var tryGetPath = this.Network.Graph.ShortestPathsDijkstra(edgeCost, fromNode);
            IEnumerable<NetworkEdge> path;
             // When toNode cannot be reached from fromNode, the result is null rather than an empty
             // list.
-            if (dijistger(toNode, out path))
+            if (tryGetPath(toNode, out path))
             {
                var result=new List<PolylineResult>();
                double cost = 0;
                 foreach (var edge in path)
                 {
-                   var vex=this.Network.GetPolylineResult(edge);
+                   var polylineResult=this.Network.GetPolylineResult(edge);
                     // AccumulatedFromCosts is the cost before this edge is walked. For edge tags 2
                     // and 3, the two edges get 0 and 2.
-                    vex.AccumulatedFromCosts = cost;
-                    result.Add(vex);
+                    polylineResult.AccumulatedFromCosts = cost;
+                    result.Add(polylineResult);
                    cost += edge.Tag;
                 }
                 return result;

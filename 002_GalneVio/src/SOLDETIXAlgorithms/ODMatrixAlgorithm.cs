@@ -43,18 +43,18 @@ namespace GalneVio.SOLDETIXAlgorithms
         /// <param name="destinations">目的点</param>
         public IEnumerable<ODMatrixResult> Execute(IEnumerable<int> origins, IEnumerable<int> destinations)
         {
-           var aynchPlans = new List<ODMatrixResult>();
+           var results = new List<ODMatrixResult>();
            // Each origin runs its own Dijkstra in parallel, and all threads add to one list. Every
            // Add holds the lock, and row order can differ between runs.
-           var split = System.Threading.Tasks.Parallel.ForEach(origins, (origin) =>
+           System.Threading.Tasks.Parallel.ForEach(origins, (origin) =>
             {
-                var dijistrger = this.Network.Graph.ShortestPathsDijkstra(a => a.Tag, origin);
+                var tryGetPath = this.Network.Graph.ShortestPathsDijkstra(a => a.Tag, origin);
                 IEnumerable<NetworkEdge> path;
                 foreach (var dest in destinations)
                 {
                     // A pair with no route produces no row at all rather than a row with an
                     // infinite distance.
-                    if (dijistrger(dest, out path))
+                    if (tryGetPath(dest, out path))
                     {
                         double cost = 0;
                         foreach (var edge in path)
@@ -63,15 +63,15 @@ namespace GalneVio.SOLDETIXAlgorithms
                             // edges of 1.5 and 2 give 3.5.
                             cost += edge.Tag;
                         }
-                        lock (aynchPlans)
+                        lock (results)
                         {
                             // Path holds the geometry of the first edge of the route only.
-                            aynchPlans.Add(new ODMatrixResult() { Distance = cost, Origin = origin, Destination = dest,Path=this.Network.GetPolylineResult(path.FirstOrDefault()).GraphicPolyline});
+                            results.Add(new ODMatrixResult() { Distance = cost, Origin = origin, Destination = dest,Path=this.Network.GetPolylineResult(path.FirstOrDefault()).GraphicPolyline});
                         }
                     }
                 }
             });
-            return aynchPlans;
+            return results;
         }
     }
 }

@@ -15,8 +15,8 @@ namespace GalneVio.SOLDETIXAlgorithms
         {
             // Hoffman-Pavley needs in-edges as well as out-edges, and the bidirectional adapter
             // supplies them.
-            var reverseGraph = new QuickGraph.BidirectionAdapterGraph<int, NetworkEdge>(this.Network.Graph);
-            var algorithm = new QuickGraphAlg.RankedShortestPath.HoffmanPavleyRankedShortestPathAlgorithm<int, NetworkEdge>(reverseGraph, (a) => a.Tag);
+            var bidirectionalGraph = new QuickGraph.BidirectionAdapterGraph<int, NetworkEdge>(this.Network.Graph);
+            var algorithm = new QuickGraphAlg.RankedShortestPath.HoffmanPavleyRankedShortestPathAlgorithm<int, NetworkEdge>(bidirectionalGraph, (a) => a.Tag);
             
             // At most count paths come back, shortest first. There are fewer when the network
             // holds fewer distinct paths.
