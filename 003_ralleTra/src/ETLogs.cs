@@ -191,9 +191,13 @@ namespace ralleTra
 				else if (!MyProject.Computer.FileSystem.GetDirectoryInfo(sPath).Exists)
 				{
 					if (ET_SetWinTempPath())
+					{
 						sPath = ET_GetTrueWinTemp(MyProject.Computer.FileSystem.SpecialDirectories.Temp) + @"\ET_Temp";
+					}
 					else
+					{
 						sPath = ET_ReadSetting("TempPath");
+					}
 				}
 				return sPath;
 			}
