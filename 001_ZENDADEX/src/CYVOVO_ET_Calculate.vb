@@ -341,6 +341,7 @@ Module CYVOVO_ET_Calculate
             Loop
             lCount = 2
 
+            ET_CalcFieldSimple = True
             Exit Function
         Catch exc As Exception
             sMessage = Err.Description & ETCommon.ETO_GetVerString()
@@ -915,6 +916,7 @@ Module CYVOVO_ET_Calculate
             Loop
             lCount = 2
 
+            ET_CalcFieldOID = True
             Exit Function
         Catch exc As Exception
             sMessage = Err.Description & ETCommon.ETO_GetVerString()
