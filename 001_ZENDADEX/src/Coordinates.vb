@@ -300,6 +300,7 @@ Public Class LORBEVANFeaturesToCircles : Implements IGPFunction, IGPToolBackgrou
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
@@ -598,6 +599,7 @@ Public Class LORBEVANFeaturesToConvexPolygons : Implements IGPFunction, IGPToolB
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
