@@ -811,7 +811,7 @@ Module ETCommon
     '''%				iDIRECTION as INTEGER
     '''% OUTPUT	:	IGEOTRANSFORMATION
     '''%========================================================= 
-    Friend Function ET_GetTransformations(ByVal pInSref As ISpatialReference2, ByVal pOutSref As ISpatialReference2, ByVal iDirection As Integer) As IGeoTransformation
+    Friend Function ET_GetTransformations(ByVal pInSref As ISpatialReference2, ByVal pOutSref As ISpatialReference2, ByRef iDirection As Integer) As IGeoTransformation
 
         Dim pSRefEnv As ISpatialReferenceFactory2
         Dim pGCS1 As IGeographicCoordinateSystem = Nothing
@@ -947,15 +947,15 @@ Module ETCommon
         If (Subject <> "") Then
             ' The first parameter is joined with "?" and the second with "&". For "x", "Hi",
             ' "Text" the result is mailto:x?subject=Hi&body=Text.
-            EmailURL = EmailURL & "?subject=" & Subject
+            EmailURL = EmailURL & "?subject=" & Uri.EscapeDataString(Subject)
         End If
 
         ' Build in Body if there is one
         If (Body <> "") Then
             If (Subject <> "") Then
-                EmailURL = EmailURL & "&body=" & Body
+                EmailURL = EmailURL & "&body=" & Uri.EscapeDataString(Body)
             Else
-                EmailURL = EmailURL & "?body=" & Body
+                EmailURL = EmailURL & "?body=" & Uri.EscapeDataString(Body)
             End If
         End If
 
