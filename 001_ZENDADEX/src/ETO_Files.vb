@@ -75,27 +75,26 @@ Module ETO_Files
                End While
             End Using
 
-            Return sFieldValue
-         Else
-
-            fileinfo = New FileInfo(sCfgFile3)
-
-            sCfgFile2 = sCfgFile3
-            If fileinfo.Exists Then
-               Using parser As New TextFieldParser(sCfgFile2)
-                  parser.TextFieldType = FieldType.Delimited
-                  parser.SetDelimiters("=")
-                  While Not parser.EndOfData
-                     'Process row
-                     fields = parser.ReadFields()
-                     If fields(0) = sName Then
-                        sFieldValue = fields(1)
-                     End If
-                  End While
-               End Using
-            End If
-            Return sFieldValue
          End If
+
+         ' Entries in the local app data file take precedence over the common file.
+         fileinfo = New FileInfo(sCfgFile3)
+
+         sCfgFile2 = sCfgFile3
+         If fileinfo.Exists Then
+            Using parser As New TextFieldParser(sCfgFile2)
+               parser.TextFieldType = FieldType.Delimited
+               parser.SetDelimiters("=")
+               While Not parser.EndOfData
+                  'Process row
+                  fields = parser.ReadFields()
+                  If fields(0) = sName Then
+                     sFieldValue = fields(1)
+                  End If
+               End While
+            End Using
+         End If
+         Return sFieldValue
 
       Catch
          Return String.Empty
@@ -287,6 +286,8 @@ Module ETO_Files
                         sName = Read.ReadLine()
                     ElseIf lLine = 2 Then
                         sComp = Read.ReadLine()
+                    Else
+                        Read.ReadLine()
                     End If
                     lLine = lLine + 1
                 End While
