@@ -314,6 +314,7 @@ Public Class LORBEVANAggregatePolygons
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
