@@ -305,9 +305,9 @@ Public Class LORBEVANBatchClip
             Dim sClip_Value As String = """" & UsedInGP.ET_GetDatasetPath(pInFC2) & """"
             Dim sOutput_String As String = """" & sOutput_ws & """"
             ' The runner gets its arguments by position: function name, inputs, clip layer,
-            ' workspace, suffix. The suffix is not quoted, and an empty suffix leaves a trailing
+            ' workspace, suffix. A non-empty suffix is quoted, and an empty suffix leaves a trailing
             ' space.
-            pCMDstr = sFunctionName & " " & sInput_Value & " " & sClip_Value & " " & sOutput_String & " " & sSuffix
+            pCMDstr = sFunctionName & " " & sInput_Value & " " & sClip_Value & " " & sOutput_String & " " & If(sSuffix = "", sSuffix, """" & sSuffix & """")
             bResult = LORBEVAN_RunVELVONO.LORBEVAN_RunFunction(pCMDstr)
             If bResult = False Then
                 message.AddError(2, "Error occured in " & sFunctionName & sMessage)
