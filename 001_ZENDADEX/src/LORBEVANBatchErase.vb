@@ -221,10 +221,9 @@ Public Class LORBEVANBatchErase
                             If sDBFieldName.Contains("%") Then
                                 sDBFieldName = ET_Utils.ET_DecodeVars(sDBFieldName)
                             End If
-                            ' When the workspace message carries error code 725, Messages.Clear
-                            ' empties the whole list, removing the messages of every parameter,
-                            ' not just this one.
-                            If pGPMessage.ErrorCode = 725 Then pGPMessages.Messages.Clear()
+                            ' When the workspace message carries error code 725, only this
+                            ' parameter's message is replaced with an empty one.
+                            If pGPMessage.ErrorCode = 725 Then pGPMessages.Replace(i, New ESRI.ArcGIS.Geodatabase.GPMessage)
                         Case 3
                     End Select
 

@@ -53,6 +53,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Sub ReplaceError(ByVal index As Integer, ByVal errorCode As Integer, ByVal description As String)
         Sub ReplaceWarning(ByVal index As Integer, ByVal description As String)
         Sub ReplaceMessage(ByVal index As Integer, ByVal description As String)
+        Sub Replace(ByVal index As Integer, ByVal message As IGPMessage)
     End Interface
 
     ''' <summary>The messages of a validation or a run; a Replace call overwrites the message at that index.</summary>
@@ -109,6 +110,10 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Public Sub ReplaceMessage(ByVal index As Integer, ByVal description As String) Implements IGPMessages.ReplaceMessage
             m_Messages.Items(index) = New GPMessage(esriGPMessageType.esriGPMessageTypeInformative, description)
+        End Sub
+
+        Public Sub Replace(ByVal index As Integer, ByVal message As IGPMessage) Implements IGPMessages.Replace
+            m_Messages.Items(index) = message
         End Sub
     End Class
 
