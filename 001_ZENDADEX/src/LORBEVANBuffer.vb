@@ -471,7 +471,7 @@ Public Class LORBEVANBuffer
                         ' A dissolve field row is kept only when the name exists in the input, is
                         ' not the geometry field and is editable. Rows with an empty field cell
                         ' are left alone.
-                        For i8 = 0 To pGPValueTable.RecordCount - 1 ' Loop   
+                        For i8 = pGPValueTable.RecordCount - 1 To 0 Step -1 ' Loop   
                             pCellValue = pGPValueTable.GetValue(i8, 0)
                             If Not pCellValue.IsEmpty Then
                                 fName = pCellValue.GetAsText
@@ -481,20 +481,19 @@ Public Class LORBEVANBuffer
                                     If vfield.Type <> esriFieldType.esriFieldTypeGeometry Then
                                         If vfield.Editable = False Then 'only editable fields should be allowed
                                             pGPValueTable.RemoveRecord(i8)
-                                            GoTo nextField8 'remove field
+                                            Continue For 'remove field
                                         End If
                                     Else 'remove fields that are not allowed
                                         pGPValueTable.RemoveRecord(i8)
-                                        GoTo nextField8 'remove field
+                                        Continue For 'remove field
                                     End If
                                 Else  'remove fields that are not allowed
                                     pGPValueTable.RemoveRecord(i8)
-                                    GoTo nextField8 'remove field
+                                    Continue For 'remove field
                                 End If
 
                             End If
                         Next
-nextField8:
 
                     ElseIf i = 6 Then
 
@@ -539,7 +538,7 @@ nextField8:
                         ' Update rule rows go through the same field checks as the dissolve
                         ' fields. Each row that is kept then has its rule filled in or corrected
                         ' to one that fits the field type.
-                        For i8 = 0 To pGPValueTable.RecordCount - 1 ' Loop   
+                        For i8 = pGPValueTable.RecordCount - 1 To 0 Step -1 ' Loop   
                             pCellValue = pGPValueTable.GetValue(i8, 0)
                             If Not pCellValue.IsEmpty Then
                                 fName = pCellValue.GetAsText
@@ -549,7 +548,7 @@ nextField8:
                                     If vfield.Type <> esriFieldType.esriFieldTypeGeometry Then
                                         If vfield.Editable = False Then 'only editable fields should be allowed
                                             pGPValueTable.RemoveRecord(i8)
-                                            GoTo nextField9 'remove field
+                                            Continue For 'remove field
                                         End If
 
                                         Dim pGpValue2 As IGPValue
@@ -596,16 +595,15 @@ nextField8:
                                         End If
                                     Else 'remove fields that are not allowed
                                         pGPValueTable.RemoveRecord(i8)
-                                        GoTo nextField9 'remove field
+                                        Continue For 'remove field
                                     End If
                                 Else  'remove fields that are not allowed
                                     pGPValueTable.RemoveRecord(i8)
-                                    GoTo nextField9 'remove field
+                                    Continue For 'remove field
                                 End If
 
                             End If
                         Next
-nextField9:
 
 
                     ElseIf i = 7 Then
@@ -665,6 +663,7 @@ here:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, fileName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
