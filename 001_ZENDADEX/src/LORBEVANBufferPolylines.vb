@@ -846,13 +846,14 @@ Public Class LORBEVANBufferPolylines
             Dim pGPSettings As IGeoProcessorSettings
             pGPSettings = envMgr
             ' When overwrite is on, the existing output is deleted before the engine runs.
-            ' Otherwise only an error is added.
+            ' Otherwise an error is added and the run stops.
             If pGPUtilities.Exists(pGPValue) Then
                 If pGPSettings.OverwriteOutput Then
                     message.AddWarning(sOutputPath & " exists. It will be overwritten")
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutputPath & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
