@@ -249,6 +249,7 @@ Public Class LORBEVANBuildThiessen
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, OutputFCS & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
