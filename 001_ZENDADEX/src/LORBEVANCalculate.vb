@@ -252,8 +252,8 @@ Public Class LORBEVANCalculate
                             ' parameter.
                             pDEItem = pClone.Clone
                             Dim pDeTab As IDETable = pGPUtilities.DecodeDETable(pDEItem)
-                            Dim pFields As IFieldsEdit = DirectCast(pDeTab.Fields, IFieldsEdit)
                             If Not pDeTab Is Nothing Then
+                                Dim pFields As IFieldsEdit = DirectCast(pDeTab.Fields, IFieldsEdit)
                                 ' Each task yields fixed Double fields named ET_ plus the value,
                                 ' e.g. XYMiddle gives ET_XMiddle and ET_YMiddle, Area gives
                                 ' ET_Area, and Z gives ET_Z. Tasks with an X and Y part add two
