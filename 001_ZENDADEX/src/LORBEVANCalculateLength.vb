@@ -243,10 +243,10 @@ Public Class LORBEVANCalculateLength
                             Dim pInputDS As IClone = CType(pGPValue, IClone)
                             Dim pInValue As IGPValue = CType(pInputDS.Clone, IGPValue)
                             Dim pInPointTable As IDETable = pGPUtilities.DecodeDETable(pInValue)
-                            ' update output field
-                            Dim pPFields As IFieldsEdit = CType(pInPointTable.Fields, IFieldsEdit)
 
                             If Not pInPointTable Is Nothing Then
+                                ' update output field
+                                Dim pPFields As IFieldsEdit = CType(pInPointTable.Fields, IFieldsEdit)
                                 Dim pOutFieldParam As IGPParameter = CType(paramvalues.Element(3), IGPParameter)
                                 Dim pOutFieldName As IGPValue = pGPUtilities.UnpackGPValue(pOutFieldParam)
                                 Dim pFieldIndex As Integer
