@@ -385,6 +385,7 @@ Public Class LORBEVANCleanDangle
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, String.Concat(strOutputPoint, " exists. If you want to overwrite output, please change the setting in Geoprocessing Options"))
+                    Exit Sub
                 End If
             End If
             'dangling_tolerance
