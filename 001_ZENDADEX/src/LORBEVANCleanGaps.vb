@@ -361,6 +361,7 @@ Public Class LORBEVANCleanGaps
                     CType(pGPUtilities, IGPUtilities).Delete(pGPValue)
                 Else
                     message.AddError(2, sOutParam & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
