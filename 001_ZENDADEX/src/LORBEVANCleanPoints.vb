@@ -327,6 +327,7 @@ Public Class LORBEVANCleanPoints : Implements IGPFunction, IGPToolBackground
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, _out_fc & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Try
                 End If
             End If
 
@@ -346,6 +347,7 @@ Public Class LORBEVANCleanPoints : Implements IGPFunction, IGPToolBackground
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, _out_dp_fc & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Try
                 End If
             End If
 
