@@ -470,6 +470,7 @@ Quit:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutputDatasource & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
@@ -495,6 +496,7 @@ Quit:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sDuplicationOutput & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
