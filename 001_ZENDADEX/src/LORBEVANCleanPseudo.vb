@@ -202,7 +202,6 @@ Public Class LORBEVANCleanPseudo
                 pGPCodedValDomain.AddStringCode("Minimum", "Minimum")
                 pGPCodedValDomain.AddStringCode("Maximum", "Maximum")
                 pGPCodedValDomain.AddStringCode("RangeContinuous", "RangeContinuous")
-                pGPCodedValDomain.AddStringCode("Last", "Last")
                 pGPCodedValDomain.AddStringCode("RangeAddress", "RangeAddress")
 
                 Dim pFldDomain1 As IGPFieldDomain
@@ -741,7 +740,7 @@ Public Class LORBEVANCleanPseudo
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, String.Concat(sOutData, " exists. If you want to overwrite output, please change the setting in Geoprocessing Options"))
-
+                    Exit Sub
                 End If
             End If
             pGPParam = CType(pArray.Element(2), IGPParameter)
@@ -840,7 +839,7 @@ Public Class LORBEVANCleanPseudo
                                             ' The paired field is folded into the range rule of
                                             ' sInputFc. It is taken out of the update list so the
                                             ' engine does not get a separate rule for it.
-                                            rulesDic.Add(sPairField, "Pair")
+                                            rulesDic.Item(sPairField) = "Pair"
                                             If uidFullList.ContainsKey(sPairField) Then uidFullList.Remove(sPairField)
 
                                         End If
