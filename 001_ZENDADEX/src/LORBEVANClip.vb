@@ -375,6 +375,7 @@ Public Class LORBEVANClip
                         pGPUtilities.Delete(pGPValue)
                     Else
                         message.AddError(2, outputValue & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                        Exit Sub
                     End If
                 End If
             End With
