@@ -326,6 +326,7 @@ Public Class LORBEVANClosestFeatureDistance
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outputFeatureClass + " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
