@@ -540,13 +540,14 @@ LogicExit:
             toolbox = envMgr
 
             ' With OverwriteOutput on, the existing output is deleted before the command runs.
-            ' With it off, only an error message is added.
+            ' With it off, an error message is added and the tool stops.
             If pGPUtilities.Exists(pGPValue) Then
                 If toolbox.OverwriteOutput Then
                     message.AddWarning(sOutFC & " exists. It will be overwritten")
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
 
                 End If
             End If
