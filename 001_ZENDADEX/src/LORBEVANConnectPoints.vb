@@ -444,6 +444,7 @@ Public Class LORBEVANConnectPoints
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pOutName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
