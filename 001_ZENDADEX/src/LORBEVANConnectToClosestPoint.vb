@@ -352,6 +352,7 @@ Public Class LORBEVANConnectToClosestPoint
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pOutFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
