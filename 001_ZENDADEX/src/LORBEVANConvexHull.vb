@@ -287,6 +287,7 @@ JumpEnd:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, OutputDatasetName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
