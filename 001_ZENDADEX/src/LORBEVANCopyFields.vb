@@ -288,7 +288,7 @@ Public Class LORBEVANCopyFields
                                         ' once in the preview.
                                         iField = pOutFlds.FindField(sFieldName)
 
-                                        If iField = -1 Then
+                                        If iField = -1 AndAlso pDETargFC.Fields.FindField(sFieldName) <> -1 Then
                                             Dim sFld As Integer
                                             sFld = pDETargFC.Fields.FindField(sFieldName)
 
@@ -422,6 +422,7 @@ Public Class LORBEVANCopyFields
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
