@@ -339,6 +339,7 @@ Public Class LORBEVANCreateCenterlines
                     CType(pGPUtilities, ESRI.ArcGIS.Geoprocessing.IGPUtilities).Delete(pGPValue)
                 Else
                     message.AddError(2, outputDS & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
