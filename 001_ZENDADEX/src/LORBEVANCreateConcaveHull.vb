@@ -234,7 +234,7 @@ Public Class LORBEVANCreateConcaveHull
                             pCloneObj = CType(pGPValue, IClone)
                             Dim pEnumValue As IGPValue = CType(pCloneObj.Clone, IGPValue)
                             pInputFeatClass = DirectCast(pEnumValue, IDEFeatureClass)
-                            pInputFeatClass.ShapeType = esriGeometryType.esriGeometryPoint
+                            pInputFeatClass.ShapeType = esriGeometryType.esriGeometryPolygon
                             pDEInputTable = DirectCast(pInputFeatClass, IDETable)
                             pDEInputTable.Fields = pFieldsEdit
                             pEnumValue = DirectCast(pDEInputTable, IGPValue)
@@ -288,6 +288,7 @@ Public Class LORBEVANCreateConcaveHull
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, strOutputFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Try
                 End If
             End If
 
