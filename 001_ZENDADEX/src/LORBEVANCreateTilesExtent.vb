@@ -335,6 +335,7 @@ Public Class LORBEVANCreateTilesExtent
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, out_feature_class & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
