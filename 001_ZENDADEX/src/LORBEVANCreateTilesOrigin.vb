@@ -427,8 +427,15 @@ Public Class LORBEVANCreateTilesOrigin
                                 pGPUtilities.PackGPValue(pYVal, pYgpParam)
 
                                 ' Validation runs again after the X and Y values change. This
-                                ' whole result replaces pGPMessages.
+                                ' whole result replaces pGPMessages, so the negative-value checks
+                                ' for columns, rows and size are applied again.
                                 pGPMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
+                                For Each k As Integer In New Integer() {2, 3, 5}
+                                    Dim pNumberValue As IGPValue = pGPUtilities.UnpackGPValue(paramvalues.Element(k))
+                                    If Not pNumberValue.IsEmpty AndAlso CType(pNumberValue.GetAsText, Double) < 0 Then
+                                        pGPMessages.ReplaceError(k, 2, CType(pArray.Element(k), IGPParameter).DisplayName & ":  Negative values are not allowed!")
+                                    End If
+                                Next
 
                             End If
                         End If
@@ -482,6 +489,7 @@ Public Class LORBEVANCreateTilesOrigin
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, Output & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
@@ -548,6 +556,7 @@ Public Class LORBEVANCreateTilesOrigin
                 sSize = pGPValue.GetAsText
             Else
                 message.AddError(2, "Numeric input required for Size")
+                Return
             End If
 
             'Orientation
