@@ -408,6 +408,7 @@ Public Class LORBEVANDeleteMultipleFields
                         pGPUtilities.Delete(pGPValue)
                     Else
                         message.AddError(2, sOutputFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                        Exit Sub
                     End If
                 End If
                 bHasOutputFC = True
