@@ -374,6 +374,7 @@ returnError:
                     message.AddError(2,
                                      value &
                                      " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
