@@ -361,6 +361,7 @@ Public Class LORBEVANDispersePoints
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutFeatClass & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             mgparam = pArray.Element(2)
