@@ -566,6 +566,7 @@ Public Class LORBEVANDissolvePolygons
                 Else
                     'error
                     message.AddError(2, outputDS + " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
