@@ -375,6 +375,13 @@ Public Class RunnerToolsFromDensifyTests
     End Sub
 
     <Fact>
+    Public Sub EliminatePassesAnExpressionWithQuotedFieldNamesWhole()
+        Dim c = ValidRun("LORBEVANEliminate", NewFolder())
+        c.Args(3) = """POP"" < 10"
+        Assert.Equal("""POP"" < 10", Run("LORBEVANEliminate", c.Args).Recorded(4))
+    End Sub
+
+    <Fact>
     Public Sub EmptyChoicesTakeTheToolsDefaults()
         Dim d As String = NewFolder()
         Dim sOut As String = Win(Path.Combine(d, "out.shp"))

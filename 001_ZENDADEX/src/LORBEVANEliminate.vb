@@ -373,7 +373,9 @@ ProcessData:
       End If
       ' Quotes keep an expression with spaces as one command argument, so AREA < 10 is passed as
       ' "AREA < 10". An empty expression is passed as "".
-      Dim pSQLExp As String = Chr(34) & pGPValue.GetAsText & Chr(34)
+      ' Double quotes inside it, such as around field names, are escaped as \" so that they do not
+      ' end the quoted argument.
+      Dim pSQLExp As String = Chr(34) & Replace(pGPValue.GetAsText, Chr(34), "\" & Chr(34)) & Chr(34)
 
       ' Join field
       vParam = pArray.Element(4)
