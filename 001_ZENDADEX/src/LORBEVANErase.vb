@@ -352,6 +352,7 @@ CheckLicense:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outFCname & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
