@@ -303,6 +303,7 @@ Public Class LORBEVANFeaturesToEnvelopes
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, OutFeatureClassName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
