@@ -292,6 +292,7 @@ Public Class LORBEVANFeaturesToRectangles
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, strOutputFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
 
                 End If
             End If
