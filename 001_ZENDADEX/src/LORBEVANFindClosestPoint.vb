@@ -282,6 +282,7 @@ Sub Execute(ByVal paramvalues As IArray, ByVal trackcancel As ESRI.ArcGIS.esriSy
                 pGPUtilities.Delete(pGPValue)
             Else
                 message.AddError(2, strOutFeatureClasses & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                Exit Sub
             End If
         End If
 
