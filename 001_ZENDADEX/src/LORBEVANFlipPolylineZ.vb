@@ -302,9 +302,8 @@ Public Class LORBEVANFlipPolylineZ
                             pDEFCloned = pGPValueCloned
 
                             pDEFCloned.ShapeType = pInDEFClass.ShapeType
-                            ' The described output schema declares no Z or M, whatever the input
-                            ' carries.
-                            pDEFCloned.HasZ = False
+                            ' The described output schema keeps the input's Z and declares no M.
+                            pDEFCloned.HasZ = pInDEFClass.HasZ
                             pDEFCloned.HasM = False
 
                             pDETable = pDEFCloned
@@ -368,6 +367,7 @@ Public Class LORBEVANFlipPolylineZ
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, strOutputFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
 
                 End If
 
