@@ -47,6 +47,9 @@ Public Class InProcessToolsTests
         Assert.Equal(0, r.Code)
         Assert.Equal({ViennaLon, 15.0}, Doubles(sIn, "ET_Lon"))
         Assert.Equal({ViennaLat, 50.0}, Doubles(sIn, "ET_Lat"))
+        ' Only the written values are in degrees; the points are stored exactly as they were.
+        Dim first As Coordinate = NE.Shapefile.ReadAllGeometries(Local(sIn))(0).Coordinate
+        Assert.Equal({ViennaE, ViennaN}, {first.X, first.Y})
 
         Dim sDms As String = WriteShapefile(Path.Combine(sDir, "dms.shp"), pts, UTM33N)
         r = RunHost("LORBEVANPointCoordinates", sDms, "Degrees Minutes Seconds", "2", "true")

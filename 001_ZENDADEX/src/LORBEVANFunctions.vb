@@ -336,7 +336,7 @@ Module LORBEVANFunctions
             pFeature = pFCursor.NextFeature
 
             Do Until pFeature Is Nothing
-                pPoint = DirectCast(pFeature.Shape, IPoint)
+                pPoint = DirectCast(pFeature.ShapeCopy, IPoint)
 
                 If Not pPoint.IsEmpty Then
                     ' bSpatialRef was forced True for Dataset Units, so only degree output is ever

@@ -642,6 +642,12 @@ Namespace ESRI.ArcGIS.DataSourcesFile
                 ShapeValue = value
             End Set
         End Property
+
+        Public ReadOnly Property ShapeCopy As IGeometry Implements IFeature.ShapeCopy
+            Get
+                Return DirectCast(DirectCast(ShapeValue, IClone).Clone(), IGeometry)
+            End Get
+        End Property
     End Class
 
     ''' <summary>

@@ -317,6 +317,7 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Interface IFeature
         Inherits IObject
         Property Shape As IGeometry
+        ReadOnly Property ShapeCopy As IGeometry
     End Interface
 
     ''' <summary>Only declared as a variable's type by the tools; nothing makes one.</summary>
