@@ -191,6 +191,7 @@ Public Class LORBEVANGeneralize
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pOut_ClassName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             '---------------------------------------------------
