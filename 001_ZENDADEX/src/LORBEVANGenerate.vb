@@ -118,8 +118,8 @@ Public Class LORBEVANGenerate
 
                 'output dataset
                 pParameter = New GPParameter
-                pParameter.DataType = New DEWorkspaceType
-                pParameter.Value = New DEWorkspace
+                pParameter.DataType = New DEFeatureClassType
+                pParameter.Value = New DEFeatureClass
                 pParameter.Direction = esriGPParameterDirection.esriGPParameterDirectionOutput
                 pParameter.DisplayName = "Output Dataset"
                 pParameter.Enabled = True
@@ -345,11 +345,12 @@ Public Class LORBEVANGenerate
                                     pDEFeatureClass.ShapeType = esriGeometryType.esriGeometryPolygon
                                 ElseIf outputGeomType = "Line" Then
                                     pDEFeatureClass.ShapeType = esriGeometryType.esriGeometryPolyline
+                                Else
+                                    pDEFeatureClass.ShapeType = esriGeometryType.esriGeometryPolyline
                                 End If
 
                                 ' The index map in the comment on the parameter list must stay in
                                 ' step with the order of these reads.
-                                pDEFeatureClass.ShapeType = esriGeometryType.esriGeometryPolyline
                                 pDETable = pDEFeatureClass
                                 pDETable.Fields = clonePolys
 
