@@ -444,13 +444,14 @@ bye:
             'input overwrite enabled
             Dim gpSettings As IGeoProcessorSettings = CType(envMgr, IGeoProcessorSettings)
             ' With overwrite enabled, the existing output is deleted before the external command
-            ' runs. Otherwise an error is added, but execution continues.
+            ' runs. Otherwise an error is added and execution stops.
             If CType(pGPUtilities, IGPUtilities).Exists(pGPValue) Then
                 If gpSettings.OverwriteOutput Then
                     message.AddWarning(pOutputFC & " exists. It will be overwritten")
                     CType(pGPUtilities, IGPUtilities).Delete(pGPValue)
                 Else
                     message.AddError(2, pOutputFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             pParam = CType(pArray.Element(2), IGPParameter)
