@@ -359,6 +359,7 @@ Out:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOut & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
