@@ -369,6 +369,7 @@ Public Class LORBEVANLinesFromPointDirDist
                     Else
                         ' Warn the pGPUtilities.Exists. Overwrite is turned off.
                         message.AddError(2, outFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                        Exit Sub
                     End If
                 End If
             End With
