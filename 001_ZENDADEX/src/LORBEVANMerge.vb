@@ -64,6 +64,7 @@ Public Class LORBEVANMerge
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pOutput & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
