@@ -380,6 +380,7 @@ Public Class LORBEVANMergeMulti
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutname & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
