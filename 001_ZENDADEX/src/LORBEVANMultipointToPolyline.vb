@@ -270,6 +270,7 @@ Public Class LORBEVANMultipointToPolyline
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sInfc & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
