@@ -346,6 +346,7 @@ Public Class LORBEVANMultipointsToPoints
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pOutputFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
