@@ -292,6 +292,9 @@ Public Class LORBEVANNearFeature
                             pDEFc = InTable
 
                             RefTable = pGPUtilities.DecodeDETable(searchRefValue)
+                            If RefTable Is Nothing Then
+                                Return returnMessages
+                            End If
                             Dim pFields As IFields
                             pFields = RefTable.Fields
 
@@ -448,6 +451,7 @@ Public Class LORBEVANNearFeature
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutputPath & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
