@@ -372,6 +372,7 @@ Cleanup:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutFClass & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
