@@ -447,13 +447,14 @@ Public Class LORBEVANPerpendicularsToPolylines
 
             Dim pGPEnvMgr As IGeoProcessorSettings = envMgr
             ' When overwriting is enabled, the existing output is deleted before the run with a
-            ' warning. When it is disabled, only an error message is added here.
+            ' warning. When it is disabled, an error message is added and the tool stops.
             If pGPUtilities.Exists(pGPValue) Then
                 If pGPEnvMgr.OverwriteOutput Then
                     message.AddWarning(strOut & " exists. It will be overwritten")
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, strOut & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
