@@ -290,9 +290,9 @@ Public Class LORBEVANPointCoordinates
                     If Not pNewValue Is Nothing Then
                         pDEtable = pGPUtilities.DecodeDETable(pNewValue)
                         sUnits = pGPValue.GetAsText
+                        If Len(sUnits) = 0 Then sUnits = "Dataset Units"
                         pFields = pDEtable.Fields
-                        ' An empty units value matches none of these branches, so no fields are
-                        ' added for it here, even though Execute runs it as dataset units.
+                        ' An empty units value is treated as dataset units here, as Execute runs it.
                         If sUnits = "Dataset Units" Then
                             iFound = pFields.FindField("ET_X")
                             ' Fields are only added when missing, so repeated validation or a
