@@ -282,8 +282,9 @@ Public Class LORBEVANPointGridExtents
                                 Dim pOutVal As ESRI.ArcGIS.Geodatabase.IGPValue = CType(pEnvelope, ESRI.ArcGIS.Geodatabase.IGPValue)
                                 pGPUtilities.PackGPValue(pOutVal, pExtentParam)
                                 ' Validation runs again after parameter 6 changes, so its message
-                                ' reflects the new extent. This replaces the whole message set.
-                                pMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
+                                ' reflects the new extent. Only the message for parameter 6 is replaced.
+                                Dim pNewMessages As ESRI.ArcGIS.Geodatabase.IGPMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
+                                pMessages.Replace(6, pNewMessages.GetMessage(6))
                             End If
                         End If
                     ElseIf i = 6 Then
@@ -317,6 +318,7 @@ Public Class LORBEVANPointGridExtents
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOut & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
