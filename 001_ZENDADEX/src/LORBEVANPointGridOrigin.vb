@@ -320,9 +320,11 @@ Public Class LORBEVANPointGridOrigin
                                     pGPUtilities.PackGPValue(pGPValueXorig, pParaXOrig)
                                     pGPUtilities.PackGPValue(pGPValueYorig, pParaYOrig)
                                     ' Validation runs again so the messages match the X and Y
-                                    ' values just filled in. This replaces the whole message set
-                                    ' built so far.
-                                    pGPMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
+                                    ' values just filled in. Only the X and Y messages are taken
+                                    ' from it; the rest of the message set built so far stays.
+                                    Dim pGPMessagesXY As IGPMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
+                                    pGPMessages.Replace(8, pGPMessagesXY.GetMessage(8))
+                                    pGPMessages.Replace(9, pGPMessagesXY.GetMessage(9))
                                 End If
                             End If
                         Case 8 'xorigin
@@ -442,9 +444,9 @@ Public Class LORBEVANPointGridOrigin
                     ' The extra parentheses make VB pass the argument by value.
                     pGPUtilities.Delete((pGPValue))
                 Else
-                    ' This only adds an error message. The code below still goes on to build and
-                    ' run the command.
+                    ' This adds an error message and stops before the command is built and run.
                     message.AddError(2, outputTable & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
