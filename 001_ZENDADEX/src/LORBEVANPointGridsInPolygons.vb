@@ -406,7 +406,7 @@ Public Class LORBEVANPointGridsInPolygons
 
                             Dim pOutDEFClass As IDEFeatureClass
                             pOutDEFClass = gpValue4
-                            pOutDEFClass.ShapeType = esriGeometryType.esriGeometryPolygon
+                            pOutDEFClass.ShapeType = esriGeometryType.esriGeometryPoint
 
                             Dim outDETable As IDETable
 
@@ -483,6 +483,7 @@ Public Class LORBEVANPointGridsInPolygons
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outPutString & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
