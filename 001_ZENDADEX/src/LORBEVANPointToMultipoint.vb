@@ -376,7 +376,7 @@ Public Class LORBEVANPointToMultipoint
                             Dim pFeatureclass As IDEFeatureClass
                             pFeatureclass = pOutputGPValue
 
-                            pFeatureclass.ShapeType = esriGeometryType.esriGeometryPolyline
+                            pFeatureclass.ShapeType = esriGeometryType.esriGeometryMultipoint
 
                             If Not Z_ValueField_FieldIndex = -1 Then
                                 pFeatureclass.HasZ = True
@@ -442,6 +442,7 @@ Public Class LORBEVANPointToMultipoint
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, environmentsPath + " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
