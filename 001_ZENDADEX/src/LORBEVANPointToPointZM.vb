@@ -298,17 +298,17 @@ Public Class LORBEVANPointToPointZM
 
 
 
-                            ' The Z and M names are read from pArray, the array that was
-                            ' validated in place above. The Z name read here decides HasZ, and
+                            ' The Z and M names are read from paramvalues, the values passed
+                            ' in for validation. The Z name read here decides HasZ, and
                             ' the M name at 274 decides HasM.
-                            paramZ = CType(pArray.Element(2), IGPParameter)
+                            paramZ = CType(paramvalues.Element(2), IGPParameter)
                             pFieldValue = CType(pGPUtilities, IGPUtilities).UnpackGPValue(paramZ)
                             pFieldMName = pFieldValue.GetAsText
 
                             Dim indexZ As Integer = pNewFieldsEdit.FindField(pFieldMName)
 
 
-                            paramM = CType(pArray.Element(3), IGPParameter)
+                            paramM = CType(paramvalues.Element(3), IGPParameter)
                             pInputVal = CType(pGPUtilities, IGPUtilities).UnpackGPValue(paramM)
                             pFieldZName = pInputVal.GetAsText
                             Dim indexM As Integer = pNewFieldsEdit.FindField(pFieldZName)
@@ -402,6 +402,7 @@ Public Class LORBEVANPointToPointZM
                     CType(pGPUtilities, IGPUtilities).Delete(pGPValue)
                 Else
                     message.AddError(2, outputName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
