@@ -485,6 +485,7 @@ Public Class LORBEVANPointToPolyline
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutputFeatureClass & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             'Getting the Polyline ID Field Value
