@@ -203,9 +203,9 @@ Public Class LORBEVANPointsAlongPolylines
               pInputParam = paramvalues.Element(0)
               pInputGPVal = pGPUtilities.UnpackGPValue(pInputParam)
               pInputFC = pGPUtilities.DecodeDETable(pInputGPVal)
-              ' Exit For ends the whole loop, so the negative-value checks on parameters 2 and 4
-              ' are skipped whenever the input cannot be decoded.
-              If pInputFC Is Nothing Then Exit For
+              ' Continue For skips only the rest of the output checks, so the negative-value checks
+              ' on parameters 2 and 4 still run when the input cannot be decoded.
+              If pInputFC Is Nothing Then Continue For
               Dim pInputFields As IFieldsEdit
               Dim pInFeatureClass As IDEFeatureClass
               'Get the fields of the input feature class
@@ -335,6 +335,7 @@ Public Class LORBEVANPointsAlongPolylines
           pGPUtilities.Delete(pGPValue)
         Else
           message.AddError(2, strOutputFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+          Exit Sub
         End If
       End If
 
