@@ -261,7 +261,7 @@ Public Class LORBEVANPointsToClusterPolygonsC
                                 ' later tools see the output schema before the tool runs.
                                 pNewGPValue = pClone2.Clone
                                 pDEFeatureClass = pNewGPValue
-                                pDEFeatureClass.ShapeType = esriGeometryType.esriGeometryPoint
+                                pDEFeatureClass.ShapeType = esriGeometryType.esriGeometryPolygon
                                 pDETable = pDEFeatureClass
                                 pDETable.Fields = pNewFields
                                 pNewGPValue = pDETable
