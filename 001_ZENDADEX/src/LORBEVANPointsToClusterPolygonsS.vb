@@ -261,7 +261,7 @@ Public Class LORBEVANPointsToClusterPolygonsS
 
                             Dim pDEFeatureClass1 As IDEFeatureClass
                             pDEFeatureClass1 = CType(pGPValueOut_Temp, IDEFeatureClass)
-                            pDEFeatureClass1.ShapeType = esriGeometryType.esriGeometryPoint
+                            pDEFeatureClass1.ShapeType = esriGeometryType.esriGeometryPolygon
                             pDETable = CType(pDEFeatureClass1, IDETable)
                             pDETable.Fields = pOutFields
                             pGPValueOut_Temp = CType(pDETable, IGPValue)
@@ -329,6 +329,7 @@ l1:
                     CType(pGPUtilities, IGPUtilities).Delete(pGPValue)
                 Else
                     message.AddError(2, sOutFeatureClass & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
