@@ -446,6 +446,7 @@ Public Class LORBEVANPointsToPieSegments
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pOutDS & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
