@@ -269,12 +269,12 @@ As IGPMessages Implements IGPFunction.Validate
             End If
 
             t = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
-            ' Parameter index 3 is read as attr1 and index 4 as attr2. attr1 is the name later
+            ' Parameter index 4 is read as attr1 and index 5 as attr2. attr1 is the name later
             ' tested for HasZ, and attr2 the one tested for HasM.
-            param2 = DirectCast(paramvalues.[Element](3), IGPParameter)
+            param2 = DirectCast(paramvalues.[Element](4), IGPParameter)
             Dim gpvAttr1 As IGPValue = pGPUtilities.UnpackGPValue(param2)
             Dim attr1 As String = gpvAttr1.GetAsText()
-            Dim param1 As IGPParameter = DirectCast(paramvalues.[Element](4), IGPParameter)
+            Dim param1 As IGPParameter = DirectCast(paramvalues.[Element](5), IGPParameter)
             Dim gpvAttr2 As IGPValue = pGPUtilities.UnpackGPValue(param1)
             Dim attr2 As String = gpvAttr2.GetAsText()
             ' Only index 0 (which sets inPath0) and index 1 (which derives the output schema) do
@@ -473,6 +473,7 @@ As IGPMessages Implements IGPFunction.Validate
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outputShapepath + " " + "exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
