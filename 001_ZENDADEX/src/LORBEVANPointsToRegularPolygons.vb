@@ -409,6 +409,7 @@ Public Class LORBEVANPointsToRegularPolygons
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pBufferFC_FC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
