@@ -316,6 +316,7 @@ Public Class LORBEVANPolygonToMaxInscribedCircles
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, (outputFClassName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options"))
+                    Exit Sub
                 End If
             End If
 
