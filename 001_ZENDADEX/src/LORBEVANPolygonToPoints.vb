@@ -203,6 +203,8 @@ Public Class LORBEVANPolygonToPoints
             Dim GPV As IGPValue = pGPUtilities.UnpackGPValue(pTempParam)
             gpBoolean = CType(GPV, IGPBoolean)
             Dim blnkeep_Z As Boolean = gpBoolean.Value
+            Dim blnkeep_M As Boolean = CType(pGPUtilities.UnpackGPValue(paramvalues.Element(6)), IGPBoolean).Value
+            sOption = pGPUtilities.UnpackGPValue(paramvalues.Element(2)).GetAsText
 
 
             For i As Integer = 0 To pArray.Count - 1
@@ -295,9 +297,8 @@ Public Class LORBEVANPolygonToPoints
                                 fieldADD.Type = esriFieldType.esriFieldTypeInteger
                                 pComFields.AddField(fieldADD)
                             End If
-                            ' sOption is assigned when the loop reaches index 2, after this index,
-                            ' so this reads the value kept from the previous Validate call. On the
-                            ' first call it is empty and the vertex fields are not added.
+                            ' sOption is read from index 2 before the loop, so this uses the
+                            ' option of the current Validate call.
                             If sOption = "Vertex" Then
                                 count0 = pComFields.FindField("ET_ORDER")
                                 If count0 = -1 Then
@@ -335,7 +336,7 @@ Public Class LORBEVANPolygonToPoints
                                 If Not blnkeep_Z Then pFeatureClassOut.HasZ = False
                             End If
                             If pDEFeatureClassIN.HasM Then
-                                If Not blnkeep_Z Then pFeatureClassOut.HasM = False
+                                If Not blnkeep_M Then pFeatureClassOut.HasM = False
                             End If
                             ' The output is always a point class, whatever option is chosen.
                             pFeatureClassOut.ShapeType = esriGeometryType.esriGeometryPoint
@@ -402,6 +403,7 @@ Public Class LORBEVANPolygonToPoints
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, TextValue & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
             pParam = pArray.Element(2)
