@@ -304,6 +304,7 @@ Public Class LORBEVANPolygonToPolyline
                 pGPValue = pGPUtilities.UnpackGPValue(pGPValue)
             End If
             Dim sOutputDataset As String = pGPValue.GetAsText
+            Dim pOutputGPValue As IGPValue = pGPValue
             'keep z
             pGPParam = pArray.Element(2)
             pGPValue = pGPParam.Value
@@ -322,12 +323,13 @@ Public Class LORBEVANPolygonToPolyline
             Dim bKeepM As Boolean = pBoolean.Value
             'overwrite
             Dim pEnvMrg As IGeoProcessorSettings = envMgr
-            If pGPUtilities.Exists(pGPValue) Then
+            If pGPUtilities.Exists(pOutputGPValue) Then
                 If pEnvMrg.OverwriteOutput = True Then
                     message.AddWarning(sOutputDataset & " exists. It will be overwritten")
-                    pGPUtilities.Delete(pGPValue)
+                    pGPUtilities.Delete(pOutputGPValue)
                 Else
                     message.AddError(2, sOutputDataset & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             Dim bResult As Boolean
