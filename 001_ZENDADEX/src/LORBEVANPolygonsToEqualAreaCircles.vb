@@ -268,6 +268,7 @@ Public Class LORBEVANPolygonsToEqualAreaCircles
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outputFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             Dim success As Boolean
