@@ -267,6 +267,7 @@ Public Class LORBEVANPolylineToMultipoint
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outDSName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
