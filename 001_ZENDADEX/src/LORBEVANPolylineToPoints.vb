@@ -337,9 +337,9 @@ Public Class LORBEVANPolylineToPoints
                                 oFieldsEditClone.AddField(oField)
                             End If
 
-                            ' sOption is only assigned at index 2, later in this same loop. So
-                            ' here it holds the option seen on an earlier Validate call, and it
-                            ' stays empty until the first pass has run.
+                            ' Index 2 is only reached later in this same loop, so the current
+                            ' option is read from paramvalues here.
+                            sOption = pGPUtilities.UnpackGPValue(paramvalues.Element(2)).GetAsText
                             If sOption = "Vertex" Or sOption = "Node" Then
                                 fieldIndex = oFieldsEditClone.FindField("ET_ORDER")
                                 If fieldIndex = -1 Then
@@ -447,6 +447,7 @@ Public Class LORBEVANPolylineToPoints
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, FCName + " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Try
                 End If
             End If
 
