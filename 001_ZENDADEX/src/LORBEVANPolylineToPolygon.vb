@@ -264,6 +264,7 @@ Public Class LORBEVANPolylineToPolygon
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outFClass & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             '------------------------------------------------------------------------------------------
