@@ -450,6 +450,7 @@ Public Class LORBEVANRandomPointsInPolygons
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sFCOut & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
