@@ -416,6 +416,7 @@ Nxt:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, inputFeaturesLayerStr & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
@@ -460,7 +461,7 @@ Nxt:
             End If
 
             If Not pGPValue.IsEmpty Then
-                dMinDistanceFromEnds = CInt(pGPValue.GetAsText())
+                dMinDistanceFromEnds = CDbl(pGPValue.GetAsText())
             End If
             Dim stMinDistanceFromEndsFld As String = ""
             'Field for distance from ends
