@@ -556,6 +556,7 @@ QUIT_PROCEDURE:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outFilePath & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
             '
@@ -631,9 +632,9 @@ QUIT_PROCEDURE:
                         fieldName = outFieldName.GetAsText()
                         ' The key for the row's own source name is still present here, because it
                         ' is only removed further down. The new name is compared
-                        ' case-insensitively against every current field name and against names
+                        ' case-insensitively against every other current field name and against names
                         ' already assigned by earlier rows.
-                        If dictType.ContainsKey(UCase(fieldName)) Then
+                        If UCase(fieldName) <> UCase(inputName) AndAlso dictType.ContainsKey(UCase(fieldName)) Then
                             message.AddError(2, fieldName & " Duplicate field name!!")
                             Return
                         End If
