@@ -343,6 +343,7 @@ Public Class LORBEVANRemoveDuplicates
                 Else
                     message.AddError(2, sOutput & " exists. If you want to " & _
                                     "overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
