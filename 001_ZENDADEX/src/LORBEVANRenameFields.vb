@@ -528,6 +528,7 @@ Public Class LORBEVANRenameFields
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, in_fc_name & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
 
             End If
