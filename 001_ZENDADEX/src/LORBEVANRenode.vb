@@ -363,14 +363,14 @@ Public Class LORBEVANRenode
             Dim sFout As String = pGPValue.GetAsText
             Dim pGeoSettings As IGeoProcessorSettings = CType(envMgr, IGeoProcessorSettings)
             ' An existing output is deleted only when the Geoprocessing Options allow overwriting.
-            ' Otherwise an error is added, but execution continues and the command below is still
-            ' built and run.
+            ' Otherwise an error is added and the tool stops without running the command below.
             If pGPUtilities.Exists(pGPValue) Then
                 If pGeoSettings.OverwriteOutput = True Then
                     message.AddWarning(sFout & " exists. It will be overwritten")
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sFout & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             pParam = pArray.Element(2)
@@ -384,6 +384,7 @@ Public Class LORBEVANRenode
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sFout2 & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             Dim sErrHint As String = "Check log file for details."
