@@ -328,6 +328,7 @@ ValidateCleanup:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outName + " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
