@@ -308,6 +308,7 @@ Public Class LORBEVANShapeToShapeZ
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
