@@ -313,6 +313,7 @@ noderro:
             pGPUtilities.Delete(pGPValue)
           Else
             message.AddError(2, sOutput & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+            Return
           End If
         End If
 
