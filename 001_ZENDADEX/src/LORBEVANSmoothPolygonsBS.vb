@@ -350,6 +350,7 @@ Public Class LORBEVANSmoothPolygonsBS
 
                 Else
                     message.AddError(2, outputFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
             ' Short is enough here because the domains cap smoothness at 20 and freedom at 10.
