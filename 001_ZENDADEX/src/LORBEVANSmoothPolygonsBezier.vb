@@ -360,6 +360,7 @@ Public Class LORBEVANSmoothPolygonsBezier
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pOutputFeatureClassName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
