@@ -343,6 +343,7 @@ Public Class LORBEVANSmoothPolygonsTS
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outputfc + " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
