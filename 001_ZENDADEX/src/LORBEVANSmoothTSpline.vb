@@ -395,6 +395,7 @@ BailOutOfLoop:
                     CType(pGPUtilities, IGPUtilities).Delete(pGPValue)
                 Else
                     message.AddError(2, outFCName + " " + "exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
