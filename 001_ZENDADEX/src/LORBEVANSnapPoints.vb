@@ -414,6 +414,7 @@ Implements IGPFunction, IGPToolBackground
                     pGPUtilities.Delete(pInputValue)
                 Else
                     message.AddError(2, pOutputFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
