@@ -385,6 +385,7 @@ Public Class LORBEVANSnapPolygons
                     CType(pGPUtilities, IGPUtilities2).Delete(pGPValue)
                 Else
                     message.AddError(2, outFeatureClass & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
