@@ -428,6 +428,7 @@ Public Class LORBEVANSnapPolylines
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, p_out_error_point_compare & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
