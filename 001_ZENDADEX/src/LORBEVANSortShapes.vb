@@ -286,7 +286,7 @@ Public Class LORBEVANSortShapes
                             End If
                             Dim pTFields1 As IFields = CType(pTFields, IFields)
                             pNewFields = ET_ConvertToPGDBFields2(pTFields1)
-                        Else
+                        ElseIf Not String.IsNullOrEmpty(sOut) Then
                             pGPMsgs.ReplaceError(i, 2, pParam.DisplayName & " Unsupported output workspace")
                             Exit For
                         End If
@@ -347,6 +347,7 @@ Public Class LORBEVANSortShapes
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutput & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
