@@ -336,6 +336,7 @@ Public Class LORBEVANSpatialJoin
                                 Dim outDeFC As IDEFeatureClass = CType(outputDeTable, IDEFeatureClass)
 
                                 Dim deJoinTable As IDETable = pGPUtilities.DecodeDETable(pGPValue1)
+                                If deJoinTable Is Nothing Then Continue For
                                 Dim joinFields As IFields = deJoinTable.Fields
 
                                 ' Build the field map.
@@ -589,6 +590,7 @@ endloop:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, strOutput & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
