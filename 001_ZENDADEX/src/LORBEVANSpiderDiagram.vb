@@ -292,6 +292,7 @@ Public Class LORBEVANSpiderDiagram
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, _Out_FC_Path + " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
