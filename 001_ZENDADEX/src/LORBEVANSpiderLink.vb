@@ -380,6 +380,7 @@ Public Class LORBEVANSpiderLink
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, strOutputFeatureClass & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             pParameter = pArray.Element(3)
