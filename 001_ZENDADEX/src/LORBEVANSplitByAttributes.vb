@@ -217,10 +217,10 @@ Public Class LORBEVANSplitByAttributes
             Dim strFunctionName As String = "SplitByAttributes"
             Dim strInFC As String = """" & UsedInGP.ET_GetDatasetPath(pFeatureClass) & """"
             Dim strOutWS As String = """" & strWorkspace & """"
-            ' Only the input path and the workspace are wrapped in quotes. The field name and
-            ' prefix are passed bare, and an empty prefix leaves a trailing space. Example:
-            ' SplitByAttributes "C:\data\roads.shp" "C:\out" TYPE rd_
-            Dim strCmd As String = strFunctionName & " " & strInFC & " " & strOutWS & " " & strNameField & " " & strPrefix
+            ' The input path, the workspace and a non-empty prefix are wrapped in quotes. The field
+            ' name is passed bare, and an empty prefix leaves a trailing space. Example:
+            ' SplitByAttributes "C:\data\roads.shp" "C:\out" TYPE "rd_"
+            Dim strCmd As String = strFunctionName & " " & strInFC & " " & strOutWS & " " & strNameField & " " & If(strPrefix = "", strPrefix, """" & strPrefix & """")
             ' The split itself runs inside LORBEVAN_RunFunction. This tool only learns pass or fail,
             ' and the details go to its log.
             Dim bolRUN As Boolean = LORBEVAN_RunVELVONO.LORBEVAN_RunFunction(strCmd)
