@@ -413,6 +413,7 @@ Public Class LORBEVANSplitByLocation
             pGPValue = pParameter.Value
             If TypeOf pGPValue Is ESRI.ArcGIS.Geodatabase.IGPVariable Then pGPValue = pGPUtilities.UnpackGPValue(pGPValue)
             sOutPrefix = pGPValue.GetAsText
+            If sOutPrefix.Contains(" ") Then sOutPrefix = """" & sOutPrefix & """"
 
             'Message that points to the log file
             pMsgHere = "Check log file for details."
@@ -431,8 +432,8 @@ Public Class LORBEVANSplitByLocation
             sOutput = """" & sWorkspace & """"
 
             ' Argument order is tool, input, clip, workspace, name field, prefix. The name field
-            ' and prefix are added without quotes. An empty prefix still leaves the separating
-            ' space at the end.
+            ' is added without quotes; the prefix is quoted only when it contains a space. An
+            ' empty prefix still leaves the separating space at the end.
             sCombine = sTool & " " & sInput & " " & sCLip & " " & sOutput & " " & sInputName & " " & sOutPrefix
 
             'Call LORBEVAN_RunFunction from LORBEVAN_RunVELVONO
