@@ -516,8 +516,10 @@ Public Class LORBEVANSplitPolylines
                                                             pValueTable.SetValue(rowIterator, 2, pGPString)
                                                         End If
                                                     End If
-                                                    pGPString.Value = ""
-                                                    pValueTable.SetValue(rowIterator, 2, pGPString)
+                                                    If update_type <> "RangeContinuous" And update_type <> "RangeAddress" Then
+                                                        pGPString.Value = ""
+                                                        pValueTable.SetValue(rowIterator, 2, pGPString)
+                                                    End If
 
                                                 End If 'Update type
                                             End If
@@ -595,6 +597,7 @@ Public Class LORBEVANSplitPolylines
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
@@ -716,7 +719,7 @@ Public Class LORBEVANSplitPolylines
                                             ' so it gets no rule of its own. A later row whose
                                             ' field was already used as a pair is skipped by the
                                             ' ContainsKey test above.
-                                            pRulesDict.Add(Pair, "Pair")
+                                            pRulesDict(Pair) = "Pair"
                                             If pRules.ContainsKey(Pair) Then
                                                 pRules.Remove(Pair)
                                             End If
