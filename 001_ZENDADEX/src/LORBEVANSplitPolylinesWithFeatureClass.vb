@@ -532,8 +532,10 @@ Public Class LORBEVANSplitPolylinesWithFeatureClass
                                                                 totTable.SetValue(n, 2, pOutString)
                                                             End If
                                                         End If
-                                                        pOutString.Value = ""
-                                                        totTable.SetValue(n, 2, pOutString)
+                                                        If Symbol_Out <> "RangeContinuous" And Symbol_Out <> "RangeAddress" Then
+                                                            pOutString.Value = ""
+                                                            totTable.SetValue(n, 2, pOutString)
+                                                        End If
                                                     End If
                                                 End If
                                             End If
@@ -688,7 +690,7 @@ Public Class LORBEVANSplitPolylinesWithFeatureClass
                                         ' gets no separate rule.
                                         If dictFieldsRules.ContainsKey(fieldOut) Then
                                             dictFieldsRules(fieldOut) = aggrStat
-                                            dictFieldsRulesO.Add(ttsField_Out, "Pair")
+                                            dictFieldsRulesO(ttsField_Out) = "Pair"
                                             If dictFieldsRules.ContainsKey(ttsField_Out) Then
                                                 dictFieldsRules.Remove(ttsField_Out)
                                             End If
