@@ -472,6 +472,7 @@ EndLoop:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pGPOutFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
