@@ -410,6 +410,7 @@ Public Class LORBEVANStationLines
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutPath & " " & "exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
