@@ -413,6 +413,7 @@ Public Class LORBEVANStationPoints
                                      " exists. If you want to overwrite" & _
                                      " output, please change the setting" & _
                                      " in Geoprocessing Options")
+                    Return
                 End If
             End If
             'GET STATION DISTANCE
