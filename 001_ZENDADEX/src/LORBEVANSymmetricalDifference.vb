@@ -340,6 +340,7 @@ Public Class LORBEVANSymmetricalDifference
                 Else
                     message.AddError(2, pOutFC_Path & " exists. If you want to overwrite output, " & _
                                         "please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
