@@ -170,13 +170,14 @@ Public Class LORBEVANThinPoints
             GPSets = envMgr
 
             ' Overwriting depends on the environment's OverwriteOutput setting. When it is off,
-            ' only an error message is added.
+            ' an error message is added and the tool stops.
             If pGPUtilities.Exists(pGPValue) Then
                 If GPSets.OverwriteOutput Then
                     message.AddWarning(outputPath & " exists. It will be overwritten")
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outputPath & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
             'Get the Tolerance value
@@ -201,6 +202,7 @@ Public Class LORBEVANThinPoints
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, LinkPath & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
