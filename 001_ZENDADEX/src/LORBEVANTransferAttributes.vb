@@ -336,6 +336,7 @@ Public Class LORBEVANTransferAttributes
 
                         ' get the reference table
                         Dim referenceTable As IDETable = pGPUtilities.DecodeDETable(pInputGPValue_s)
+                        If referenceTable Is Nothing Then GoTo CleanUpValidate
 
                         ' get the fields collections
                         Dim OutFields As IFieldsEdit = inputTable.Fields
@@ -361,6 +362,7 @@ Public Class LORBEVANTransferAttributes
                         Dim fieldTransferMeth As String = String.Empty
                         Dim fields As New Dictionary(Of String, String)
                         For i2 As Integer = 0 To outTransferFields.RecordCount - 1
+                            If i2 >= outTransferFields.RecordCount Then Exit For
                             pGPValueField = outTransferFields.GetValue(i2, 0)
 
                             If Not (pGPValueField.IsEmpty) Then
@@ -409,6 +411,7 @@ Public Class LORBEVANTransferAttributes
                                     ' remove duplicates
                                     If fields.ContainsKey(fieldName) Then
                                         outTransferFields.RemoveRecord(i2)
+                                        i2 -= 1
                                     Else
                                         fields.Add(fieldName, fieldTransferMeth)
                                     End If
@@ -416,6 +419,7 @@ Public Class LORBEVANTransferAttributes
                                 Else
                                     ' non-existent fields
                                     outTransferFields.RemoveRecord(i2)
+                                    i2 -= 1
                                 End If
                             End If
                         Next i2
@@ -558,6 +562,7 @@ CleanUpValidate:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outFeatureClassName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
 
             End If
