@@ -343,7 +343,7 @@ Public Class LORBEVANTransferPolylineAttributes
                                             ' or PGDB conversion, and only the field name and type
                                             ' are copied from the source.
                                             Dim target_idx As Integer = newFields.FindField(tmpfldName)
-                                            If target_idx = -1 Then
+                                            If target_idx = -1 AndAlso SourceDETable.Fields.FindField(tmpfldName) <> -1 Then
                                                 Dim tmpidx As Integer = SourceDETable.Fields.FindField(tmpfldName)
                                                 pField = SourceDETable.Fields.Field(tmpidx)
                                                 Dim newField As IFieldEdit2 = New Field
@@ -482,6 +482,7 @@ Public Class LORBEVANTransferPolylineAttributes
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pTargetFeatureName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             gpParam = pArray.Element(3)
