@@ -322,10 +322,10 @@ Public Class LORBEVANUngenerate
             outTable = Chr(34) & outputFile & Chr(34)
             ' The runner parses arguments by position: command, quoted input path, quoted output
             ' path, delimiter, attributes flag, envelope flag, precision. Reordering breaks it.
-            ' The delimiter is the literal character, so Comma with attributes, no envelopes and
-            ' precision 6 gives: Ungenerate "C:\d\in.shp" "C:\d\out.txt" , True False 6. Space or
-            ' Tab appears only as whitespace between the separators.
-            Dim command As String = cmd & " " & inputFC & " " & outTable & " " & strOGTXT & " " & CStr(exportAttributesValue) & " " & CStr(exportOnlyEnvelopeValue) & " " & CStr(coordinatePss)
+            ' The delimiter is the literal character in quotes, so Comma with attributes, no envelopes and
+            ' precision 6 gives: Ungenerate "C:\d\in.shp" "C:\d\out.txt" "," True False 6. The quotes
+            ' keep a Space or Tab delimiter as its own argument.
+            Dim command As String = cmd & " " & inputFC & " " & outTable & " " & Chr(34) & strOGTXT & Chr(34) & " " & CStr(exportAttributesValue) & " " & CStr(exportOnlyEnvelopeValue) & " " & CStr(coordinatePss)
             retVal = LORBEVAN_RunVELVONO.LORBEVAN_RunFunction(command)
             ' The runner reports only success or failure. Details are in its log, which is why the
             ' error text points there.
