@@ -162,6 +162,7 @@ Public Class LORBEVANUniformPointsInPolygons
                 Dim pGPFieldDomain As IGPFieldDomain = New GPFieldDomain
                 pGPFieldDomain.AddType(esriFieldType.esriFieldTypeDouble)
                 pGPFieldDomain.AddType(esriFieldType.esriFieldTypeSmallInteger)
+                pGPFieldDomain.AddType(esriFieldType.esriFieldTypeInteger)
                 pParam.Domain = pGPFieldDomain
                 pParam.Value = New [Field]
                 pParam.Direction = esriGPParameterDirection.esriGPParameterDirectionInput
@@ -448,6 +449,7 @@ invalid:
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 
