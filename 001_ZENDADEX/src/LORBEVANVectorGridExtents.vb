@@ -289,6 +289,11 @@ Public Class LORBEVANVectorGridExtents
                                 ' Validation runs again after parameter 6 has been changed, so the
                                 ' returned messages are based on the updated extent.
                                 pMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
+                                For j As Integer = 2 To 3
+                                    Dim pSizeValue As IGPValue = pGPUtilities.UnpackGPValue(paramvalues.Element(j))
+                                    Dim pSizeParameter As IGPParameter = pArray.Element(j)
+                                    If Not pSizeValue.IsEmpty AndAlso CDbl(pSizeValue.GetAsText()) < 0 Then pMessages.ReplaceError(j, 2, pSizeParameter.DisplayName & ":  Negative values are not allowed!")
+                                Next
                             End If
                         End If
                     ElseIf i = 6 Then
@@ -332,6 +337,7 @@ Public Class LORBEVANVectorGridExtents
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sGrid & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
             pGPParameter = pArray.Element(1)
