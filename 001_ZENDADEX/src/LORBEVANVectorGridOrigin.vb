@@ -403,10 +403,12 @@ Public Class LORBEVANVectorGridOrigin
                                     pGPValOriginY.SetAsText(pExtent.LowerLeft.Y.ToString)
                                     pGPUtilities.PackGPValue(pGPValOriginX, pOriginX)
                                     pGPUtilities.PackGPValue(pGPValOriginY, pOriginY)
-                                    ' Validation runs again after the origin values are packed, so
-                                    ' the returned messages describe the origins just filled in
-                                    ' rather than the values typed before.
-                                    pMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
+                                    ' Validation runs again after the origin values are packed, and
+                                    ' the origin messages are taken from it so they describe the
+                                    ' origins just filled in rather than the values typed before.
+                                    Dim pOriginMessages As IGPMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
+                                    pMessages.Replace(8, pOriginMessages.GetMessage(8))
+                                    pMessages.Replace(9, pOriginMessages.GetMessage(9))
                                 End If
                             End If 'If Not pGPValue.IsEmpty Then
                         Case 8 ' Origin X
@@ -464,6 +466,7 @@ Public Class LORBEVANVectorGridOrigin
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pSavePath & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Return
                 End If
             End If
 
