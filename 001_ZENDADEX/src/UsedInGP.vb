@@ -141,25 +141,25 @@ Module UsedInGP
             For i = 0 To pFields.FieldCount - 1
                 pField = pFields.Field(i)
                 fieldName = pField.Name
-                ' dBASE field names hold at most ten characters, so longer names are cut to ten
-                ' and checked against the names already given out.
+                ' dBASE field names hold at most ten characters, so longer names are cut to ten,
+                ' and every name is checked against the names already given out.
                 If Len(fieldName) > 10 Then
                     shortName = Left(fieldName, 10)
-                    If nameDic.ContainsKey(shortName) Then
-                        m = 1
-                        Do While nameDic.ContainsKey(shortName)
-                            ' Eight characters plus the counter keep the name at ten. For example,
-                            ' POPULATION2010 becomes POPULATION, and a later POPULATION2020
-                            ' becomes POPULATI1. The loop stops after 98 tries.
-                            shortName = Left(fieldName, 8) & m
-                            If InStr(shortName, ".") <> 0 Then shortName = Replace(shortName, ".", "_")
-                            m += 1
-                            If m > 98 Then Exit Do
-                        Loop
-                    End If
                 Else
                     shortName = fieldName
-                    If InStr(shortName, ".") <> 0 Then shortName = Replace(shortName, ".", "_")
+                End If
+                If InStr(shortName, ".") <> 0 Then shortName = Replace(shortName, ".", "_")
+                If nameDic.ContainsKey(shortName) Then
+                    m = 1
+                    Do While nameDic.ContainsKey(shortName)
+                        ' Eight characters plus the counter keep the name at ten. For example,
+                        ' POPULATION2010 becomes POPULATION, and a later POPULATION2020
+                        ' becomes POPULATI1. The loop stops after 98 tries.
+                        shortName = Left(fieldName, 8) & m
+                        If InStr(shortName, ".") <> 0 Then shortName = Replace(shortName, ".", "_")
+                        m += 1
+                        If m > 98 Then Exit Do
+                    Loop
                 End If
                 If Not nameDic.ContainsKey(shortName) Then nameDic.Add(shortName, "1")
 
