@@ -504,6 +504,7 @@ Public Class LORBEVANAllocate
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pOutName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             'output selected center points feature class
@@ -520,6 +521,7 @@ Public Class LORBEVANAllocate
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pOutCentersName & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             'number of facilities to be selected (value)

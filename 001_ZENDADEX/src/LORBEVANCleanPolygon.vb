@@ -370,6 +370,7 @@ Public Class LORBEVANCleanPolygon
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, OverlapFeatureClass & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 

@@ -170,6 +170,7 @@ Public Class LORBEVANConnectUnstructuredPoints
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, pOutFeature & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
 
                 End If
             End If

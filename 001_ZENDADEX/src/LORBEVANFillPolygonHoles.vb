@@ -307,6 +307,7 @@ Public Class LORBEVANFillPolygonHoles
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutFile & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 

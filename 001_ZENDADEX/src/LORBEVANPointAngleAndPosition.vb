@@ -474,6 +474,7 @@ Public Class LORBEVANPointAngleAndPosition
                         pGPUtilities.Delete(pGPValue)
                     Else
                         message.AddError(2, outputFC & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                        Exit Sub
                     End If
                 End If
             End With

@@ -488,6 +488,7 @@ ExitValidate:
           pGPUtilities.Delete(pGPValue)
         Else
           message.AddError(2, OutputFCname + " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+          Exit Sub
         End If
       End If
 
@@ -514,6 +515,7 @@ ExitValidate:
           pGPUtilities.Delete(pGPValue)
         Else
           message.AddError(2, ls_labels + " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+          Exit Sub
         End If
       End If
 

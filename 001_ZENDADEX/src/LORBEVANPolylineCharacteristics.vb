@@ -413,6 +413,7 @@ Public Class LORBEVANPolylineCharacteristics
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, sOutput & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
 

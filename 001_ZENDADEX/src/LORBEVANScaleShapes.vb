@@ -383,6 +383,7 @@ Public Class LORBEVANScaleShapes
                     pGPUtilities.Delete(pGPValue)
                 Else
                     message.AddError(2, outputFeatureClass & " exists. If you want to overwrite output, please change the setting in Geoprocessing Options")
+                    Exit Sub
                 End If
             End If
             pGPParam = pArray.Element(2)
