@@ -188,6 +188,28 @@ Public Class RunnerToolsFromCoordinatesTests
         Assert.Equal(sOld, r.Recorded(3))
     End Sub
 
+    Public Shared ReadOnly Property ToolsWritingOutShp As TheoryData(Of String)
+        Get
+            Dim data As New TheoryData(Of String)
+            For Each r In Rows.Where(Function(row) row(1).Contains("{d}\out.shp"))
+                data.Add(r(0))
+            Next
+            Return data
+        End Get
+    End Property
+
+    <Theory>
+    <MemberData(NameOf(ToolsWritingOutShp))>
+    Public Sub AnExistingOutputStopsTheToolUnlessOverwriteIsSet(ByVal sTool As String)
+        Dim sOld As String = WriteShapefile(Path.Combine(NewFolder(), "old.shp"), {Square(0, 0, 1)})
+        Dim args As String() = Expand(Rows.First(Function(row) row(0) = sTool)(1))
+        args(System.Array.IndexOf(args, Win(Data) & "\out.shp")) = sOld
+        Dim r = Run(sTool, args)
+        Assert.Equal(1, r.Code)
+        Assert.Contains("Error: " & sOld & " exists. If you want to overwrite output", r.Output)
+        Assert.Empty(r.Recorded)
+    End Sub
+
     <Fact>
     Public Sub BufferPolylinesNeedsADistanceAndFitsUpdateRulesToTheFieldTypes()
         Dim args As String() = ValidArgsWith("LORBEVANBufferPolylines", 4, "#")

@@ -234,37 +234,36 @@ Public Class RunnerToolsFromDensifyTests
     End Sub
 
     <Theory>
-    <InlineData("LORBEVANDensify", False)>
-    <InlineData("LORBEVANDensifyPolygons", True)>
-    <InlineData("LORBEVANDispersePoints", True)>
-    <InlineData("LORBEVANDissolvePolygons", True)>
-    <InlineData("LORBEVANEliminate", False)>
-    <InlineData("LORBEVANErase", True)>
-    <InlineData("LORBEVANExplodeMultiPart", False)>
-    <InlineData("LORBEVANExportNodes", False)>
-    <InlineData("LORBEVANFeaturesToEnvelopes", True)>
-    <InlineData("LORBEVANFeaturesToRectangles", True)>
-    <InlineData("LORBEVANFillPolygonHoles", True)>
-    <InlineData("LORBEVANFindClosestPoint", True)>
-    <InlineData("LORBEVANFlipPolylineZ", True)>
-    <InlineData("LORBEVANGeneralize", True)>
-    <InlineData("LORBEVANGeneralizePolygons", True)>
-    <InlineData("LORBEVANGetZChars", True)>
-    <InlineData("LORBEVANIntersectPolygons", True)>
-    <InlineData("LORBEVANLinesFromPointDirDist", True)>
-    <InlineData("LORBEVANMerge", True)>
-    <InlineData("LORBEVANMergeMulti", True)>
-    <InlineData("LORBEVANMoveShapes", False)>
-    <InlineData("LORBEVANMultipointToPolyline", True)>
-    Public Sub AnExistingOutputIsAnErrorUnlessOverwriteIsOn(ByVal sTool As String, ByVal bRunsAnyway As Boolean)
+    <InlineData("LORBEVANDensify")>
+    <InlineData("LORBEVANDensifyPolygons")>
+    <InlineData("LORBEVANDispersePoints")>
+    <InlineData("LORBEVANDissolvePolygons")>
+    <InlineData("LORBEVANEliminate")>
+    <InlineData("LORBEVANErase")>
+    <InlineData("LORBEVANExplodeMultiPart")>
+    <InlineData("LORBEVANExportNodes")>
+    <InlineData("LORBEVANFeaturesToEnvelopes")>
+    <InlineData("LORBEVANFeaturesToRectangles")>
+    <InlineData("LORBEVANFillPolygonHoles")>
+    <InlineData("LORBEVANFindClosestPoint")>
+    <InlineData("LORBEVANFlipPolylineZ")>
+    <InlineData("LORBEVANGeneralize")>
+    <InlineData("LORBEVANGeneralizePolygons")>
+    <InlineData("LORBEVANGetZChars")>
+    <InlineData("LORBEVANIntersectPolygons")>
+    <InlineData("LORBEVANLinesFromPointDirDist")>
+    <InlineData("LORBEVANMerge")>
+    <InlineData("LORBEVANMergeMulti")>
+    <InlineData("LORBEVANMoveShapes")>
+    <InlineData("LORBEVANMultipointToPolyline")>
+    Public Sub AnExistingOutputIsAnErrorUnlessOverwriteIsOn(ByVal sTool As String)
         Dim d As String = NewFolder()
         Dim c = ValidRun(sTool, d)
         WriteShapefile(Path.Combine(d, "out.shp"), {PointAt(0, 0)})
         Dim r = Run(sTool, c.Args)
         Assert.Equal(1, r.Code)
         Assert.Contains(Win(Path.Combine(d, "out.shp")) & " exists. If you want to overwrite output", r.Output)
-        ' Some tools stop at this error; the others still start the runner.
-        Assert.Equal(bRunsAnyway, r.Recorded.Length > 0)
+        Assert.Empty(r.Recorded)
     End Sub
 
     <Fact>

@@ -100,9 +100,6 @@ Public Class RunnerToolsFromMultipointsToPointsTests
         Assert.Equal(job.Expected, r.Recorded)
     End Sub
 
-    Private Shared ReadOnly StopAtAnExistingOutput As String() = {"LORBEVANPartitionPolygons", "LORBEVANPointsToClusterPolygonsC",
-        "LORBEVANPointsToRectangles", "LORBEVANPolygonAdjacency", "LORBEVANPolygonCharacteristics"}
-
     <Theory>
     <MemberData(NameOf(Tools))>
     Public Sub AnExistingOutputIsRefusedUnlessOverwriteIsOn(ByVal sTool As String)
@@ -112,7 +109,7 @@ Public Class RunnerToolsFromMultipointsToPointsTests
         Dim r = Run(sTool, job.Args)
         Assert.Equal(1, r.Code)
         Assert.Contains(sOut & " exists. If you want to overwrite output", r.Output)
-        If StopAtAnExistingOutput.Contains(sTool) Then Assert.Empty(r.Recorded) Else Assert.Equal(job.Expected, r.Recorded)
+        Assert.Empty(r.Recorded)
 
         r = Run(sTool, job.Args, True)
         Assert.True(r.Code = 0, r.Output)

@@ -100,6 +100,23 @@ Public Class RunnerToolsFromPolygonToPointsTests
         Assert.Equal(Expand(sDir, expected), r.Recorded)
     End Sub
 
+    Public Shared ReadOnly Property RunsWritingOutShp As IEnumerable(Of Object())
+        Get
+            Return ValidRuns.Where(Function(row) CType(row(1), String()).Contains("{w}\out.shp")).Select(Function(row) New Object() {row(0), row(1)})
+        End Get
+    End Property
+
+    <Theory>
+    <MemberData(NameOf(RunsWritingOutShp))>
+    Public Sub AnExistingOutputStopsTheToolUnlessOverwriteIsSet(ByVal tool As String, ByVal args As String())
+        Dim sDir As String = NewData()
+        WriteShapefile(Path.Combine(sDir, "out.shp"), {PointAt(3, 3)})
+        Dim r = Run(sDir, tool, args)
+        Assert.Equal(1, r.Code)
+        Assert.Contains(Win(sDir) & "\out.shp exists. If you want to overwrite output", r.Output)
+        Assert.Empty(r.Recorded)
+    End Sub
+
     ''' <summary>Each refusal: the tool, its arguments, and the tool's own message; the runner is never reached.</summary>
     Public Shared ReadOnly Property Refusals As TheoryData(Of String, String(), String)
         Get

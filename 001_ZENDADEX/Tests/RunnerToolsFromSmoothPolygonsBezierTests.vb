@@ -112,6 +112,23 @@ Public Class RunnerToolsFromSmoothPolygonsBezierTests
         Assert.Equal(run.Recorded, r.Recorded)
     End Sub
 
+    Public Shared ReadOnly Property ToolsWritingOutShp As IEnumerable(Of Object())
+        Get
+            Return Tools.Where(Function(t) ValidRun(CStr(t(0)), "d").Args.Contains(Win(Path.Combine("d", "out.shp"))))
+        End Get
+    End Property
+
+    <Theory, MemberData(NameOf(ToolsWritingOutShp))>
+    Public Sub AnExistingOutputStopsTheToolUnlessOverwriteIsSet(ByVal tool As String)
+        Dim d As String = NewInputs()
+        Dim run = ValidRun(tool, d)
+        Dim sOut As String = WriteShapefile(Path.Combine(d, "out.shp"), {PointAt(3, 3)})
+        Dim r = RunnerCommand({tool}.Concat(run.Args).ToArray())
+        Assert.Equal(1, r.Code)
+        Assert.Contains(sOut & " exists. If you want to overwrite output", r.Output)
+        Assert.Empty(r.Recorded)
+    End Sub
+
     <Fact>
     Public Sub SmoothPolygonsBezierNamesItsOwnFactoryEntry()
         Dim pName As IGPName = CType(New ZENDADEX.LORBEVANFactory12().GetFunction("LORBEVANSmoothPolygonsBezier").FullName, IGPName)

@@ -43,6 +43,7 @@ Public Class SpineTests
         Dim sExisting As String = WriteShapefile(Path.Combine(sDir, "old.shp"), {PointAt(2, 2)})
         r = RunnerCommand("LORBEVANBuffer", sIn, sExisting, "5", "#", "false", "#", "#", "false")
         Assert.Contains("exists. If you want to overwrite output", r.Output)
+        Assert.Empty(r.Recorded)
         r = RunnerCommand("--overwrite", "LORBEVANBuffer", sIn, sExisting, "5", "#", "false", "#", "#", "false")
         Assert.Contains("exists. It will be overwritten", r.Output)
         Assert.False(File.Exists(Local(sExisting)))
