@@ -223,9 +223,8 @@ namespace ralleTra
                 string sIniPath3 = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + @"\ETSpatialTechniques\VelriVan\CYVOVO_data.cfg";
 				FileInfo oFileInfo = new FileInfo(sIniPath);
 
-				// When the CommonApplicationData file exists it alone is read, even if the key is
-				// missing there; the LocalApplicationData file is consulted only when it does not
-				// exist.
+				// Both files are read; entries in the LocalApplicationData file take precedence over
+				// the CommonApplicationData file.
 				if (oFileInfo.Exists)
 				{
 					using (TextFieldParser parser = new TextFieldParser(sIniPath2))
@@ -243,7 +242,6 @@ namespace ralleTra
 							}
 						}
 					}
-					return rSetVal;
 				}
 
 				oFileInfo = new FileInfo(sIniPath3);
