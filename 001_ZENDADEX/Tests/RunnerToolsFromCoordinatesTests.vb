@@ -258,6 +258,9 @@ Public Class RunnerToolsFromCoordinatesTests
 
         r = Run("LORBEVANCreateTilesOrigin", Expand("{d}\out.shp|Square|4|3|Side|50|Flat|true|{d}\polys2.shp|#|#"))
         Assert.Equal(Expand("CreateTilesOrigin|{d}\out.shp|Square|4|3|Side|50|Flat|True|{w}\polys2.shp|300|300"), r.Recorded)
+        r = Run("LORBEVANCreateTilesOrigin", Expand("{d}\out.shp|Square|-4|3|Side|50|Flat|true|{d}\polys2.shp|#|#"))
+        Assert.Contains("Number Columns:  Negative values are not allowed!", r.Output)
+        Assert.Empty(r.Recorded)
 
         r = Run("LORBEVANCreateTilesOrigin", Expand("{d}\out.shp|Square|4|3|Side|50|Flat|false|#|#|#"))
         Assert.Equal(1, r.Code)

@@ -201,10 +201,16 @@ Public Class RunnerToolsFromMultipointsToPointsTests
         Dim r = Run("LORBEVANPointGridExtents", {sOut, "Triangle", "10", "5", "true", sRef, "#"})
         Assert.True(r.Code = 0, r.Output)
         Assert.Equal({"PointGridExtent", sOut, "Triangle", "10", "5", "True", sDir & "\area.shp", "100", "200", "160", "230"}, r.Recorded)
+        r = Run("LORBEVANPointGridExtents", {sOut, "Triangle", "-10", "5", "true", sRef, "#"})
+        Assert.Contains("Column Width:  Negative values are not allowed!", r.Output)
+        Assert.Empty(r.Recorded)
 
         r = Run("LORBEVANPointGridOrigin", {sOut, "Square", "10", "#", "3", "4", "true", sRef, "#", "#"})
         Assert.True(r.Code = 0, r.Output)
         Assert.Equal({"PointGridOrigin", sOut, "Square", "10", "10", "3", "4", "True", sDir & "\area.shp", "100", "200"}, r.Recorded)
+        r = Run("LORBEVANPointGridOrigin", {sOut, "Square", "10", "#", "-3", "4", "true", sRef, "#", "#"})
+        Assert.Contains("Number Columns:  Negative values are not allowed!", r.Output)
+        Assert.Empty(r.Recorded)
     End Sub
 
     <Fact>

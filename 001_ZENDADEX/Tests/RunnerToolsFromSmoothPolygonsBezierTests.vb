@@ -220,10 +220,16 @@ Public Class RunnerToolsFromSmoothPolygonsBezierTests
         Dim r = RunnerCommand("LORBEVANVectorGridExtents", o, "Polyline", "10", "#", "true", Win(Path.Combine(d, "polys.shp")), "#")
         Assert.Equal(0, r.Code)
         Assert.Equal({"VectorGridExtent", o, "Square", "10", "10", "True", d & "\polys.shp", "0", "0", "30", "10"}, r.Recorded)
+        r = RunnerCommand("LORBEVANVectorGridExtents", o, "Polyline", "-10", "#", "true", Win(Path.Combine(d, "polys.shp")), "#")
+        Assert.Contains("Negative values are not allowed!", r.Output)
+        Assert.Empty(r.Recorded)
 
         r = RunnerCommand("LORBEVANVectorGridOrigin", o, "Polygon", "10", "#", "2", "3", "true", Win(Path.Combine(d, "polys2.shp")), "#", "#")
         Assert.Equal(0, r.Code)
         Assert.Equal({"VectorGridOrigin", o, "Polygon", "10", "10", "2", "3", "True", d & "\polys2.shp", "5", "5"}, r.Recorded)
+        r = RunnerCommand("LORBEVANVectorGridOrigin", o, "Polygon", "10", "#", "-2", "3", "true", Win(Path.Combine(d, "polys2.shp")), "#", "#")
+        Assert.Contains("Negative values are not allowed!", r.Output)
+        Assert.Empty(r.Recorded)
     End Sub
 
     <Fact>
