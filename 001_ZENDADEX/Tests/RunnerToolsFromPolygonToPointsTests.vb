@@ -77,6 +77,8 @@ Public Class RunnerToolsFromPolygonToPointsTests
                     {"ScaleShapes", "{d}\poly.shp", "{w}\out.shp", "2", "0.5", "100", "200"}},
                 {"LORBEVANSelectAndExport", {"{w}\poly.shp", "{w}\out.shp", "CNT > 2"},
                     {"SelectAndExport", "{d}\poly.shp", "{w}\out.shp", "CNT > 2"}},
+                {"LORBEVANSelectAndExport", {"{w}\poly.shp", "{w}\out.shp", """CNT"" > 2"},
+                    {"SelectAndExport", "{d}\poly.shp", "{w}\out.shp", """CNT"" > 2"}},
                 {"LORBEVANShapeToShapeZ", {"{w}\pts.shp", "{w}\out.shp", "ELEV", "true"},
                     {"ShapeToShapeZ", "{d}\pts.shp", "{w}\out.shp", "ELEV", "True"}},
                 {"LORBEVANShapeZMToShape", {"{w}\ptz.shp", "{w}\out.shp"},

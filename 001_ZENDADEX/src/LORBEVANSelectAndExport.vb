@@ -344,11 +344,12 @@ ValidateCleanup:
             Dim ss0 As String = "Check log file for details."
             Dim [function] As String = "SelectAndExport"
             ' Each argument is wrapped in double quotes so that paths and expressions
-            ' containing spaces stay single arguments. For example: SelectAndExport
+            ' containing spaces stay single arguments; double quotes inside the expression are
+            ' escaped as \". For example: SelectAndExport
             ' "C:\data\roads.shp" "C:\out\major.shp" "TYPE = 1".
             Dim ss1 As String = """" + ET_GetDatasetPath(pFeatureClass) + """"
             Dim ss2 As String = """" + outName + """"
-            Dim ss3 As String = """" + sqlExpression + """"
+            Dim ss3 As String = """" + sqlExpression.Replace("""", "\""") + """"
             Dim cmd As String = [function] + " " + ss1 + " " + ss2 + " " + ss3
             ' A failed run reports only a generic error here; the details are written to the
             ' log file.
