@@ -229,6 +229,8 @@ Public Class RunnerToolsFromCoordinatesTests
         Dim r = Run("LORBEVANCleanPseudo", ValidArgsWith("LORBEVANCleanPseudo", 3, "ELEV RangeContinuous ID"))
         Assert.Equal(0, r.Code)
         Assert.Equal("NAME First;ELEV RangeContinuous ID", r.Recorded(4))
+        r = Run("LORBEVANCleanPseudo", ValidArgsWith("LORBEVANCleanPseudo", 3, "ELEV RangeContinuous ID;ELEV RangeContinuous ID"))
+        Assert.Equal("NAME First;ELEV RangeContinuous ID", r.Recorded(4))
 
         r = Run("LORBEVANCleanPseudo", ValidArgsWith("LORBEVANCleanPseudo", 3, "ELEV RangeContinuous NOPE"))
         Assert.Contains("Error: Paired field not found", r.Output)

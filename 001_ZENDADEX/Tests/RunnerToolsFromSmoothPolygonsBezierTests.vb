@@ -130,6 +130,29 @@ Public Class RunnerToolsFromSmoothPolygonsBezierTests
     End Sub
 
     <Fact>
+    Public Sub UngenerateSendsASpaceDelimiterAsItsOwnArgument()
+        Dim run = ValidRun("LORBEVANUngenerate", NewInputs())
+        run.Args(2) = "Space"
+        run.Recorded(3) = " "
+        Assert.Equal(run.Recorded, RunnerCommand({"LORBEVANUngenerate"}.Concat(run.Args).ToArray()).Recorded)
+    End Sub
+
+    <Fact>
+    Public Sub TransferAttributesDropsEveryFieldTheReferenceLacks()
+        Dim run = ValidRun("LORBEVANTransferAttributes", NewInputs())
+        run.Args(3) = "NOPE Value;GONE Value;" & run.Args(3)
+        Assert.Equal(run.Recorded, RunnerCommand({"LORBEVANTransferAttributes"}.Concat(run.Args).ToArray()).Recorded)
+    End Sub
+
+    <Fact>
+    Public Sub SplitPolylinesTakesARepeatedRangeRuleOnce()
+        Dim run = ValidRun("LORBEVANSplitPolylines", NewInputs())
+        run.Args(4) = "POP RangeContinuous ID;POP RangeContinuous ID"
+        Dim r = RunnerCommand({"LORBEVANSplitPolylines"}.Concat(run.Args).ToArray())
+        Assert.Equal("Shape Copy;NAME Copy;POP RangeContinuous|ID", r.Recorded(5))
+    End Sub
+
+    <Fact>
     Public Sub SmoothPolygonsBezierNamesItsOwnFactoryEntry()
         Dim pName As IGPName = CType(New ZENDADEX.LORBEVANFactory12().GetFunction("LORBEVANSmoothPolygonsBezier").FullName, IGPName)
         Assert.Equal("LORBEVANSmoothPolygonsBezier", pName.Name)
