@@ -67,12 +67,10 @@ namespace ralleTra
 					}
 				}
 			}
-			catch (Exception exc)
+			catch
 			{
-				ProjectData.SetProjectError(exc);
 				Interaction.MsgBox("Error trying to write to log file!!!");
 				r = false;
-				ProjectData.ClearProjectError();
 			}
 			return r;
 		}
@@ -124,12 +122,10 @@ namespace ralleTra
 					}
 				}
 			}
-			catch (Exception exc)
+			catch
 			{
-				ProjectData.SetProjectError(exc);
 				Interaction.MsgBox("Error trying to clear the log file!!!");
 				r = false;
-				ProjectData.ClearProjectError();
 			}
 			return r;
 		}
@@ -162,10 +158,8 @@ namespace ralleTra
 				} else
 				    return false;
 			}
-			catch (Exception exc)
+			catch
 			{
-				ProjectData.SetProjectError(exc);
-				ProjectData.ClearProjectError();
 				return false;
 			}
 
@@ -201,12 +195,9 @@ namespace ralleTra
 				}
 				return sPath;
 			}
-			catch (Exception exc)
+			catch
 			{
-				ProjectData.SetProjectError(exc);
-				string result = string.Empty;
-				ProjectData.ClearProjectError();
-				return result;
+				return string.Empty;
 			}
 		}
 		/// <summary>
@@ -266,12 +257,9 @@ namespace ralleTra
 
 				return rSetVal;
 			}
-			catch (Exception exc)
+			catch
 			{
-				ProjectData.SetProjectError(exc);
-				string result = string.Empty;
-				ProjectData.ClearProjectError();
-				return result;
+				return string.Empty;
 			}
 		}
 		internal static bool ET_SetWinTempPath()
@@ -311,11 +299,9 @@ namespace ralleTra
 					}
 				}
 			}
-			catch (Exception exc)
+			catch
 			{
-				ProjectData.SetProjectError(exc);
 				r = false;
-				ProjectData.ClearProjectError();
 			}
 			return r;
 		}
@@ -381,11 +367,9 @@ namespace ralleTra
 				}
 				r = true;
 			}
-			catch (Exception exc)
+			catch
 			{
-				ProjectData.SetProjectError(exc);
 				r = false;
-				ProjectData.ClearProjectError();
 			}
 			return r;
 		}
@@ -433,11 +417,9 @@ namespace ralleTra
 				}
 				result = "";
 			}
-			catch (Exception exc)
+			catch
 			{
-				ProjectData.SetProjectError(exc);
 				result = "";
-				ProjectData.ClearProjectError();
 			}
 			return result;
 		}
