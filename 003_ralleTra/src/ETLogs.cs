@@ -135,7 +135,7 @@ namespace ralleTra
 			try
 			{
 				string strTempPath = ET_GetTempPath();
-				string sLogPath = ET_GetTempPath() + @"\ETGeoWizards.log";
+				string sLogPath = strTempPath + @"\ETGeoWizards.log";
 				FileInfo objLogFile = new FileInfo(sLogPath);
 
 				if (objLogFile.Exists)
@@ -146,10 +146,7 @@ namespace ralleTra
 					// the result starts with a line break.
 					while (objStreamReader.Peek() >= 0)
 					{
-						{
-							var withBlock = objStreamReader;
-							strRec = strRec + "\r\n" + withBlock.ReadLine();
-						}
+						strRec = strRec + "\r\n" + objStreamReader.ReadLine();
 					}
 					objStreamReader.Close();
 					// strLog is left untouched when the file is missing or reading fails.
