@@ -426,16 +426,12 @@ Public Class LORBEVANCreateTilesOrigin
                                 pGPUtilities.PackGPValue(pXVal, pXgpParam)
                                 pGPUtilities.PackGPValue(pYVal, pYgpParam)
 
-                                ' Validation runs again after the X and Y values change. This
-                                ' whole result replaces pGPMessages, so the negative-value checks
-                                ' for columns, rows and size are applied again.
-                                pGPMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
-                                For Each k As Integer In New Integer() {2, 3, 5}
-                                    Dim pNumberValue As IGPValue = pGPUtilities.UnpackGPValue(paramvalues.Element(k))
-                                    If Not pNumberValue.IsEmpty AndAlso CType(pNumberValue.GetAsText, Double) < 0 Then
-                                        pGPMessages.ReplaceError(k, 2, CType(pArray.Element(k), IGPParameter).DisplayName & ":  Negative values are not allowed!")
-                                    End If
-                                Next
+                                ' Validation runs again after the X and Y values change. Only the
+                                ' X and Y origin messages are taken from it; the rest of the
+                                ' message set built so far stays.
+                                Dim pOriginMessages As IGPMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
+                                pGPMessages.Replace(9, pOriginMessages.GetMessage(9))
+                                pGPMessages.Replace(10, pOriginMessages.GetMessage(10))
 
                             End If
                         End If

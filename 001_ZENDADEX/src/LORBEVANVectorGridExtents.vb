@@ -286,14 +286,11 @@ Public Class LORBEVANVectorGridExtents
                                 pEnvl.Extent = pGeoDataset.Extent
                                 pValue = pEnvl
                                 pGPUtilities.PackGPValue(pValue, pExtentParameter) 'update value
-                                ' Validation runs again after parameter 6 has been changed, so the
-                                ' returned messages are based on the updated extent.
-                                pMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
-                                For j As Integer = 2 To 3
-                                    Dim pSizeValue As IGPValue = pGPUtilities.UnpackGPValue(paramvalues.Element(j))
-                                    Dim pSizeParameter As IGPParameter = pArray.Element(j)
-                                    If Not pSizeValue.IsEmpty AndAlso CDbl(pSizeValue.GetAsText()) < 0 Then pMessages.ReplaceError(j, 2, pSizeParameter.DisplayName & ":  Negative values are not allowed!")
-                                Next
+                                ' Validation runs again after parameter 6 has been changed. Only
+                                ' parameter 6's message is taken from it, so it is based on the
+                                ' updated extent and the messages built so far stay.
+                                Dim pExtentMessages As IGPMessages = pGPUtilities.InternalValidate(pArray, paramvalues, updateValues, True, envMgr)
+                                pMessages.Replace(6, pExtentMessages.GetMessage(6))
                             End If
                         End If
                     ElseIf i = 6 Then
