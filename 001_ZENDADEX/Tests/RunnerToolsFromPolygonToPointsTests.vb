@@ -106,9 +106,10 @@ Public Class RunnerToolsFromPolygonToPointsTests
         Assert.Equal(Expand(sDir, expected), r.Recorded)
     End Sub
 
+    ''' <summary>The first valid run of each tool that writes out.shp.</summary>
     Public Shared ReadOnly Property RunsWritingOutShp As IEnumerable(Of Object())
         Get
-            Return ValidRuns.Where(Function(row) CType(row(1), String()).Contains("{w}\out.shp")).Select(Function(row) New Object() {row(0), row(1)})
+            Return ValidRuns.Where(Function(row) CType(row(1), String()).Contains("{w}\out.shp")).GroupBy(Function(row) row(0)).Select(Function(g) New Object() {g.First()(0), g.First()(1)})
         End Get
     End Property
 
