@@ -476,7 +476,7 @@ Nxt:
                 stMinDistanceFromEndsFld = Trim(pGPValue.GetAsText())
             End If
 
-            Dim stFunName As String = "RandomPointsInPolygons"
+            Dim stFunName As String = "RandomPointsOnPolylines"
             Dim constrParam As String = "Check log file for details."
 
             ' Paths are wrapped in double quotes so that a path containing spaces stays one
