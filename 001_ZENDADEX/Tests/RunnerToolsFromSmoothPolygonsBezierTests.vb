@@ -84,7 +84,7 @@ Public Class RunnerToolsFromSmoothPolygonsBezierTests
             Case "LORBEVANUniformPointsInPolygons"
                 Return (A(w("polys.shp"), o, "Constant", "10", "#", "30", "#", "2"), A("UniformPointsInPolygons", p("polys.shp"), o, "Constant", "10", "", "30", "", "2"))
             Case "LORBEVANVectorGridExtents"
-                Return (A(o, "Polygon", "10", "#", "#", "#", "0 0 100 50"), A("VectorGridExtent", o, "Square", "10", "10", "False", "0", "0", "100", "50"))
+                Return (A(o, "Polygon", "10", "#", "#", "#", "0 0 100 50"), A("VectorGridExtent", o, "Polygon", "10", "10", "False", "0", "0", "100", "50"))
             Case "LORBEVANVectorGridOrigin"
                 Return (A(o, "Polyline", "10", "5", "3", "4", "#", "#", "100", "200"), A("VectorGridOrigin", o, "Polyline", "10", "5", "3", "4", "False", "100", "200"))
         End Select
@@ -242,7 +242,7 @@ Public Class RunnerToolsFromSmoothPolygonsBezierTests
         Dim o As String = Win(Path.Combine(d, "grid.shp"))
         Dim r = RunnerCommand("LORBEVANVectorGridExtents", o, "Polyline", "10", "#", "true", Win(Path.Combine(d, "polys.shp")), "#")
         Assert.Equal(0, r.Code)
-        Assert.Equal({"VectorGridExtent", o, "Square", "10", "10", "True", d & "\polys.shp", "0", "0", "30", "10"}, r.Recorded)
+        Assert.Equal({"VectorGridExtent", o, "Polyline", "10", "10", "True", d & "\polys.shp", "0", "0", "30", "10"}, r.Recorded)
         r = RunnerCommand("LORBEVANVectorGridExtents", o, "Polyline", "-10", "#", "true", Win(Path.Combine(d, "polys.shp")), "#")
         Assert.Contains("Negative values are not allowed!", r.Output)
         Assert.Empty(r.Recorded)

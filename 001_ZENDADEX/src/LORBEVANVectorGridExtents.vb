@@ -342,9 +342,9 @@ Public Class LORBEVANVectorGridExtents
             If TypeOf pGPValue Is IGPVariable Then pGPValue = pGPUtilities.UnpackGPValue(pGPValue)
             Dim sGeometry As String
             sGeometry = pGPValue.GetAsText
-            If sGeometry = "Square" Or sGeometry = "Rectangle" Or sGeometry = "Triangle" Then
+            If sGeometry = "Polygon" Or sGeometry = "Polyline" Then
             Else
-                sGeometry = "Square"
+                sGeometry = "Polygon"
             End If
             pGPParameter = pArray.Element(2)
             pGPValue = pGPParameter.Value
@@ -407,7 +407,7 @@ Public Class LORBEVANVectorGridExtents
             ' double quotes so spaces inside them stay in one argument. Numbers and the flag are
             ' formatted by VB string concatenation, so the flag is written as True or False. With
             ' no reference layer the slot stays empty, for example: VectorGridExtent "out.shp"
-            ' Square 100 100 False  0 0 500 500.
+            ' Polygon 100 100 False  0 0 500 500.
             sArguments = sCopyFeatureCmd & " " & sGridName & " " & sGeometry & " " & dCellsizeX & " " & dCellsizeY & " " & bExtentFromRef & " " & sRefFeature & " " & dXMin & " " & dYMin & " " & dXMax & " " & dYMax
             Dim bExecute As Boolean
             ' A False result from the runner is reported as an error. The details are in the
