@@ -121,11 +121,12 @@ Public Class LORBEVANRedefineFields : Implements IGPFunction, IGPToolBackground
                 integerLongDom.AddType(esriFieldType.esriFieldTypeDate)
                 Dim longDom As IGPNumericDomain
                 longDom = New GPNumericDomain
-                ' Width and Precision must be given and must lie between 0 and 100 inclusive.
+                ' Width and Precision must be given and must lie between 0 and 255 inclusive, so that
+                ' the width of a 254- or 255-character text field fits.
                 longDom.AllowEmpty = False
                 longDom.LowLimit = 0
                 longDom.LowLimitInclusive = True
-                longDom.SetHighLimit(True, 100)
+                longDom.SetHighLimit(True, 255)
                 ' Domains are added in the same order as the five columns defined below. The
                 ' Nothing entry holds the New Name position so that Type, Width and Precision keep
                 ' their own domains.
