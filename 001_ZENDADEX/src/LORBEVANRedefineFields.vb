@@ -448,10 +448,11 @@ Public Class LORBEVANRedefineFields : Implements IGPFunction, IGPToolBackground
                                                     Exit For
                                                 End If
                                             End If
-                                            ' Only Double and Single fields keep a precision
-                                            ' value. For every other type, column 4 is overwritten
-                                            ' with 0 and the width is left as it is.
-                                            If pField.Type = esriFieldType.esriFieldTypeDouble Or pField.Type = esriFieldType.esriFieldTypeSingle Then
+                                            ' Only Double and Single fields, and fields redefined as
+                                            ' REAL, keep a precision value. For every other type,
+                                            ' column 4 is overwritten with 0 and the width is left
+                                            ' as it is.
+                                            If pField.Type = esriFieldType.esriFieldTypeDouble Or pField.Type = esriFieldType.esriFieldTypeSingle Or outFieldType.GetAsText = "REAL" Then
                                             Else
                                                 fieldLength = New GPLong
                                                 fieldLength.Value = 0
