@@ -280,10 +280,10 @@ Module ZZFrom114
 
         Catch
             ' lC names the last step reached. For example, 33, 34 or 35 means the value string had
-            ' fewer than three comma-separated parts. The function then returns its default,
-            ' False.
+            ' fewer than three comma-separated parts. The function then returns True, an error, as
+            ' ET_CheckFields does.
             sError = "Undefined error " & lC
-            Exit Function
+            Return True
         End Try
     End Function
 
