@@ -7,22 +7,22 @@ namespace GalneVio.Example
     using GalneVio.SOLDETIXAlgorithms;
 
     /// <summary>
-    /// path: builds a two-way network from a polyline shapefile and its cost column(s) and
-    /// prints the shortest path between two vertex ids. strahler: builds a stream network from a
-    /// shapefile and its direction column and prints each part's Strahler order.
+    /// path: builds a network from a polyline shapefile, its cost column(s) and its direction
+    /// column and prints the shortest path between two vertex ids. strahler: builds a stream
+    /// network from a shapefile and its direction column and prints each part's Strahler order.
     /// </summary>
     internal static class Program
     {
-        private const string Usage = "usage: GalneVio.Example.exe path <lines.shp> <cost column> [<to-from cost column>] <from vertex> <to vertex>\n"
+        private const string Usage = "usage: GalneVio.Example.exe path <lines.shp> <cost column> [<to-from cost column>] <direction column> <from vertex> <to vertex>\n"
             + "       GalneVio.Example.exe strahler <streams.shp> <direction column>";
 
         private static int Main(string[] args)
         {
             try
             {
-                if (args.Length >= 5 && args.Length <= 6 && args[0] == "path")
+                if (args.Length >= 6 && args.Length <= 7 && args[0] == "path")
                 {
-                    ShortestPath(args[1], args[2], args[args.Length - 3], int.Parse(args[args.Length - 2]), int.Parse(args[args.Length - 1]));
+                    ShortestPath(args[1], args[2], args[args.Length - 4], args[args.Length - 3], int.Parse(args[args.Length - 2]), int.Parse(args[args.Length - 1]));
                     return 0;
                 }
                 if (args.Length == 3 && args[0] == "strahler")
@@ -43,10 +43,10 @@ namespace GalneVio.Example
         /// <summary>
         /// With one cost column, both directions cost the same.
         /// </summary>
-        private static void ShortestPath(string shp, string costColumn, string tfCostColumn, int from, int to)
+        private static void ShortestPath(string shp, string costColumn, string tfCostColumn, string directionColumn, int from, int to)
         {
             Network network = ShapefileSupport.CreateFromShapefile(shp,
-                new NetworkParams { CostAttrName = costColumn, CostTFAttrName = tfCostColumn, Direction = "Bidirectional" });
+                new NetworkParams { CostAttrName = costColumn, CostTFAttrName = tfCostColumn, Direction = directionColumn });
             PrintSize(network);
             Console.WriteLine("shortest path from vertex {0} {1} to vertex {2} {3}:", from, Format(network.GetVertexAt(from).Point),
                 to, Format(network.GetVertexAt(to).Point));

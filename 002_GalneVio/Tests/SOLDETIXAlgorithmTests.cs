@@ -90,11 +90,11 @@ namespace GalneVio.Tests
         /// </summary>
         private static Network OneWayZones(ShapefileFolder folder)
         {
-            string shp = folder.WriteLines("zones", new[] { "FT", "TF" },
-                new Record(new object[] { 10, 10 }, new[] { 0.0, 0, 100, 0 }),
-                new Record(new object[] { 10, 10 }, new[] { 100.0, 0, 200, 0 }),
-                new Record(new object[] { 2, 2 }, new[] { 100.0, 0, 100, 50 }));
-            return ShapefileSupport.CreateFromShapefile(shp, new NetworkParams { CostAttrName = "FT", CostTFAttrName = "TF", Direction = "From_To" });
+            string shp = folder.WriteLines("zones", new[] { "FT", "TF", "DIR" },
+                new Record(new object[] { 10, 10, "From_To" }, new[] { 0.0, 0, 100, 0 }),
+                new Record(new object[] { 10, 10, "From_To" }, new[] { 100.0, 0, 200, 0 }),
+                new Record(new object[] { 2, 2, "From_To" }, new[] { 100.0, 0, 100, 50 }));
+            return ShapefileSupport.CreateFromShapefile(shp, new NetworkParams { CostAttrName = "FT", CostTFAttrName = "TF", Direction = "DIR" });
         }
 
         [Fact]
@@ -125,11 +125,11 @@ namespace GalneVio.Tests
             using (ShapefileFolder folder = new ShapefileFolder())
             {
                 // Two-way a(0,0)-b(100,0) and b-e(100,100), cost 10 each; c(200,0)-d(300,0) apart.
-                string shp = folder.WriteLines("nml", new[] { "FT", "TF" },
-                    new Record(new object[] { 10, 10 }, new[] { 0.0, 0, 100, 0 }),
-                    new Record(new object[] { 10, 10 }, new[] { 100.0, 0, 100, 100 }),
-                    new Record(new object[] { 10, 10 }, new[] { 200.0, 0, 300, 0 }));
-                Network network = ShapefileSupport.CreateFromShapefile(shp, new NetworkParams { CostAttrName = "FT", CostTFAttrName = "TF", Direction = "" });
+                string shp = folder.WriteLines("nml", new[] { "FT", "TF", "DIR" },
+                    new Record(new object[] { 10, 10, "Both" }, new[] { 0.0, 0, 100, 0 }),
+                    new Record(new object[] { 10, 10, "Both" }, new[] { 100.0, 0, 100, 100 }),
+                    new Record(new object[] { 10, 10, "Both" }, new[] { 200.0, 0, 300, 0 }));
+                Network network = ShapefileSupport.CreateFromShapefile(shp, new NetworkParams { CostAttrName = "FT", CostTFAttrName = "TF", Direction = "DIR" });
                 InfluenceZoneAlgorithm algorithm = new InfluenceZoneAlgorithm(network);
                 algorithm.Execute(0, 3, new NetworkInfluenceZone(1));
                 algorithm.Execute(1, 2, new NetworkInfluenceZone(2));

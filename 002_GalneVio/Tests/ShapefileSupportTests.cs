@@ -46,13 +46,19 @@ namespace GalneVio.Tests
         }
 
         [Fact]
-        public void CreateFromShapefile_WithParams_ReadsTheCostColumnsAndGivesAllPartsTheOneDirection()
+        public void CreateFromShapefile_WithParams_ReadsTheCostAndDirectionColumnsOfEachRecord()
         {
             using (ShapefileFolder folder = new ShapefileFolder())
             {
-                Network network = TestNetworks.RoadNetwork(folder, "To_From");
+                // a(0,0) b(10,0) c(20,0) d(30,0) e(40,0), ids 0 to 4, joined one way, the other, both and not at all.
+                string shp = folder.WriteLines("oneway", new[] { "FT", "TF", "DIR" },
+                    new Record(new object[] { 10, 7, "From_To" }, new[] { 0.0, 0, 10, 0 }),
+                    new Record(new object[] { 10, 7, "To_From" }, new[] { 10.0, 0, 20, 0 }),
+                    new Record(new object[] { 10, 7, "Both" }, new[] { 20.0, 0, 30, 0 }),
+                    new Record(new object[] { 10, 7, "None" }, new[] { 30.0, 0, 40, 0 }));
+                Network network = ShapefileSupport.CreateFromShapefile(shp, new NetworkParams { CostAttrName = "FT", CostTFAttrName = "TF", Direction = "DIR" });
 
-                Assert.Equal(new[] { "1->0:10 r0", "2->1:10 r1", "2->4:5 r3", "3->1:10 r2", "4->3:20 r4", "6->5:3 r5" }, Edges(network));
+                Assert.Equal(new[] { "0->1:10 r0", "2->1:7 r1", "2->3:10 r2", "3->2:7 r2" }, Edges(network));
                 Assert.Equal("FT", network.Params.CostAttrName);
                 Assert.Equal(-1, network.GetVertexAt(0).Level);
             }
@@ -148,7 +154,7 @@ namespace GalneVio.Tests
 
                 Assert.False(File.Exists(file));
                 Assert.Equal("roads", loaded.Name);
-                Assert.Equal(new[] { "FT", "TF", "Bidirectional", null },
+                Assert.Equal(new[] { "FT", "TF", "DIR", null },
                     new[] { loaded.Params.CostAttrName, loaded.Params.CostTFAttrName, loaded.Params.Direction, loaded.Params.DataSourceFullPath });
                 Assert.Equal(Enumerable.Range(0, 7).Select(i => Tuple.Create(network.GetVertexAt(i).Point, -1)),
                     Enumerable.Range(0, 7).Select(i => Tuple.Create(loaded.GetVertexAt(i).Point, loaded.GetVertexAt(i).Level)));

@@ -9,23 +9,23 @@ namespace GalneVio.Tests
         /// <summary>
         /// Roads: a(0,0) b(10,0) c(20,0) d(10,-10) e(20,-10), ids 0 to 4, and apart from them
         /// f(40,0) g(50,0), ids 5 and 6. Record 3 is drawn from e to c.
-        /// Columns: FT and TF costs, and NEWC, NFT, NTF for UpdateNetworkCosts.
+        /// Columns: FT and TF costs, NEWC, NFT, NTF for UpdateNetworkCosts, and DIR (all two-way).
         /// </summary>
         public static string Roads(ShapefileFolder folder)
         {
-            return folder.WriteLines("roads", new[] { "FT", "TF", "NEWC", "NFT", "NTF" },
-                new Record(new object[] { 10, 10, 1, 11, 21 }, new[] { 0.0, 0, 10, 0 }),
-                new Record(new object[] { 10, 10, 2, 12, 22 }, new[] { 10.0, 0, 20, 0 }),
-                new Record(new object[] { 10, 10, 3, 13, 23 }, new[] { 10.0, 0, 10, -10 }),
-                new Record(new object[] { 7, 5, 4, 14, 24 }, new[] { 20.0, -10, 20, 0 }),
-                new Record(new object[] { 20, 20, 5, 15, 25 }, new[] { 10.0, -10, 20, -10 }),
-                new Record(new object[] { 3, 3, 6, 16, 26 }, new[] { 40.0, 0, 50, 0 }));
+            return folder.WriteLines("roads", new[] { "FT", "TF", "NEWC", "NFT", "NTF", "DIR" },
+                new Record(new object[] { 10, 10, 1, 11, 21, "Both" }, new[] { 0.0, 0, 10, 0 }),
+                new Record(new object[] { 10, 10, 2, 12, 22, "Both" }, new[] { 10.0, 0, 20, 0 }),
+                new Record(new object[] { 10, 10, 3, 13, 23, "Both" }, new[] { 10.0, 0, 10, -10 }),
+                new Record(new object[] { 7, 5, 4, 14, 24, "Both" }, new[] { 20.0, -10, 20, 0 }),
+                new Record(new object[] { 20, 20, 5, 15, 25, "Both" }, new[] { 10.0, -10, 20, -10 }),
+                new Record(new object[] { 3, 3, 6, 16, 26, "Both" }, new[] { 40.0, 0, 50, 0 }));
         }
 
-        public static Network RoadNetwork(ShapefileFolder folder, string direction = "Bidirectional")
+        public static Network RoadNetwork(ShapefileFolder folder)
         {
             return ShapefileSupport.CreateFromShapefile(Roads(folder),
-                new NetworkParams { CostAttrName = "FT", CostTFAttrName = "TF", Direction = direction });
+                new NetworkParams { CostAttrName = "FT", CostTFAttrName = "TF", Direction = "DIR" });
         }
 
         /// <summary>

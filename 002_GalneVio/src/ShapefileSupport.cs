@@ -207,14 +207,13 @@ namespace GalneVio
 
         public static Network CreateFromShapefile(string fileName, NetworkParams attributeNames)
         {
-            // Costs are read from the named attribute columns. The direction comes from the
-            // direction parameter text itself, not from a column, so every part gets the same
-            // direction. A node level of -1 is passed for both ends.
+            // Costs and the direction are read per record from the named attribute columns. A node
+            // level of -1 is passed for both ends.
             Network network = CreateFromShapefile(fileName, delegate (Polyline polyline, DBFReader dbf) {
                 PolylineAttributes attributes = new PolylineAttributes();
                 attributes.Costs = Convert.ToDouble(dbf[attributeNames.CostAttrName]);
                 attributes.TFCosts = Convert.ToDouble(dbf[attributeNames.CostTFAttrName]);
-                attributes.Direction = StringToDirection(attributeNames.Direction.Trim());
+                attributes.Direction = StringToDirection((string) dbf[attributeNames.Direction]);
                 attributes.FromNodeLevel = -1;
                 attributes.ToNodeLevel = -1;
                 return attributes;
