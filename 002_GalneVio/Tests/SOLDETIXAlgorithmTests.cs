@@ -146,5 +146,30 @@ namespace GalneVio.Tests
                 Assert.True(nml[2].WholeEdge);
             }
         }
+
+        [Fact]
+        public void InfluenceZone_NoMansLand_KeepsWhatNoZoneCanTravelOnOneWayLines()
+        {
+            using (ShapefileFolder folder = new ShapefileFolder())
+            {
+                // One-way a(0,0) -> b(100,0) and c(200,0) -> b, cost 10 each.
+                string shp = folder.WriteLines("oneway", new[] { "FT", "TF", "DIR" },
+                    new Record(new object[] { 10, 10, "From_To" }, new[] { 0.0, 0, 100, 0 }),
+                    new Record(new object[] { 10, 10, "From_To" }, new[] { 200.0, 0, 100, 0 }));
+                InfluenceZoneAlgorithm algorithm = new InfluenceZoneAlgorithm(
+                    ShapefileSupport.CreateFromShapefile(shp, new NetworkParams { CostAttrName = "FT", CostTFAttrName = "TF", Direction = "DIR" }));
+                algorithm.Execute(0, 3, new NetworkInfluenceZone(1));
+                algorithm.Execute(1, 2, new NetworkInfluenceZone(2));
+
+                List<PolylineResult> nml = algorithm.GetNoMansLand().Polylines.OrderBy(r => r.DataIndex).ToList();
+
+                Assert.Equal(new[] { 0, 1 }, nml.Select(r => r.DataIndex));
+                // a serves 30 of a-b; b cannot travel back, so 30 to 100 are unserved, at cost 7.
+                Assert.Equal(new[] { 30.0, 100 }, new[] { nml[0].GraphicPolyline.FromNode.X, nml[0].GraphicPolyline.ToNode.X }.OrderBy(x => x));
+                Assert.Equal(new[] { 70.0, 7 }, new[] { nml[0].PartLength, nml[0].Costs });
+                // No zone can travel c-b.
+                Assert.True(nml[1].WholeEdge);
+            }
+        }
     }
 }

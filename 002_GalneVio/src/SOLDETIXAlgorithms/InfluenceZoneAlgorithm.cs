@@ -326,15 +326,17 @@ namespace GalneVio.SOLDETIXAlgorithms
             var polylines = new HashSet<PolylineResult>();
             var polylineSerial = new HashSet<Polyline>();
 
-            // No man's land starts with the edges whose two ends are both unreached. Each is kept
-            // as a whole polyline, and each polyline once.
+            // No man's land starts with the edges that leave an unreached vertex and that no zone
+            // travels. Each is kept as a whole polyline, and each polyline once.
             var serviceVertices = this.Network.Graph.Vertices.Where(a => _vertexZones[a].Equals(NetworkInfluenceZone.NoMansZone));
             foreach (var serviceVertex in serviceVertices)
             {
                 foreach (var edge in this.Network.Graph.OutEdges(serviceVertex))
                 {
-                    //要求目标顶点在NML之中
-                    if (_vertexZones[edge.Target].Equals(NetworkInfluenceZone.NoMansZone))
+                    // The target is unreached too, or the polyline runs one way only, into the served
+                    // target.
+                    if (_vertexZones[edge.Target].Equals(NetworkInfluenceZone.NoMansZone)
+                        || !this.Network.Graph.OutEdges(edge.Target).Any(e => e.Target == edge.Source && e.Polyline.Equals(edge.Polyline)))
                     {
                         var tempPolylineResult = this.Network.GetPolylineResult(edge);
                         if (!polylines.Contains(tempPolylineResult))
@@ -372,11 +374,14 @@ namespace GalneVio.SOLDETIXAlgorithms
             }
 
             // An edge with both ends served can still have an unserved middle when the two
-            // remaining influences together fall short of its tag.
+            // remaining influences together fall short of its tag. The target's influence counts
+            // only when the polyline can be travelled from the target too.
+            Func<NetworkEdge, double> targetInfluence = a => this.Network.Graph.OutEdges(a.Target).Any(e => e.Target == a.Source && e.Polyline.Equals(a.Polyline))
+                ? this._remainingInfluenceValues[a.Target] : 0;
             var partialZones = this.Network.Graph.Edges
                 .Where(a => !_vertexZones[a.Source].Equals(NetworkInfluenceZone.NoMansZone)
                 && !_vertexZones[a.Target].Equals(NetworkInfluenceZone.NoMansZone)
-                && this._remainingInfluenceValues[a.Source] + this._remainingInfluenceValues[a.Target] < a.Tag);
+                && this._remainingInfluenceValues[a.Source] + targetInfluence(a) < a.Tag);
 
             HashSet<Polyline> polylineSet = new HashSet<Polyline>();
             foreach (var partialZone in partialZones)
@@ -387,7 +392,7 @@ namespace GalneVio.SOLDETIXAlgorithms
                     polylineSet.Add(partialZone.Polyline);
 
                     double influenceSource = this._remainingInfluenceValues[partialZone.Source];
-                    double influenceTarget = this._remainingInfluenceValues[partialZone.Target];
+                    double influenceTarget = targetInfluence(partialZone);
                     bool reverseGeometryDir = partialZone.Polyline.FromNode.Equals(this.Network.GetVertexAt(partialZone.Source).Point);
                     double lengthSource = partialZone.Polyline.GetLength() * (influenceSource / partialZone.Tag);
                     double lengthTarget = partialZone.Polyline.GetLength() * (influenceTarget / partialZone.Tag);
