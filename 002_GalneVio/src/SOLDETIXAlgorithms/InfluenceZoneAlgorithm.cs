@@ -249,12 +249,7 @@ namespace GalneVio.SOLDETIXAlgorithms
                         //部分未被服务情之：线段末端存在同类服务，且服务强度大于折线段距离，则忽略不处理
                        
                         double actDistance = this._remainingInfluenceValues[serviceVertex];
-                        bool duplicated = false;
-                        IEnumerable<NetworkEdge> edges;
-                        // duplicated is true when an opposite edge shares this polyline, meaning
-                        // the line can be travelled both ways.
-                        if (this.Network.Graph.TryGetEdges(edge.Target, edge.Source, out edges))
-                           duplicated= edges.Any(a => a.Polyline.Equals(edge.Polyline));
+                        bool duplicated = this.IsTwoWay(edge);
 
                         // This case is skipped when the polyline is already fully added, or when
                         // the far end is in the same zone with enough influence to cover the edge
@@ -336,7 +331,7 @@ namespace GalneVio.SOLDETIXAlgorithms
                     // The target is unreached too, or the polyline runs one way only, into the served
                     // target.
                     if (_vertexZones[edge.Target].Equals(NetworkInfluenceZone.NoMansZone)
-                        || !this.Network.Graph.OutEdges(edge.Target).Any(e => e.Target == edge.Source && e.Polyline.Equals(edge.Polyline)))
+                        || !this.IsTwoWay(edge))
                     {
                         var tempPolylineResult = this.Network.GetPolylineResult(edge);
                         if (!polylines.Contains(tempPolylineResult))
@@ -376,8 +371,7 @@ namespace GalneVio.SOLDETIXAlgorithms
             // An edge with both ends served can still have an unserved middle when the two
             // remaining influences together fall short of its tag. The target's influence counts
             // only when the polyline can be travelled from the target too.
-            Func<NetworkEdge, double> targetInfluence = a => this.Network.Graph.OutEdges(a.Target).Any(e => e.Target == a.Source && e.Polyline.Equals(a.Polyline))
-                ? this._remainingInfluenceValues[a.Target] : 0;
+            Func<NetworkEdge, double> targetInfluence = a => this.IsTwoWay(a) ? this._remainingInfluenceValues[a.Target] : 0;
             var partialZones = this.Network.Graph.Edges
                 .Where(a => !_vertexZones[a.Source].Equals(NetworkInfluenceZone.NoMansZone)
                 && !_vertexZones[a.Target].Equals(NetworkInfluenceZone.NoMansZone)
@@ -415,6 +409,16 @@ namespace GalneVio.SOLDETIXAlgorithms
             }
             result.InternalPolylines.AddRange(polylines);
             return result;
+        }
+
+        /// <summary>
+        /// True when an opposite edge shares this edge's polyline, meaning the line can be
+        /// travelled both ways.
+        /// </summary>
+        private bool IsTwoWay(NetworkEdge edge)
+        {
+            IEnumerable<NetworkEdge> edges;
+            return this.Network.Graph.TryGetEdges(edge.Target, edge.Source, out edges) && edges.Any(a => a.Polyline.Equals(edge.Polyline));
         }
     }
 }
