@@ -113,6 +113,17 @@ namespace GalneVio.Tests
                 Tuple<int, IEnumerable<PolylineResult>> loop = check.GetLoopPolylines().Single();
                 Assert.Equal(0, loop.Item1);
                 Assert.Equal(new[] { 0, 1, 2 }, loop.Item2.Select(r => r.DataIndex));
+
+                // Two branches that split and merge again close no cycle.
+                shp = folder.WriteLines("diamond", new[] { "DIR" },
+                    new Record(new object[] { "From_To" }, new[] { 0.0, 20, 10, 10 }),
+                    new Record(new object[] { "From_To" }, new[] { 0.0, 20, -10, 10 }),
+                    new Record(new object[] { "From_To" }, new[] { 10.0, 10, 0, 0 }),
+                    new Record(new object[] { "From_To" }, new[] { -10.0, 10, 0, 0 }));
+                check = new SDNLoopCheck(ShapefileSupport.CreateSDNFromShapefile(shp, "DIR"));
+
+                Assert.Empty(check.HasLoops());
+                Assert.Empty(check.GetLoopPolylines());
             }
         }
     }

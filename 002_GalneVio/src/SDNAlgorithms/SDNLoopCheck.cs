@@ -82,9 +82,9 @@ namespace GalneVio.SDNAlgorithms
         }
 
         /// <summary>
-        /// A breadth-first walk. A vertex reached again through a second path is reported even
-        /// without a cycle, so a merge of two branches (a diamond shape) also counts as a loop
-        /// vertex.
+        /// A breadth-first walk. A vertex reached again is reported when it lies on a cycle, that
+        /// is when it can be reached from one of its own out-edges, so a merge of two branches
+        /// (a diamond shape) is not a loop vertex.
         /// </summary>
         private void bfs(HashSet<int> existedLoopNodes, bool[] reached, int startNode)
         {
@@ -99,7 +99,7 @@ namespace GalneVio.SDNAlgorithms
                 int node = queue.Dequeue();
                 if (reached[node])
                 {
-                    if (!existedLoopNodes.Contains(node))
+                    if (!existedLoopNodes.Contains(node) && this.Network.Graph.OutEdges(node).Any(e => new BreadthFirstCheckPathAlgorithm(this.Network).Execute(e.Target, new[] { node }).Any()))
                     {
                         existedLoopNodes.Add(node);
                     }
